@@ -1,0 +1,34 @@
+using System.Text.RegularExpressions;
+
+namespace SelraBex.BLL.Validadores
+{
+    /// <summary>
+    /// Numeric input. The length and value range rules are inherited from the base class.
+    /// </summary>
+    public class ValidadorNumero : Validador
+    {
+        private string _descricaoEvento;
+
+        /// <summary>
+        /// descricaoEvento names the field in the failure message, giving "{descricaoEvento}
+        /// INVÁLIDO".
+        /// </summary>
+        public ValidadorNumero(string descricaoEvento)
+        {
+            _descricaoEvento = descricaoEvento;
+        }
+
+        public override bool MascaraValida()
+        {
+            Mask = "^[0-9]*";
+            Regex regex = new Regex(Mask);
+
+            bool success = regex.Match(Value).Success;            
+
+            if(!success)
+                Message = $"{_descricaoEvento} INVÁLIDO";
+
+            return success;
+        }
+    }
+}

@@ -1,0 +1,12 @@
+namespace BELSAZO.Scarf.WPFApp.ViewModel
+{
+    /// <summary>
+    /// Holds no state or behaviour; constructing it has no effect.
+    /// </summary>
+    public class LoginUsuarioViewModel
+    {
+        public LoginUsuarioViewModel()
+        {
+        }
+    }
+}
