@@ -1,0 +1,10 @@
+Public Class GerenciadorTests
+
+    <Theory>
+    <InlineData("9")>
+    <InlineData("")>
+    Public Sub NovaImpressora_RecusaModeloDesconhecido(modelo As String)
+        Assert.ThrowsAny(Of Exception)(Function() ECF.Gerenciador.NovaImpressora(modelo, False, False, "Fendatra POS"))
+    End Sub
+
+End Class
