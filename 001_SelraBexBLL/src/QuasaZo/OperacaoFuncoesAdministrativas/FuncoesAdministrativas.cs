@@ -1,6 +1,5 @@
 using System;
 using System.Text;
-using SelraBex.BLL.Comunicacoes.Qrcode;
 using SelraBex.BLL.QuasaZo.OperacaoConfiguracao.Classes;
 using SelraBex.BLL.QuasaZo.OperacaoConfiguracao.StateMachine;
 using SelraBex.BLL.QuasaZo.OperacaoConfiguracao.Tracer;
@@ -9,8 +8,6 @@ using SelraBex.BLL.QuasaZo.OperacaoFuncoesAdministrativas.Cancelamento;
 using SelraBex.BLL.QuasaZo.OperacaoFuncoesAdministrativas.ResumoVendas;
 using SelraBex.BLL.QuasaZo.OperacaoPagamento;
 using SelraBex.BLL.Extension;
-using SelraBex.BLL.QrCode;
-using SelraBex.BLL.ViewModel;
 
 namespace SelraBex.BLL.QuasaZo.OperacaoFuncoesAdministrativas
 {

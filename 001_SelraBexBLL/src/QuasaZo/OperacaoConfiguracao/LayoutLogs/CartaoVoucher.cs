@@ -1,6 +1,5 @@
 using System;
 using SelraBex.BLL.QuasaZo.OperacaoConfiguracao.Classes;
-using SelraBex.PosicaoGastronomica.Util;
 using SelraBex.BLL.QuasaZo.OperacaoConfiguracao.Tabelas;
 
 namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.LayoutLogs

@@ -1,5 +1,4 @@
 using SelraBex.BLL.QuasaZo.OperacaoConfiguracao.Tabelas;
-using SelraBex.PosicaoGastronomica.Util;
 
 namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.Layouts
 {

@@ -96,6 +96,31 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.StateMachine
         /// Aplicação de terceiros
         /// Metodo interno chamado por FinalizarServicoTerceiro 
         /// </summary>
-        FinalizarServicoTerceiro
+        FinalizarServicoTerceiro,
+
+        /// <summary>
+        /// Início da aplicação (inicialização do TEF): o mesmo local que worker_DoWork_InicializarTEF
+        /// </summary>
+        Inicio = worker_DoWork_InicializarTEF,
+
+        /// <summary>
+        /// Inicialização do TEF a partir do arquivo INI: o mesmo local que worker_DoWork_InicializarTEF
+        /// </summary>
+        ARQUIVO_INI = worker_DoWork_InicializarTEF,
+
+        /// <summary>
+        /// Tratamento de queda de energia: o mesmo local que ProcessarQuedaDeEnergia
+        /// </summary>
+        QUEDAENERGIA = ProcessarQuedaDeEnergia,
+
+        /// <summary>
+        /// Pagamento com cartão: o mesmo local que RealizarPagamentoCartao
+        /// </summary>
+        PAGAMENTO = RealizarPagamentoCartao,
+
+        /// <summary>
+        /// Confirmação do pagamento: o mesmo local que ConfimarPagamento
+        /// </summary>
+        CONFIRMA = ConfimarPagamento
     }
 }

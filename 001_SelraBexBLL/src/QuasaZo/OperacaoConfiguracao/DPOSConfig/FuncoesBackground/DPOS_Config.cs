@@ -2,9 +2,7 @@ using System;
 using System.Runtime.InteropServices;
 using System.Windows;
 using System.Text;
-using SelraBex.BLL.Servico;
 using System.Windows.Media.Media3D;
-using SelraBex.BLL.Completar;
 using SelraBex.BLL.Formatadores;
 using SelraBex.Properties;
 
