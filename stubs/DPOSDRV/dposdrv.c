@@ -18,7 +18,6 @@
 #include <ctype.h>
 #include <string.h>
 #include <time.h>
-#include <errno.h>
 #include "journal.h"
 
 #define PASTA_INI "C:/windows"
@@ -186,7 +185,7 @@ static void carregaIni(void)
         linha[strcspn(linha, "\r\n")] = 0;
         if (igual == NULL) continue;
         *igual++ = 0;
-        if (strcmp(linha, "Numero PDV") == 0) snprintf(pdv, sizeof pdv, "%03d", atoi(igual) % 1000);
+        if (strcmp(linha, "Numero PDV") == 0) snprintf(pdv, sizeof pdv, "%03u", (unsigned)atoi(igual) % 1000);
         if (strcmp(linha, "CUPONS") == 0 || strcmp(linha, "Cupons") == 0) {
             copia(cupons, sizeof cupons, igual);
             for (c = cupons; *c; c++) if (*c == '\\') *c = '/';
