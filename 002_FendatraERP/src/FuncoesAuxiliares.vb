@@ -650,7 +650,7 @@ Friend Class FuncoesAuxiliares
 
                     Dim separoupreenchido As Boolean = False
 
-                    For Each str In parts
+                    For Each str As String In parts
                         If separoupreenchido Then
                             row &= str
                         Else

@@ -7,7 +7,7 @@ Namespace ECF.Impressoras
     ''' <summary>
     ''' Implementação da interface para as impressoras Bematech
     ''' </summary>
-    Friend Class Bematech
+    Partial Friend Class Bematech
         Inherits ImpressoraFiscal
         Implements IImpressora
 

@@ -12,7 +12,7 @@ Namespace ECF.Impressoras
     ''' for error through Fendatra_TrataRetorno, while the DLL calls themselves return 1 for
     ''' success. Thermal and other models take different paths, chosen by ImpressoraTermica.
     ''' </summary>
-    Friend Class Daruma
+    Partial Friend Class Daruma
 
         Inherits ImpressoraFiscal
         Implements IImpressora
@@ -333,7 +333,7 @@ Namespace ECF.Impressoras
         ''' Only Daruma32.dll in the Windows system directory counts; DarumaFrameWork.dll is not
         ''' checked.
         ''' </summary>
-        Public Function Fendatra_CarregamentoDependencias() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_CarregamentoDependencias
+        Public Function Fendatra_CarregamentoDependencias() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_CarregamentoDependencias
             If System.IO.File.Exists(Environment.SystemDirectory & "\Daruma32.dll") Then
                 Return 0 'OK!
             Else
@@ -345,11 +345,11 @@ Namespace ECF.Impressoras
         ''' Nothing is opened or closed here. porta is ignored, and both this method and
         ''' Fendatra_IniciaComunicacao always return 0.
         ''' </summary>
-        Public Function Fendatra_FinalizaComunicacao() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_FinalizaComunicacao
+        Public Function Fendatra_FinalizaComunicacao() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_FinalizaComunicacao
             Return 0 'OK!
         End Function
 
-        Public Function Fendatra_IniciaComunicacao(ByVal porta As String) As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_IniciaComunicacao
+        Public Function Fendatra_IniciaComunicacao(ByVal porta As String) As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_IniciaComunicacao
 
             Return 0 'OK!
 
@@ -359,7 +359,7 @@ Namespace ECF.Impressoras
         ''' Treats any readable serial number as meaning the printer is on;
         ''' Daruma_FI_VerificaImpressoraLigada is not used. Each call also queries the model.
         ''' </summary>
-        Public Function Fendatra_VerificaImpressoraLigada() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_VerificaImpressoraLigada
+        Public Function Fendatra_VerificaImpressoraLigada() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_VerificaImpressoraLigada
             If Fendatra_NumeroSerieImpressora().Length = 0 Then
                 Return 1 'ERRO!
             Else
@@ -374,7 +374,7 @@ Namespace ECF.Impressoras
         ''' Returns the coupon number, or '' when validation fails or the operator declines a retry.
         ''' IndiceVinculado is not used.
         ''' </summary>
-        Public Function Fendatra_FechaCupom(ByVal formasPagamento As String, ByVal valoresFormasPagamento As String, ByVal TipoAcrescimoDesconto As String, ByVal ValorAcrescimoDesconto As String, ByVal textoComplementar As String, ByVal IndiceVinculado As String, ByVal Nome As String, ByVal Cpf As String) As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_FechaCupom
+        Public Function Fendatra_FechaCupom(ByVal formasPagamento As String, ByVal valoresFormasPagamento As String, ByVal TipoAcrescimoDesconto As String, ByVal ValorAcrescimoDesconto As String, ByVal textoComplementar As String, ByVal IndiceVinculado As String, ByVal Nome As String, ByVal Cpf As String) As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_FechaCupom
 
             Try
                 If Not ValorFormasPagamentoFechaCupom(valoresFormasPagamento, Fendatra_SubTotal, TipoAcrescimoDesconto, ValorAcrescimoDesconto, gravaLogI) Then Return ""
@@ -496,7 +496,7 @@ Namespace ECF.Impressoras
 
         End Function
 
-        Public Function Fendatra_ImprimeCabecalho() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_ImprimeCabecalho
+        Public Function Fendatra_ImprimeCabecalho() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_ImprimeCabecalho
             Return 0
         End Function
 
@@ -504,11 +504,11 @@ Namespace ECF.Impressoras
         ''' Only the trimmed CPF goes to the printer here; Nome and Endereco are not used. The
         ''' consumer name is sent later, in Fendatra_FechaCupom.
         ''' </summary>
-        Public Function Fendatra_IniciaCupom(ByVal Nome As String, ByVal Cpf As String, ByVal Endereco As String) As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_IniciaCupom
+        Public Function Fendatra_IniciaCupom(ByVal Nome As String, ByVal Cpf As String, ByVal Endereco As String) As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_IniciaCupom
             Return Fendatra_TrataRetorno(Daruma_FI_AbreCupom(Cpf.Trim))
         End Function
 
-        Public Function Fendatra_VendeItem(ByVal Codigo As String, ByVal descricao As String, ByVal qtde As String, ByVal qtde_tipo As String, ByVal valor_unitario As String, ByVal valor_unitario_decimais As String, ByVal Aliquota As String, ByVal valorAcrescDesc As String, ByVal unidade_medida As String, ByVal tipoAcrescDesc As String) As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_VendeItem
+        Public Function Fendatra_VendeItem(ByVal Codigo As String, ByVal descricao As String, ByVal qtde As String, ByVal qtde_tipo As String, ByVal valor_unitario As String, ByVal valor_unitario_decimais As String, ByVal Aliquota As String, ByVal valorAcrescDesc As String, ByVal unidade_medida As String, ByVal tipoAcrescDesc As String) As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_VendeItem
 
             Dim retorno As Integer
             Dim stringAux As String
@@ -596,7 +596,7 @@ Namespace ECF.Impressoras
         ''' result is not an integer or is 0. Percentual_desconto and tipo_desconto are forwarded as
         ''' the value and the two-character kind of the other overload.
         ''' </summary>
-        Public Function Fendatra_VendeItem(ByVal Codigo As String, ByVal descricao As String, ByVal qtde As String, ByVal qtde_tipo As String, ByVal valor_unitario As String, ByVal valor_unitario_decimais As String, ByVal Aliquota As String, ByVal tipo_aliquota As TipoAliquota, ByVal Percentual_desconto As String, ByVal unidade_medida As String, ByVal tipo_desconto As String) As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_VendeItem
+        Public Function Fendatra_VendeItem(ByVal Codigo As String, ByVal descricao As String, ByVal qtde As String, ByVal qtde_tipo As String, ByVal valor_unitario As String, ByVal valor_unitario_decimais As String, ByVal Aliquota As String, ByVal tipo_aliquota As TipoAliquota, ByVal Percentual_desconto As String, ByVal unidade_medida As String, ByVal tipo_desconto As String) As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_VendeItem
 
             Dim retorno As String
             Dim aux As Integer
@@ -632,13 +632,13 @@ Namespace ECF.Impressoras
 
         End Function
 
-        Private Function IndiceAliquota(ByVal valor_aliquota As String, ByVal tipo_aliquota As ERP.ECF.Impressoras.TipoAliquota) As String
+        Private Function IndiceAliquota(ByVal valor_aliquota As String, ByVal tipo_aliquota As ERP.ECF.TipoAliquota) As String
 
             Return 0
 
         End Function
 
-        Public Function Fendatra_CancelaCupomFiscal() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_CancelaCupomFiscal
+        Public Function Fendatra_CancelaCupomFiscal() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_CancelaCupomFiscal
 
             Dim retorno As Integer
             Dim stringAux As New StringBuilder(3)
@@ -650,7 +650,7 @@ Namespace ECF.Impressoras
 
         End Function
 
-        Public Function Fendatra_CancelaItem(ByVal NumeroItem As String) As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_CancelaItem
+        Public Function Fendatra_CancelaItem(ByVal NumeroItem As String) As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_CancelaItem
 
             Dim retorno As Integer
             Dim tempString As String = strZero(NumeroItem, 3)
@@ -661,7 +661,7 @@ Namespace ECF.Impressoras
 
         End Function
 
-        Public Function Fendatra_CancelaUltimoItem() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_CancelaUltimoItem
+        Public Function Fendatra_CancelaUltimoItem() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_CancelaUltimoItem
             Return Fendatra_TrataRetorno(Daruma_FI_CancelaItemAnterior())
         End Function
 
@@ -671,7 +671,7 @@ Namespace ECF.Impressoras
         ''' returns the copy path. Non-thermal printers always print, ignore both options and return
         ''' ''.
         ''' </summary>
-        Public Function Fendatra_LeituraMemoriaFiscalPorData(ByVal inicial As String, ByVal final As String, ByVal tipo_leitura As String, ByVal impressao As String) As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_LeituraMemoriaFiscalPorData
+        Public Function Fendatra_LeituraMemoriaFiscalPorData(ByVal inicial As String, ByVal final As String, ByVal tipo_leitura As String, ByVal impressao As String) As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_LeituraMemoriaFiscalPorData
 
             If ImpressoraTermica() = True Then
 
@@ -728,18 +728,18 @@ Namespace ECF.Impressoras
 
         End Function
 
-        Public Function Fendatra_LeituraXSerial() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_LeituraXSerial
+        Public Function Fendatra_LeituraXSerial() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_LeituraXSerial
             Return 1
         End Function
 
-        Public Function Fendatra_InicioFimCOOsMFD() As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_InicioFimCOOsMFD
+        Public Function Fendatra_InicioFimCOOsMFD() As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_InicioFimCOOsMFD
             Return 1
         End Function
 
         ''' <summary>
         ''' Same flow as the date version, keyed by reduction numbers.
         ''' </summary>
-        Public Function Fendatra_LeituraMemoriaFiscalPorReducao(ByVal inicial As String, ByVal final As String, ByVal tipo_leitura As String, ByVal impressao As String) As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_LeituraMemoriaFiscalPorReducao
+        Public Function Fendatra_LeituraMemoriaFiscalPorReducao(ByVal inicial As String, ByVal final As String, ByVal tipo_leitura As String, ByVal impressao As String) As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_LeituraMemoriaFiscalPorReducao
 
             If ImpressoraTermica() = True Then
 
@@ -800,7 +800,7 @@ Namespace ECF.Impressoras
         ''' a copy, or ''. Any tipo_filtros other than 'C' means dates sent as dd/MM/yy, unlike the
         ''' ddMMyyyy used by the AtoCotepe methods.
         ''' </summary>
-        Public Function Fendatra_EspelhoMFD(ByVal inicial As String, ByVal final As String, ByVal tipo_filtros As String) As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_EspelhoMFD
+        Public Function Fendatra_EspelhoMFD(ByVal inicial As String, ByVal final As String, ByVal tipo_filtros As String) As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_EspelhoMFD
 
             If ImpressoraTermica() = True Then
 
@@ -861,7 +861,7 @@ Namespace ECF.Impressoras
         ''' returns the path of the renamed copy, or ''. Throws for an unknown tipo_geracao or when
         ''' the serial number cannot be read.
         ''' </summary>
-        Public Function Fendatra_AtoCotepe1704(ByVal inicial As String, ByVal final As String, ByVal tipo_filtros As String, ByVal tipo_geracao As Integer) As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_AtoCotepe1704
+        Public Function Fendatra_AtoCotepe1704(ByVal inicial As String, ByVal final As String, ByVal tipo_filtros As String, ByVal tipo_geracao As Integer) As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_AtoCotepe1704
 
             If ImpressoraTermica() = False Then
 
@@ -961,7 +961,7 @@ Namespace ECF.Impressoras
 
         End Function
 
-        Public Function Fendatra_AtoCotepe1704Binario(ByVal inicial As String, ByVal final As String, ByVal tipo_filtros As ERP.ECF.Impressoras.TipoFiltroAtoCotepe1704, ByVal tipo_geracao As ERP.ECF.Impressoras.TipoArquivoAtoCotepe1704, ByVal destino_arquivos As String) As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_AtoCotepe1704Binario
+        Public Function Fendatra_AtoCotepe1704Binario(ByVal inicial As String, ByVal final As String, ByVal tipo_filtros As ERP.ECF.TipoFiltroAtoCotepe1704, ByVal tipo_geracao As ERP.ECF.TipoArquivoAtoCotepe1704, ByVal destino_arquivos As String) As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_AtoCotepe1704Binario
 
             If ImpressoraTermica() = False Then
 
@@ -1081,7 +1081,7 @@ Namespace ECF.Impressoras
         ''' then day, month and two-digit year through NumeroFormatoCat52. A serial shorter than
         ''' five characters makes Substring throw.
         ''' </summary>
-        Public Function Fendatra_Cat52(ByVal data As String) As String Implements ERP.ECF.Impressoras.IImpressora.Fendatra_Cat52
+        Public Function Fendatra_Cat52(ByVal data As String) As String Implements ERP.ECF.IImpressora.Fendatra_Cat52
 
             If ImpressoraTermica() = True Then
 
@@ -1136,7 +1136,7 @@ Namespace ECF.Impressoras
 
         End Function
 
-        Public Function Fendatra_LeituraX() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_LeituraX
+        Public Function Fendatra_LeituraX() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_LeituraX
             Return Fendatra_TrataRetorno(Daruma_FI_LeituraX())
         End Function
 
@@ -1145,7 +1145,7 @@ Namespace ECF.Impressoras
         ''' Fendatra_DadosUltimaReducao. If that read fails, the value from an earlier call on this
         ''' instance stays.
         ''' </summary>
-        Public Function Fendatra_ReducaoZ() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_ReducaoZ
+        Public Function Fendatra_ReducaoZ() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_ReducaoZ
 
             Dim data As String()
             Dim retorno As Integer
@@ -1174,7 +1174,7 @@ Namespace ECF.Impressoras
         ''' if the printer accepted it or 3 if not. A successful call never returns 0, so callers
         ''' must read 2 as full success.
         ''' </summary>
-        Public Function Fendatra_ReducaoZ(ByVal ativarHorarioVerao As Boolean) As Integer Implements ERP.ECF.Impressoras.IImpressora.Fendatra_ReducaoZ
+        Public Function Fendatra_ReducaoZ(ByVal ativarHorarioVerao As Boolean) As Integer Implements ERP.ECF.IImpressora.Fendatra_ReducaoZ
             Dim reduzir1Hora As Integer = 0
             Dim errorRetorno As Integer
             ' The reduction must come first. The daylight-saving change is only attempted once the
@@ -1219,7 +1219,7 @@ Namespace ECF.Impressoras
         ''' Thermal printers only. Every failure returns text starting with '[ERRO]' rather than an
         ''' empty string, so callers must test for that prefix.
         ''' </summary>
-        Public Function Fendatra_DadosUltimaReducao(ByVal StrCaminhoArquivo As String) As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_DadosUltimaReducao
+        Public Function Fendatra_DadosUltimaReducao(ByVal StrCaminhoArquivo As String) As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_DadosUltimaReducao
 
             Dim cont, cont2 As Integer
 
@@ -1430,7 +1430,7 @@ Namespace ECF.Impressoras
         ''' Returns 2 when the status could not be read at all. Fendatra_NumeroCupomFiscal reads 0
         ''' as a coupon being open.
         ''' </summary>
-        Public Function Fendatra_CupomFiscalAberto() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_CupomFiscalAberto
+        Public Function Fendatra_CupomFiscalAberto() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_CupomFiscalAberto
 
             Dim retorno As Integer
             Dim status As New System.Text.StringBuilder(2)
@@ -1461,7 +1461,7 @@ Namespace ECF.Impressoras
         ''' Joins the first six characters of the date and of the time with '###'. Substring throws
         ''' when the DLL fills fewer than six.
         ''' </summary>
-        Public Function Fendatra_DataHora() As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_DataHora
+        Public Function Fendatra_DataHora() As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_DataHora
             Dim retorno As Integer
             Dim tempData As New StringBuilder(6)
             Dim tempHora As New StringBuilder(6)
@@ -1479,7 +1479,7 @@ Namespace ECF.Impressoras
         ''' <summary>
         ''' Position 1 is the top bit of ST1. A failed status read leaves every position at '0'.
         ''' </summary>
-        Public Function Fendatra_FimDePapel() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_FimDePapel
+        Public Function Fendatra_FimDePapel() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_FimDePapel
 
             Dim stringRetorno As String = VerificaRetornoImpressora()
             gravaLog("VerificaRetornoImpressora", "-", stringRetorno, "-", gravaLogI, LogType.Information)
@@ -1498,7 +1498,7 @@ Namespace ECF.Impressoras
         ''' <summary>
         ''' Position 2 is bit 6 of ST1. A failed read leaves it at '0', so this returns 1.
         ''' </summary>
-        Public Function Fendatra_PoucoPapel() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_PoucoPapel
+        Public Function Fendatra_PoucoPapel() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_PoucoPapel
             Dim stringRetorno As String = VerificaRetornoImpressora()
             gravaLog("VerificaRetornoImpressora", "-", stringRetorno, "-", gravaLogI, LogType.Information)
             If stringRetorno.Length = 16 AndAlso Mid(stringRetorno, 2, 1) = "1" Then
@@ -1512,7 +1512,7 @@ Namespace ECF.Impressoras
         ''' Position 5 is bit 3 of the flag byte, so flags = 8 gives '00001000'. Returns 0 when that
         ''' bit is set, 1 when it is clear, and 2 when the flags could not be read.
         ''' </summary>
-        Public Function Fendatra_ImpressoraBloqueada() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_ImpressoraBloqueada
+        Public Function Fendatra_ImpressoraBloqueada() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_ImpressoraBloqueada
 
             Dim stringRetorno As String = VerificaFlagsFiscais()
             gravaLog("VerificaFlagsFiscais", "-", stringRetorno, "-", gravaLogI, LogType.Information)
@@ -1532,7 +1532,7 @@ Namespace ECF.Impressoras
         ''' <summary>
         ''' The DLL reply is ignored. Only the buffer is checked, after trimming, for '1'.
         ''' </summary>
-        Public Function Fendatra_LeituraXPendente() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_LeituraXPendente
+        Public Function Fendatra_LeituraXPendente() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_LeituraXPendente
             Dim tempString As New StringBuilder(2)
             Daruma_FI_VerificaXPendente(tempString)
             gravaLog("Daruma_FI_VerificaXPendente", "[" & tempString.ToString & "]", "-", "-", gravaLogI, LogType.Information)
@@ -1548,7 +1548,7 @@ Namespace ECF.Impressoras
         ''' minus 1 otherwise, including when that status check fails with 2. Returns '' when the
         ''' counter cannot be read.
         ''' </summary>
-        Public Function Fendatra_NumeroCupomFiscal() As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_NumeroCupomFiscal
+        Public Function Fendatra_NumeroCupomFiscal() As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_NumeroCupomFiscal
             Dim tempRetorno As String
             Dim tempString As New StringBuilder(6)
             tempRetorno = Daruma_FI_NumeroCupom(tempString)
@@ -1570,7 +1570,7 @@ Namespace ECF.Impressoras
             End If
         End Function
 
-        Public Function Fendatra_NumeroECF() As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_NumeroECF
+        Public Function Fendatra_NumeroECF() As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_NumeroECF
             Dim tempString As New StringBuilder(4)
             If Daruma_FI_NumeroCaixa(tempString) = 1 Then
                 Return strZero(tempString.ToString, 4)
@@ -1584,7 +1584,7 @@ Namespace ECF.Impressoras
         ''' models, the same 20-character buffer goes to Daruma_FI_NumeroSerie. Returns '' when both
         ''' fail, which Fendatra_VerificaImpressoraLigada reports as 1.
         ''' </summary>
-        Public Function Fendatra_NumeroSerieImpressora() As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_NumeroSerieImpressora
+        Public Function Fendatra_NumeroSerieImpressora() As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_NumeroSerieImpressora
 
             Dim retorno As Integer
             Dim tempString As New StringBuilder(20)
@@ -1613,7 +1613,7 @@ Namespace ECF.Impressoras
         ''' <summary>
         ''' Same check as the X version, but the buffer is compared without Trim.
         ''' </summary>
-        Public Function Fendatra_ReducaoZPendente() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_ReducaoZPendente
+        Public Function Fendatra_ReducaoZPendente() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_ReducaoZPendente
             Dim tempString As New StringBuilder(2)
             Daruma_FI_VerificaZPendente(tempString)
             gravaLog("Daruma_FI_VerificaZPendente", "[" & tempString.ToString & "]", "-", "-", gravaLogI, LogType.Information)
@@ -1624,7 +1624,7 @@ Namespace ECF.Impressoras
             End If
         End Function
 
-        Public Function Fendatra_Reinicio() As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_Reinicio
+        Public Function Fendatra_Reinicio() As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_Reinicio
             Dim tempString As New StringBuilder(4)
             If Daruma_FI_NumeroIntervencoes(tempString) = 1 Then
                 Return strZero(tempString.ToString, 4)
@@ -1637,7 +1637,7 @@ Namespace ECF.Impressoras
         ''' The DLL reports an integer count of hundredths: '000000001050' gives 1050 / 100 = 10.5,
         ''' returned as '10.5'. Double.ToString drops trailing zeros. Returns '' on failure.
         ''' </summary>
-        Public Function Fendatra_SubTotal() As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_SubTotal
+        Public Function Fendatra_SubTotal() As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_SubTotal
             Dim tempString As New StringBuilder(14)
 
             If Daruma_FI_SubTotal(tempString) = 1 Then
@@ -1653,7 +1653,7 @@ Namespace ECF.Impressoras
         ''' Returns raw 18-digit text with no decimal point: '12345' becomes '000000000000012345'.
         ''' Returns '' on failure.
         ''' </summary>
-        Overloads Function Fendatra_GrandeTotal() As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_GrandeTotal
+        Overloads Function Fendatra_GrandeTotal() As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_GrandeTotal
             Dim tempRetorno As Integer
             Dim tempString As New StringBuilder(18)
             tempRetorno = Daruma_FI_GrandeTotal(tempString)
@@ -1671,7 +1671,7 @@ Namespace ECF.Impressoras
         ''' CDC, NFC, GRG and CCF exist only on thermal printers and throw NotImplementedException
         ''' otherwise. Unknown names throw ArgumentException.
         ''' </summary>
-        Overloads Function Fendatra_ObterContador(ByVal contador As String) As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_ObterContador
+        Overloads Function Fendatra_ObterContador(ByVal contador As String) As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_ObterContador
 
             Dim tempString As New StringBuilder(6)
 
@@ -1739,7 +1739,7 @@ Namespace ECF.Impressoras
         ''' Inserts a comma before the last two digits: '123456' becomes '1234,56'. '0', or text
         ''' under three characters such as '12', gives ''.
         ''' </summary>
-        Public Function Fendatra_VendaBruta() As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_VendaBruta
+        Public Function Fendatra_VendaBruta() As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_VendaBruta
             Dim tempString As String = Space(18)
             Daruma_FI_VendaBruta(tempString)
             Dim tempRetorno As String = tempString.Trim
@@ -1754,7 +1754,7 @@ Namespace ECF.Impressoras
         ''' Returns 'A' only when the call succeeds and the flag reads '0'. Any other flag, or a
         ''' failed call, gives 'T'.
         ''' </summary>
-        Public Function Fendatra_VerificaTruncamento() As String Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_VerificaTruncamento
+        Public Function Fendatra_VerificaTruncamento() As String Implements Fendatra.ERP.ECF.IImpressora.Fendatra_VerificaTruncamento
             Dim fRetorno As Integer
             Dim sRetorno As New StringBuilder(1)
             fRetorno = Daruma_FI_VerificaTruncamento(sRetorno)
@@ -1769,7 +1769,7 @@ Namespace ECF.Impressoras
         ''' <summary>
         ''' True only when the DLL returns 1.
         ''' </summary>
-        Public Function Fendatra_ConfigurarHorarioVerao(ByVal ativar As Boolean) As Boolean Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_ConfigurarHorarioVerao
+        Public Function Fendatra_ConfigurarHorarioVerao(ByVal ativar As Boolean) As Boolean Implements Fendatra.ERP.ECF.IImpressora.Fendatra_ConfigurarHorarioVerao
             Dim fRetorno As Integer
             Dim iAtivar As Integer
             If ativar Then iAtivar = 1 Else iAtivar = 0
@@ -1781,7 +1781,7 @@ Namespace ECF.Impressoras
         ''' <summary>
         ''' A failed read returns False, the same as daylight saving being off.
         ''' </summary>
-        Public Function Fendatra_HorarioVerao() As Boolean Implements ERP.ECF.Impressoras.IImpressora.Fendatra_HorarioVerao
+        Public Function Fendatra_HorarioVerao() As Boolean Implements ERP.ECF.IImpressora.Fendatra_HorarioVerao
             Dim fRetorno As Integer
             Dim sRetorno As New StringBuilder(2)
             fRetorno = Daruma_FI_VerificaHorarioVerao(sRetorno)
@@ -1798,7 +1798,7 @@ Namespace ECF.Impressoras
         ''' becomes '099,50', which is 99.50 under a comma-decimal culture. Text shorter than three
         ''' characters makes Insert throw.
         ''' </summary>
-        Overloads Function FendatraRecuperarPercentualMemoriaFiscalDisponivel() As Decimal Implements Fendatra.ERP.ECF.Impressoras.IImpressora.FendatraRecuperarPercentualMemoriaFiscalDisponivel
+        Overloads Function FendatraRecuperarPercentualMemoriaFiscalDisponivel() As Decimal Implements Fendatra.ERP.ECF.IImpressora.FendatraRecuperarPercentualMemoriaFiscalDisponivel
 
             Dim Memoria As Decimal
             Memoria = New Decimal(100)
@@ -1826,7 +1826,7 @@ Namespace ECF.Impressoras
                                                      ByVal valor As String, _
                                                      ByVal FormaPagamento As String, _
                                                      ByVal IndiceVinculado As String, _
-                                                     ByVal TextoLivre As String) As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_CupomNaoFiscalNaoVinculado
+                                                     ByVal TextoLivre As String) As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_CupomNaoFiscalNaoVinculado
             Dim retorno As Integer
             Dim listaFPTexto() As String
             Dim listaValorTexto() As String
@@ -1886,7 +1886,7 @@ Namespace ECF.Impressoras
         ''' <summary>
         ''' Values not above zero return 1 without calling the printer. indice is not used.
         ''' </summary>
-        Public Function Fendatra_Sangria(ByVal valor As String, ByVal indice As String) As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_Sangria
+        Public Function Fendatra_Sangria(ByVal valor As String, ByVal indice As String) As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_Sangria
             If CDbl(valor) > 0 Then
                 valor = Replace(valor, ".", ",")
                 valor = FormatNumber(CDbl(valor), 2)
@@ -1901,7 +1901,7 @@ Namespace ECF.Impressoras
         ''' Same as Fendatra_Sangria, but always records the deposit as 'Dinheiro'. indice is not
         ''' used.
         ''' </summary>
-        Public Function Fendatra_Suprimento(ByVal valor As String, ByVal indice As String) As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_Suprimento
+        Public Function Fendatra_Suprimento(ByVal valor As String, ByVal indice As String) As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_Suprimento
             'Testando valor > 0, só imprime o suprimento se o valor informado for maior que zero.
             If CDbl(valor) > 0 Then
                 valor = Replace(valor, ".", ",")
@@ -1913,7 +1913,7 @@ Namespace ECF.Impressoras
         End Function
 
 
-        Public Function Fendatra_AbreGaveta() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_AbreGaveta
+        Public Function Fendatra_AbreGaveta() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_AbreGaveta
             Dim retorno As Integer
             Dim cont As Integer = 0
             ' Makes ten attempts 500 ms apart. cont goes from 0 to 9 before the tenth failure
@@ -1930,7 +1930,7 @@ Namespace ECF.Impressoras
 
         End Function
 
-        Public Function Fendatra_Autenticacao() As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_Autenticacao
+        Public Function Fendatra_Autenticacao() As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_Autenticacao
             Return Fendatra_TrataRetorno(Daruma_FI_Autenticacao())
         End Function
 
@@ -1938,7 +1938,7 @@ Namespace ECF.Impressoras
         ''' The name is trimmed and cut to 15 characters. An empty name sends nothing, but retorno 0
         ''' then maps to 1 in Fendatra_TrataRetorno, and the status query there still runs.
         ''' </summary>
-        Public Function Fendatra_CadastraFormaPagamento(ByVal FormaPagamento As String) As Integer Implements Fendatra.ERP.ECF.Impressoras.IImpressora.Fendatra_CadastraFormaPagamento
+        Public Function Fendatra_CadastraFormaPagamento(ByVal FormaPagamento As String) As Integer Implements Fendatra.ERP.ECF.IImpressora.Fendatra_CadastraFormaPagamento
             Dim retorno As Integer = 0
 
             FormaPagamento = Trim(FormaPagamento)

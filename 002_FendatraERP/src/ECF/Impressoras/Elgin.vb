@@ -1,7 +1,6 @@
 Imports System
 Imports System.Text
 Imports System.Threading
-Imports Fendatra.ERP.ECF.Ato17
 Imports Fendatra.ERP.ECF
 
 Imports System.IO
@@ -15,7 +14,7 @@ Namespace ECF.Impressoras
     ''' Flag queries use 0 for yes, 1 for no and 2 for unreadable. Amounts have "." swapped for ","
     ''' before FormatNumber, so they parse as intended only under a comma-decimal culture.
     ''' </summary>
-    Friend Class Elgin : Inherits ImpressoraFiscal
+    Partial Friend Class Elgin : Inherits ImpressoraFiscal
         Implements IImpressora
 
         Private _gravaLog As Boolean
@@ -958,7 +957,7 @@ Namespace ECF.Impressoras
                     Throw New System.ArgumentException("O tipo de geração especificado não é válido.")
             End Select
 
-            Dim arquivoDestino As String = Ato17.FuncoesAuxiliares.GeraNomeArquivoAtoCotepe1704(tipoDownload, numeroSerie, "C:\Fendatra\")
+            Dim arquivoDestino As String = FuncoesAuxiliares.GeraNomeArquivoAtoCotepe1704(tipoDownload, numeroSerie, "C:\Fendatra\")
 
             gravaLog("Elgin_GeraArquivoATO17Binario Inicio", "[" + arquivoMemoria + "], [" + arquivoDestino + "], [" + inicial + "], [" + final + "], [" + filtrotipo.ToString + "], [" + retornoSubst + "], [" + tipoDownload + "]", retornoFuncao.ToString, "-", gravaLogI, LogType.Information)
 
@@ -1032,7 +1031,7 @@ Namespace ECF.Impressoras
             If tipo_geracao = TipoArquivoAtoCotepe1704.MF Then tipoDownload = "MF" Else If tipo_geracao = TipoArquivoAtoCotepe1704.MFD Then tipoDownload = "MFD" Else tipoDownload = "TDM"
 
 
-            Dim arquivoDestino As String = Ato17.FuncoesAuxiliares.GeraNomeArquivoAtoCotepe1704(tipoDownload, numeroSerie, "C:\Fendatra\")
+            Dim arquivoDestino As String = FuncoesAuxiliares.GeraNomeArquivoAtoCotepe1704(tipoDownload, numeroSerie, "C:\Fendatra\")
 
 
             retornoFuncao = Elgin_GeraArquivoATO17Binario(arquivoMemoria, arquivoDestino, inicial, final, Asc(tipoFiltro), retornoSubst, tipoDownload)

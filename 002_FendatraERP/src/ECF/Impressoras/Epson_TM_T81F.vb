@@ -9,7 +9,7 @@ Namespace ECF.Impressoras
     ''' code. A few return 2 directly when a status read fails, and the string methods return ""
     ''' instead.
     ''' </summary>
-    Friend Class Epson_TM_T81F
+    Partial Friend Class Epson_TM_T81F
         Inherits ImpressoraFiscal
         Implements IImpressora
 

@@ -8,7 +8,7 @@ Namespace ECF.Impressoras
     ''' raw code through Fendatra_TrataRetorno, which inverts it, so callers see 0 for success, -2
     ''' for 999 and 1 for anything else. Methods that return text use "" for failure instead.
     ''' </summary>
-    Friend Class Sweda_ST120
+    Partial Friend Class Sweda_ST120
         Inherits ImpressoraFiscal
         Implements IImpressora
 

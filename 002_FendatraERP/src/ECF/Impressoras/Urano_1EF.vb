@@ -5,7 +5,7 @@ Imports System.Security.Permissions
 
 Namespace ECF.Impressoras
 
-    Friend Class Urano_1EF
+    Partial Friend Class Urano_1EF
         Implements IImpressora
 
         Private _gravaLog As Boolean

@@ -708,7 +708,7 @@ Namespace ECF.Impressoras
         ''' </summary>
         ''' <param name="fRetorno">Objeto retornado antes da execução do método</param>
         ''' <returns>Retorno reformulado para o ambiente gráfico</returns>
-        Private Function Fendatra_TrataRetorno(fRetorno As Integer) As Integer Implements Impressoras.IImpressora.Fendatra_TrataRetorno
+        Private Function Fendatra_TrataRetorno(fRetorno As Integer) As Integer Implements IImpressora.Fendatra_TrataRetorno
             ' fRetorno is ignored; the result is always 0.
             Return 0
         End Function
@@ -720,7 +720,7 @@ Namespace ECF.Impressoras
         ' Versão adaptada do componente EponComponentsNET para ser utilizável no ECF-IF.
 #Region "Carregamento das dependências"
 
-        Public Function Fendatra_CarregamentoDependencias() As Integer Implements Impressoras.IImpressora.Fendatra_CarregamentoDependencias
+        Public Function Fendatra_CarregamentoDependencias() As Integer Implements IImpressora.Fendatra_CarregamentoDependencias
 
             ' All three vendor libraries must be in the system directory. Only their presence is
             ' checked, not whether they load.
@@ -733,7 +733,7 @@ Namespace ECF.Impressoras
         End Function
 #End Region
 
-        Public Function Fendatra_IniciaComunicacao(porta As String) As Integer Implements Impressoras.IImpressora.Fendatra_IniciaComunicacao
+        Public Function Fendatra_IniciaComunicacao(porta As String) As Integer Implements IImpressora.Fendatra_IniciaComunicacao
             ' A port of Nothing falls back to COM1 through the PortaSerial getter; an empty string
             ' is used as given.
             Me.PortaSerial = porta
@@ -749,7 +749,7 @@ Namespace ECF.Impressoras
             Return SUCESSO
         End Function
 
-        Public Function Fendatra_FinalizaComunicacao() As Integer Implements Impressoras.IImpressora.Fendatra_FinalizaComunicacao
+        Public Function Fendatra_FinalizaComunicacao() As Integer Implements IImpressora.Fendatra_FinalizaComunicacao
             ' verifica se há handle para desconexão
             If (Me.Handle.ToInt32() >= SUCESSO) Then
                 ' Runs for any non-negative handle, 0 included, matching the test in
@@ -765,7 +765,7 @@ Namespace ECF.Impressoras
             Return SUCESSO
         End Function
 
-        Public Function Fendatra_VerificaImpressoraLigada() As Integer Implements Impressoras.IImpressora.Fendatra_VerificaImpressoraLigada
+        Public Function Fendatra_VerificaImpressoraLigada() As Integer Implements IImpressora.Fendatra_VerificaImpressoraLigada
 
             ' The flag read doubles as a liveness probe. Only 2, meaning the flags could not be
             ' read, reports the printer as off; an open or a closed receipt both count as on.
@@ -787,7 +787,7 @@ Namespace ECF.Impressoras
                 IndiceVinculado As String,
                 Nome As String,
                 Cpf As String
-            ) As String Implements Impressoras.IImpressora.Fendatra_FechaCupom
+            ) As String Implements IImpressora.Fendatra_FechaCupom
 
             Try
                 ' Payments are checked against the current subtotal before this method sends any
@@ -908,11 +908,11 @@ Namespace ECF.Impressoras
 
         End Function
 
-        Public Function Fendatra_ImprimeCabecalho() As Integer Implements Impressoras.IImpressora.Fendatra_ImprimeCabecalho
+        Public Function Fendatra_ImprimeCabecalho() As Integer Implements IImpressora.Fendatra_ImprimeCabecalho
             Return SUCESSO
         End Function
 
-        Public Function Fendatra_IniciaCupom(Nome As String, Cpf As String, Endereco As String) As Integer Implements Impressoras.IImpressora.Fendatra_IniciaCupom
+        Public Function Fendatra_IniciaCupom(Nome As String, Cpf As String, Endereco As String) As Integer Implements IImpressora.Fendatra_IniciaCupom
             ' Fields are cut to 80, 29 and 30 characters. Left returns "" for Nothing and
             ' ExecutaComando drops empty fields, so the receipt opens without consumer data when
             ' none is given.
@@ -939,7 +939,7 @@ Namespace ECF.Impressoras
                 valorAcrescDesc As String,
                 unidade_medida As String,
                 tipoAcrescDesc As String
-            ) As Integer Implements Impressoras.IImpressora.Fendatra_VendeItem
+            ) As Integer Implements IImpressora.Fendatra_VendeItem
 
             ' tipoAcrescDesc needs at least two characters or Substring throws. The first
             ' character is tested for "D" or "A", the second for "$" or "%".
@@ -1028,7 +1028,7 @@ Namespace ECF.Impressoras
                 Percentual_desconto As String,
                 unidade_medida As String,
                 tipo_desconto As String
-            ) As Integer Implements Impressoras.IImpressora.Fendatra_VendeItem
+            ) As Integer Implements IImpressora.Fendatra_VendeItem
 
             ' tipo_aliquota is not used. Percentual_desconto and tipo_desconto take the places of
             ' the adjustment value and the type code.
@@ -1047,7 +1047,7 @@ Namespace ECF.Impressoras
 
         End Function
 
-        Public Function Fendatra_CancelaCupomFiscal() As Integer Implements Impressoras.IImpressora.Fendatra_CancelaCupomFiscal
+        Public Function Fendatra_CancelaCupomFiscal() As Integer Implements IImpressora.Fendatra_CancelaCupomFiscal
             Dim COO As String = ""
             Dim docModelo As String = ""
             ' Descobre o tipo do documento fiscal
@@ -1097,7 +1097,7 @@ Namespace ECF.Impressoras
             Return SUCESSO
         End Function
 
-        Public Function Fendatra_CancelaItem(NumeroItem As String) As Integer Implements Impressoras.IImpressora.Fendatra_CancelaItem
+        Public Function Fendatra_CancelaItem(NumeroItem As String) As Integer Implements IImpressora.Fendatra_CancelaItem
             ' ExecutaComando drops an empty or Nothing NumeroItem, so the command then goes out
             ' without NumItem. That is exactly the command Fendatra_CancelaUltimoItem sends.
             If False = Me.ExecutaComando(
@@ -1109,7 +1109,7 @@ Namespace ECF.Impressoras
             Return SUCESSO
         End Function
 
-        Public Function Fendatra_CancelaUltimoItem() As Integer Implements Impressoras.IImpressora.Fendatra_CancelaUltimoItem
+        Public Function Fendatra_CancelaUltimoItem() As Integer Implements IImpressora.Fendatra_CancelaUltimoItem
             If False = Me.ExecutaComando("CancelaItemFiscal") Then Return FRACASSO
             Return SUCESSO
         End Function
@@ -1119,7 +1119,7 @@ Namespace ECF.Impressoras
 #Region "relatórios diversos"
 
         ' OK 15/12/2009
-        Public Function Fendatra_LeituraMemoriaFiscalPorData(inicial As String, final As String, tipo_leitura As String, impressao As String) As String Implements Impressoras.IImpressora.Fendatra_LeituraMemoriaFiscalPorData
+        Public Function Fendatra_LeituraMemoriaFiscalPorData(inicial As String, final As String, tipo_leitura As String, impressao As String) As String Implements IImpressora.Fendatra_LeituraMemoriaFiscalPorData
 
             Dim _tipo_leitura As String 'var que vai receber o conteudo de tipo_leitura interpretado pela impressora
             Dim _impressao As String 'var que vai receber o conteudo de impressao interpretado pela impressora
@@ -1169,16 +1169,16 @@ Namespace ECF.Impressoras
 
         End Function
 
-        Public Function Fendatra_LeituraXSerial() As Integer Implements Impressoras.IImpressora.Fendatra_LeituraXSerial
+        Public Function Fendatra_LeituraXSerial() As Integer Implements IImpressora.Fendatra_LeituraXSerial
             Return 1
         End Function
 
-        Public Function Fendatra_InicioFimCOOsMFD() As String Implements Impressoras.IImpressora.Fendatra_InicioFimCOOsMFD
+        Public Function Fendatra_InicioFimCOOsMFD() As String Implements IImpressora.Fendatra_InicioFimCOOsMFD
             Return CStr(FRACASSO)
         End Function
 
         ' OK 15/12/2009
-        Public Function Fendatra_LeituraMemoriaFiscalPorReducao(inicial As String, final As String, tipo_leitura As String, impressao As String) As String Implements Impressoras.IImpressora.Fendatra_LeituraMemoriaFiscalPorReducao
+        Public Function Fendatra_LeituraMemoriaFiscalPorReducao(inicial As String, final As String, tipo_leitura As String, impressao As String) As String Implements IImpressora.Fendatra_LeituraMemoriaFiscalPorReducao
             Dim _tipo_leitura As String 'var que vai receber o conteudo de tipo_leitura interpretado pela impressora
             Dim _impressao As String 'var que vai receber o conteudo de impressao interpretado pela impressora
             Dim retorno As String = String.Empty
@@ -1217,7 +1217,7 @@ Namespace ECF.Impressoras
             Return retorno
         End Function
 
-        Public Function Fendatra_EspelhoMFD(inicial As String, final As String, tipo_filtros As String) As String Implements Impressoras.IImpressora.Fendatra_EspelhoMFD
+        Public Function Fendatra_EspelhoMFD(inicial As String, final As String, tipo_filtros As String) As String Implements IImpressora.Fendatra_EspelhoMFD
             Dim nomeIni As String
             Dim nomeFin As String
             Dim valorIni As String
@@ -1273,7 +1273,7 @@ Namespace ECF.Impressoras
                                 tipo_filtros As String,
                                 tipo_geracao As Integer
                             ) As String _
-            Implements Impressoras.IImpressora.Fendatra_AtoCotepe1704
+            Implements IImpressora.Fendatra_AtoCotepe1704
 
             ' Filter and generation type are checked before anything is read from the printer or
             ' the libraries.
@@ -1345,11 +1345,11 @@ Namespace ECF.Impressoras
         Public Function Fendatra_AtoCotepe1704Binario(
                                 inicial As String,
                                 final As String,
-                                tipo_filtros As Fendatra.ERP.ECF.Impressoras.TipoFiltroAtoCotepe1704,
-                                tipo_geracao As Fendatra.ERP.ECF.Impressoras.TipoArquivoAtoCotepe1704,
+                                tipo_filtros As Fendatra.ERP.ECF.TipoFiltroAtoCotepe1704,
+                                tipo_geracao As Fendatra.ERP.ECF.TipoArquivoAtoCotepe1704,
                                 destino_arquivos As String
                             ) As String _
-            Implements Impressoras.IImpressora.Fendatra_AtoCotepe1704Binario
+            Implements IImpressora.Fendatra_AtoCotepe1704Binario
 
             Select Case tipo_filtros
                 Case TipoFiltroAtoCotepe1704.Data, TipoFiltroAtoCotepe1704.COO
@@ -1408,7 +1408,7 @@ Namespace ECF.Impressoras
 
         End Function
 
-        Public Function Fendatra_Cat52(data As String) As String Implements Impressoras.IImpressora.Fendatra_Cat52
+        Public Function Fendatra_Cat52(data As String) As String Implements IImpressora.Fendatra_Cat52
             Return String.Empty
         End Function
 
@@ -1417,7 +1417,7 @@ Namespace ECF.Impressoras
 #Region "relatórios fiscais"
 
         ' OK 15/12/2009
-        Public Function Fendatra_LeituraX() As Integer Implements Impressoras.IImpressora.Fendatra_LeituraX
+        Public Function Fendatra_LeituraX() As Integer Implements IImpressora.Fendatra_LeituraX
             Dim resultado As Boolean
             ' Raised to 30 only for the report and restored before the result is checked, so a
             ' failed report does not leave it raised.
@@ -1433,7 +1433,7 @@ Namespace ECF.Impressoras
         End Function
 
         ' OK 15/12/2009
-        Public Function Fendatra_ReducaoZ() As Integer Implements Impressoras.IImpressora.Fendatra_ReducaoZ
+        Public Function Fendatra_ReducaoZ() As Integer Implements IImpressora.Fendatra_ReducaoZ
             Dim resultado As Boolean
             ' Same timeout handling as Fendatra_LeituraX, and paper is cut only after a successful
             ' Z.
@@ -1448,7 +1448,7 @@ Namespace ECF.Impressoras
             End If
         End Function
 
-        Public Function Fendatra_ReducaoZ(ativarHorarioVerao As Boolean) As Integer Implements Impressoras.IImpressora.Fendatra_ReducaoZ
+        Public Function Fendatra_ReducaoZ(ativarHorarioVerao As Boolean) As Integer Implements IImpressora.Fendatra_ReducaoZ
             Dim retornoRZ As Integer
             Dim retornoAcerto As Integer = 0
             retornoRZ = Fendatra_ReducaoZ()
@@ -1469,7 +1469,7 @@ Namespace ECF.Impressoras
 
         Public Function Fendatra_DadosUltimaReducao(
                 StrCaminhoArquivo As String
-            ) As String Implements Impressoras.IImpressora.Fendatra_DadosUltimaReducao
+            ) As String Implements IImpressora.Fendatra_DadosUltimaReducao
 
             Dim COO As String = String.Empty
             Dim data As String = String.Empty
@@ -1726,7 +1726,7 @@ Namespace ECF.Impressoras
         End Function
 
         ' OK 15/12/2009
-        Public Function Fendatra_CupomFiscalAberto() As Integer Implements Impressoras.IImpressora.Fendatra_CupomFiscalAberto
+        Public Function Fendatra_CupomFiscalAberto() As Integer Implements IImpressora.Fendatra_CupomFiscalAberto
             Dim flags As String = FlagsFiscais()
             If flags <> "" Then
                 ' Character 4 is bit 10 of Indicadores. The mapping is inverted: a set bit returns
@@ -1743,7 +1743,7 @@ Namespace ECF.Impressoras
         End Function
 
         ' OK 15/12/2009
-        Public Function Fendatra_DataHora() As String Implements Impressoras.IImpressora.Fendatra_DataHora
+        Public Function Fendatra_DataHora() As String Implements IImpressora.Fendatra_DataHora
             Dim hora As String
             Dim data As String = String.Empty
             hora = String.Empty
@@ -1784,7 +1784,7 @@ Namespace ECF.Impressoras
         End Function
 
         ' OK 15/12/2009
-        Public Function Fendatra_FimDePapel() As Integer Implements Impressoras.IImpressora.Fendatra_FimDePapel
+        Public Function Fendatra_FimDePapel() As Integer Implements IImpressora.Fendatra_FimDePapel
             Dim flags As String = FlagsFiscais()
             If Not flags = "" Then
                 ' Character 6 is bit 8. As in the other flag readers, 0 means the condition holds,
@@ -1800,7 +1800,7 @@ Namespace ECF.Impressoras
         End Function
 
         ' OK 15/12/2009
-        Public Function Fendatra_PoucoPapel() As Integer Implements Impressoras.IImpressora.Fendatra_PoucoPapel
+        Public Function Fendatra_PoucoPapel() As Integer Implements IImpressora.Fendatra_PoucoPapel
             Dim valor As String = String.Empty
             If Me.ExecutaLeitura(
                             "LeIndicador",
@@ -1820,7 +1820,7 @@ Namespace ECF.Impressoras
         End Function
 
         ' OK 15/12/2009
-        Public Function Fendatra_ImpressoraBloqueada() As Integer Implements Impressoras.IImpressora.Fendatra_ImpressoraBloqueada
+        Public Function Fendatra_ImpressoraBloqueada() As Integer Implements IImpressora.Fendatra_ImpressoraBloqueada
             Dim flags As String = Me.FlagsFiscais()
             If flags <> "" Then
                 ' Character 9 is bit 5; a set bit returns SUCESSO.
@@ -1834,12 +1834,12 @@ Namespace ECF.Impressoras
             Return 2
         End Function
 
-        Public Function Fendatra_LeituraXPendente() As Integer Implements Impressoras.IImpressora.Fendatra_LeituraXPendente
+        Public Function Fendatra_LeituraXPendente() As Integer Implements IImpressora.Fendatra_LeituraXPendente
             Return FRACASSO
         End Function
 
         ' OK 15/12/2009
-        Public Function Fendatra_NumeroCupomFiscal() As String Implements Impressoras.IImpressora.Fendatra_NumeroCupomFiscal
+        Public Function Fendatra_NumeroCupomFiscal() As String Implements IImpressora.Fendatra_NumeroCupomFiscal
             Dim resultado As String = String.Empty
             If False = Me.ExecutaLeitura(
                                         "LeInteiro",
@@ -1853,7 +1853,7 @@ Namespace ECF.Impressoras
         End Function
 
         ' OK 15/12/2009
-        Public Function Fendatra_NumeroECF() As String Implements Impressoras.IImpressora.Fendatra_NumeroECF
+        Public Function Fendatra_NumeroECF() As String Implements IImpressora.Fendatra_NumeroECF
             Dim resultado As String = String.Empty
             If False = Me.ExecutaLeitura(
                                         "LeInteiro",
@@ -1867,7 +1867,7 @@ Namespace ECF.Impressoras
         End Function
 
         ' OK 15/12/2009
-        Public Function Fendatra_NumeroSerieImpressora() As String Implements Impressoras.IImpressora.Fendatra_NumeroSerieImpressora
+        Public Function Fendatra_NumeroSerieImpressora() As String Implements IImpressora.Fendatra_NumeroSerieImpressora
             Dim resultado As String = String.Empty
             If False = Me.ExecutaLeitura(
                                         "LeTexto",
@@ -1881,7 +1881,7 @@ Namespace ECF.Impressoras
         End Function
 
         ' OK 15/12/2009
-        Public Function Fendatra_ReducaoZPendente() As Integer Implements Impressoras.IImpressora.Fendatra_ReducaoZPendente
+        Public Function Fendatra_ReducaoZPendente() As Integer Implements IImpressora.Fendatra_ReducaoZPendente
             Dim flags As String = Me.FlagsFiscais()
             If flags <> "" Then
                 ' Character 7 is bit 7; a set bit returns SUCESSO.
@@ -1896,7 +1896,7 @@ Namespace ECF.Impressoras
         End Function
 
         ' OK 15/12/2009
-        Public Function Fendatra_Reinicio() As String Implements Impressoras.IImpressora.Fendatra_Reinicio
+        Public Function Fendatra_Reinicio() As String Implements IImpressora.Fendatra_Reinicio
             Dim resultado As String = String.Empty
             ' Muda o comando de retorno de Reinicio para CRO
             If False = Me.ExecutaLeitura(
@@ -1911,7 +1911,7 @@ Namespace ECF.Impressoras
             Return resultado
         End Function
 
-        Public Function Fendatra_SubTotal() As String Implements Impressoras.IImpressora.Fendatra_SubTotal
+        Public Function Fendatra_SubTotal() As String Implements IImpressora.Fendatra_SubTotal
             Dim vltd As String = String.Empty
             Dim vlvp As String = String.Empty
             If False = Me.ExecutaLeitura(
@@ -1936,7 +1936,7 @@ Namespace ECF.Impressoras
         End Function
 
         ' OK 15/12/2009
-        Public Function Fendatra_GrandeTotal() As String Implements Impressoras.IImpressora.Fendatra_GrandeTotal
+        Public Function Fendatra_GrandeTotal() As String Implements IImpressora.Fendatra_GrandeTotal
             Dim resultado As String = String.Empty
             If False = Me.ExecutaLeitura(
                                         "LeMoeda",
@@ -1951,7 +1951,7 @@ Namespace ECF.Impressoras
         End Function
 
         ' OK 15/12/2009
-        Public Function Fendatra_ObterContador(contador As String) As String Implements Impressoras.IImpressora.Fendatra_ObterContador
+        Public Function Fendatra_ObterContador(contador As String) As String Implements IImpressora.Fendatra_ObterContador
             ' Only these counter names reach the printer; any other name throws ArgumentException
             ' first.
             Select Case contador
@@ -1974,7 +1974,7 @@ Namespace ECF.Impressoras
         End Function
 
         ' OK 15/12/2009
-        Public Function Fendatra_VendaBruta() As String Implements Impressoras.IImpressora.Fendatra_VendaBruta
+        Public Function Fendatra_VendaBruta() As String Implements IImpressora.Fendatra_VendaBruta
             Dim resultado As String = String.Empty
             If False = Me.ExecutaLeitura(
                                         "LeMoeda",
@@ -1989,7 +1989,7 @@ Namespace ECF.Impressoras
             Return FormatNumber(resultado, 2).Replace(".", "")
         End Function
 
-        Public Function Fendatra_VerificaTruncamento() As String Implements Impressoras.IImpressora.Fendatra_VerificaTruncamento
+        Public Function Fendatra_VerificaTruncamento() As String Implements IImpressora.Fendatra_VerificaTruncamento
             Dim resultado As String = String.Empty
             If Me.ExecutaLeitura(
                                         "LeInteiro",
@@ -2006,7 +2006,7 @@ Namespace ECF.Impressoras
             Return "A"
         End Function
 
-        Public Function Fendatra_ConfigurarHorarioVerao(ativar As Boolean) As Boolean Implements Impressoras.IImpressora.Fendatra_ConfigurarHorarioVerao
+        Public Function Fendatra_ConfigurarHorarioVerao(ativar As Boolean) As Boolean Implements IImpressora.Fendatra_ConfigurarHorarioVerao
             Dim entrada As Integer
             If ativar Then
                 entrada = 1
@@ -2022,7 +2022,7 @@ Namespace ECF.Impressoras
             Return True
         End Function
 
-        Public Function Fendatra_HorarioVerao() As Boolean Implements Impressoras.IImpressora.Fendatra_HorarioVerao
+        Public Function Fendatra_HorarioVerao() As Boolean Implements IImpressora.Fendatra_HorarioVerao
             Dim resultado As String = String.Empty
             If Me.ExecutaLeitura(
                                         "LeIndicador",
@@ -2037,32 +2037,32 @@ Namespace ECF.Impressoras
             Return False
         End Function
 
-        Public Function FendatraRecuperarPercentualMemoriaFiscalDisponivel() As Decimal Implements Impressoras.IImpressora.FendatraRecuperarPercentualMemoriaFiscalDisponivel
+        Public Function FendatraRecuperarPercentualMemoriaFiscalDisponivel() As Decimal Implements IImpressora.FendatraRecuperarPercentualMemoriaFiscalDisponivel
             Dim percentual As Decimal = New Decimal(100L)
             Return percentual
         End Function
 
-        Public Function Fendatra_Sangria(valor As String, indice As String) As Integer Implements Impressoras.IImpressora.Fendatra_Sangria
+        Public Function Fendatra_Sangria(valor As String, indice As String) As Integer Implements IImpressora.Fendatra_Sangria
             ' Sangria and Suprimento forward identical arguments, so the two differ only by the
             ' indice and valor the caller passes.
             Return Fendatra_CupomNaoFiscalNaoVinculado(indice, valor, "-2", "", "")
         End Function
 
-        Public Function Fendatra_Suprimento(valor As String, indice As String) As Integer Implements Impressoras.IImpressora.Fendatra_Suprimento
+        Public Function Fendatra_Suprimento(valor As String, indice As String) As Integer Implements IImpressora.Fendatra_Suprimento
             Return Fendatra_CupomNaoFiscalNaoVinculado(indice, valor, "-2", "", "")
         End Function
 
-        Public Function Fendatra_AbreGaveta() As Integer Implements Impressoras.IImpressora.Fendatra_AbreGaveta
+        Public Function Fendatra_AbreGaveta() As Integer Implements IImpressora.Fendatra_AbreGaveta
             If False = Me.ExecutaComando("AbreGaveta") Then Return FRACASSO
             Return SUCESSO
         End Function
 
-        Public Function Fendatra_Autenticacao() As Integer Implements Impressoras.IImpressora.Fendatra_Autenticacao
+        Public Function Fendatra_Autenticacao() As Integer Implements IImpressora.Fendatra_Autenticacao
             If False = Me.ExecutaComando("ImprimeAutenticacao") Then Return FRACASSO
             Return SUCESSO
         End Function
 
-        Public Function Fendatra_CadastraFormaPagamento(FormaPagamento As String) As Integer Implements Impressoras.IImpressora.Fendatra_CadastraFormaPagamento
+        Public Function Fendatra_CadastraFormaPagamento(FormaPagamento As String) As Integer Implements IImpressora.Fendatra_CadastraFormaPagamento
             ' Blank names are rejected, and longer ones are cut to 15 characters before
             ' DefineMeioPagamento.
             If Trim(FormaPagamento) = String.Empty Then

@@ -1,8 +1,8 @@
-Imports Fendatra.ERP.ImpressorasCheque.ImpressorasCheque
+Imports Fendatra.ERP.ImpressorasCheque
 
 Namespace ImpressorasCheque.Impressoras
 Public Class BematechDP20
-    Implements Fendatra.ERP.ImpressorasCheque.ImpressorasCheque.IImpressoraCheque
+    Implements Fendatra.ERP.ImpressorasCheque.IImpressoraCheque
     ''' <summary>
     ''' Set once in the constructor and read by every port open.
     ''' </summary>
@@ -41,7 +41,7 @@ Public Class BematechDP20
     ''' Maps a raw device code to a system status: 0 to 0, 999 to -2, 2 to 2, and every other code,
     ''' including 1, to 1. The print methods only go on when this returns 1.
     ''' </summary>
-    Public Function Fendatra_TrataRetorno(ByVal fRetorno As Integer) As Integer Implements Fendatra.ERP.ImpressorasCheque.ImpressorasCheque.IImpressoraCheque.Fendatra_TrataRetorno
+    Public Function Fendatra_TrataRetorno(ByVal fRetorno As Integer) As Integer Implements Fendatra.ERP.ImpressorasCheque.IImpressoraCheque.Fendatra_TrataRetorno
         'Trata o retorno da impressora.
         If fRetorno = 0 Then
             Return 0 'sucesso
@@ -54,7 +54,7 @@ Public Class BematechDP20
         End If
     End Function
 
-    Public Function Fendatra_ImprimeCheque(ByVal NumeroBanco As String, ByVal ValorCheque As String, ByVal Favorecido As String, ByVal Cidade As String, ByVal DataCheque As String) As Integer Implements Fendatra.ERP.ImpressorasCheque.ImpressorasCheque.IImpressoraCheque.Fendatra_ImprimeCheque
+    Public Function Fendatra_ImprimeCheque(ByVal NumeroBanco As String, ByVal ValorCheque As String, ByVal Favorecido As String, ByVal Cidade As String, ByVal DataCheque As String) As Integer Implements Fendatra.ERP.ImpressorasCheque.IImpressoraCheque.Fendatra_ImprimeCheque
         'Metodo que imprime um cheque
         FuncoesAuxiliares.gravaLog("BematechDP20.Fendatra_ImprimeCheque", NumeroBanco, "", "-", True, LogType.Information)
         Try
@@ -99,7 +99,7 @@ Public Class BematechDP20
     End Function
 
 
-    Public Function Fendatra_ImprimeTextoNaoFormatado(ByVal Texto As String) As Integer Implements Fendatra.ERP.ImpressorasCheque.ImpressorasCheque.IImpressoraCheque.Fendatra_ImprimeTextoNaoFormatado
+    Public Function Fendatra_ImprimeTextoNaoFormatado(ByVal Texto As String) As Integer Implements Fendatra.ERP.ImpressorasCheque.IImpressoraCheque.Fendatra_ImprimeTextoNaoFormatado
         Texto = FuncoesAuxiliares.Acentuacao(Texto)
         ' Left-pads to 80 columns so the text prints right-aligned. Text longer than 80 characters
         ' makes the count negative, and that throws before the Try, so the exception reaches the
