@@ -19,14 +19,13 @@ Namespace ECF.Impressoras
         End Function
 
         ''' <summary>
-        ''' Imprime o texto num relatório gerencial: o do PAF-ECF nomeado em TipoRelatorio, o de
-        ''' nome Totalizador ou o relatório padrão.
+        ''' Imprime o texto num relatório gerencial: o do PAF-ECF nomeado em TipoRelatorio ou o
+        ''' relatório padrão (o DarumaFramework abre relatórios pelo nome, não pelo índice).
         ''' </summary>
         Public Function Fendatra_RelatorioGerencial(ByVal Texto As String, ByVal Totalizador As String, ByVal TipoRelatorio As String) As Integer Implements IImpressora.Fendatra_RelatorioGerencial
             Dim nome As String = ImpressoraFiscal.NomeRelatorioGerencial(TipoRelatorio)
-            If nome = String.Empty Then nome = Totalizador
 
-            If String.IsNullOrEmpty(nome) Then
+            If nome = String.Empty Then
                 If Not Proxy.iRGAbrirPadrao_ECF_Daruma() Then Return FRACASSO
             ElseIf Not Proxy.iRGAbrir_ECF_Daruma(nome) Then
                 Return FRACASSO
