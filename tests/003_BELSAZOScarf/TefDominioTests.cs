@@ -1,0 +1,70 @@
+using BELSAZO.Scarf.Domain.TEF;
+using SelraBex.BLL.Parametros;
+using SelraBex.BLL.QuasaZo.OperacaoConfiguracao.Classes;
+using System.Collections.Generic;
+using System.Linq;
+using Xunit;
+
+namespace BELSAZO.Scarf.Tests
+{
+    public class TefDominioTests
+    {
+        private static TransacaoEletronicaSolicitacao Solicitacao(decimal valor = 100m, TipoTransacao tipo = TipoTransacao.Credito, int parcelas = 1, int prazo = 0)
+        {
+            return new TransacaoEletronicaSolicitacao { ValorTotal = valor, ValorParcela = valor, QuantidadeParcelas = parcelas, PrazoPrimeiraParcela = prazo, TipoOperacao = TipoOperacao.AVista, TipoTransacao = tipo };
+        }
+
+        [Fact]
+        public void Solicitacao_completa_e_valida()
+        {
+            Assert.Empty(Solicitacao().Validar());
+        }
+
+        [Theory]
+        [InlineData(0, TipoTransacao.Debito, 1, 0, "valor total")]
+        [InlineData(10, TipoTransacao.Desconhecido, 1, 0, "tipo da transação")]
+        [InlineData(10, TipoTransacao.Credito, 0, 0, "parcelas")]
+        [InlineData(10, TipoTransacao.Credito, 3, -1, "prazo")]
+        public void Solicitacao_invalida_diz_o_motivo(double valor, TipoTransacao tipo, int parcelas, int prazo, string motivo)
+        {
+            var motivos = Solicitacao((decimal)valor, tipo, parcelas, prazo).Validar();
+
+            Assert.Contains(motivo, Assert.Single(motivos));
+        }
+
+        [Theory]
+        [InlineData(TipoTransacao.Debito, TipoPagamento.Debito)]
+        [InlineData(TipoTransacao.Credito, TipoPagamento.Credito)]
+        [InlineData(TipoTransacao.Voucher, TipoPagamento.Voucher)]
+        [InlineData(TipoTransacao.Desconhecido, TipoPagamento.Desconhecido)]
+        public void Tipo_da_transacao_vira_o_tipo_de_pagamento_de_mesmo_nome(TipoTransacao tipo, TipoPagamento esperado)
+        {
+            Assert.Equal(esperado, tipo.ObterTipoPagamento());
+        }
+
+        [Theory]
+        [InlineData(TipoOperacao.NaoEspecificado, "00")]
+        [InlineData(TipoOperacao.AVista, "01")]
+        [InlineData(TipoOperacao.PreDatada, "06")]
+        public void Tipo_de_operacao_vira_codigo_de_dois_digitos(TipoOperacao tipo, string codigo)
+        {
+            Assert.Equal(codigo, tipo.AsCodigo());
+        }
+
+        [Fact]
+        public void Split_vira_parametros_de_vitrine_e_sem_split_nao_ha_vitrine()
+        {
+            var split = new TransacaoEletronicaSplitPagamento
+            {
+                Itens = new List<ParametrosPagamentoVitrineItens> { new ParametrosPagamentoVitrineItens { Codigo = 1, Valor = 60m }, new ParametrosPagamentoVitrineItens { Codigo = 2, Valor = 40m } },
+                Recebedores = new List<ParametrosPagamentoVitrineReceber> { new ParametrosPagamentoVitrineReceber { CNPJ = "11222333000181", Valor = 100m } }
+            };
+
+            var vitrine = split.ObterParametrosVitrine();
+
+            Assert.True(vitrine.EhSplitPagamento);
+            Assert.Equal(2m, vitrine.QuantidadeItensVitrine);
+            Assert.Null(((TransacaoEletronicaSplitPagamento)null).ObterParametrosVitrine());
+        }
+    }
+}
