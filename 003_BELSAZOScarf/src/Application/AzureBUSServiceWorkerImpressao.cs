@@ -149,7 +149,7 @@ namespace BELSAZO.Scarf.Application
             {
                 using (Image<Rgba32> parteImagem = imagem.Clone())
                 {
-                    parteImagem.Mutate((Action<IImageProcessingContext>)(ctx => ctx.Crop(new SixLabors.ImageSharp.Rectangle(0, altura, AzureBUSServiceWorkerImpressao._larguraImpressora, alturaFatia))));
+                    parteImagem.Mutate((Action<IImageProcessingContext>)(ctx => ctx.Crop(new SixLabors.ImageSharp.Rectangle(0, altura, AzureBUSServiceWorkerImpressao._larguraImpressora, i == numeroDeFatias - 1 ? imagem.Height - altura : alturaFatia))));
                     altura += alturaFatia;
                     yield return AzureBUSServiceWorkerImpressao.ImageToBase64(parteImagem);
                 }

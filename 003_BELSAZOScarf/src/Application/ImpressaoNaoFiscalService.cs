@@ -96,7 +96,7 @@ namespace BELSAZO.Scarf.Application
                 cancelarModoDobrarTamanhoCaracteres = '\x0012'.ToString();
             }
 
-            alturaPagina = '\x001B' + "C" + imp.AlturaPagina;
+            alturaPagina = '\x001B' + "C" + (char)imp.AlturaPagina;
 
             //Formatações para impressão não gráfica.
             if (!imp.ImprimeSomenteTexto)

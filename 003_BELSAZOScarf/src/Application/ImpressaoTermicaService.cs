@@ -39,7 +39,7 @@ namespace BELSAZO.Scarf.Application
 
             conteudo = SubstituirCaracteresEspeciais(conteudo);
 
-            if (conteudo.IndexOf("#IMAGEM#") > 0)
+            if (conteudo.IndexOf("#IMAGEM#") >= 0)
             {
                 conteudoParaRetorno = bytesHelper.ConcatenarBytes(conteudoParaRetorno, "GK\"*\"\n");
                 conteudo = conteudo.Replace("#IMAGEM#", "");
@@ -119,7 +119,7 @@ namespace BELSAZO.Scarf.Application
                 return urlsBlob.Where(url => !string.IsNullOrEmpty(url)).ToList();
 
             if (logomarcas == null)
-                return null;
+                return new List<string>();
 
             return logomarcas.Where(url => !string.IsNullOrEmpty(url))
                         .Select((logo, index) => prefixoUrl + logo.Trim() + ".pcx")
