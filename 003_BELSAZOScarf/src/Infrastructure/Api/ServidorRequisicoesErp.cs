@@ -205,10 +205,32 @@ namespace BELSAZO.Scarf.Infrastructure.Api
             return new LeituraBiometricaService().ChamarFuncionalidadeDeVerificacaoDeBiometria(verificacao.IdCliente, verificacao.Biometria, verificacao.Token, verificacao.UrlCrm).Result;
         }
 
-        private static object EfetuarPagamento(EfetuarPagamentoTefCommand command)
+        /// <summary>
+        /// A rejected payment goes back as an error with the reasons.
+        /// </summary>
+        private static TefPagamentoRealizadoViewModel EfetuarPagamento(EfetuarPagamentoTefCommand command)
         {
-            // TODO after merge of p003: TransacaoEletronicaSolicitacao / TefPagamentoRealizadoViewModel
-            return null;
+            var transacao = new TefService().EfetuarPagamento(new TransacaoEletronicaSolicitacao()
+            {
+                ValorTotal = command.ValorTotal,
+                ValorParcela = command.ValorParcela,
+                QuantidadeParcelas = command.QuantidadeParcelas,
+                PrazoPrimeiraParcela = command.PrazoPrimeiraParcela,
+                TipoOperacao = command.TipoOperacao,
+                TipoTransacao = command.TipoTransacao
+            });
+
+            if (!transacao.Autorizada)
+                throw new InvalidOperationException(string.Join(" ", transacao.Rejeicoes.Select(r => r.Motivo)));
+
+            return new TefPagamentoRealizadoViewModel()
+            {
+                NSU = transacao.Nsu,
+                CodigoAutorizacao = transacao.CodigoAutorizacao,
+                CNPJAdquirente = transacao.CNPJAdquirente,
+                CodigoBandeira = transacao.CodigoBandeira,
+                TextoComprovante = transacao.TextoComprovante
+            };
         }
 
         /// <summary>
