@@ -27,6 +27,8 @@ namespace BELSAZO.Scarf.Tests
                 Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "servidores-" + Guid.NewGuid().ToString("N")));
             Servidor.Iniciar();
             ServidorRequisicoesErp.Iniciar();
+            // 002's cheque printer logs to C:\fendatra\; under MONO_IOMAP that is C:/fendatra beside the current folder.
+            Directory.CreateDirectory(Path.Combine("C:", "fendatra"));
         }
 
         public void Dispose()

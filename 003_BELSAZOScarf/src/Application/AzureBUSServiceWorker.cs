@@ -80,7 +80,7 @@ namespace BELSAZO.Scarf.Application
             }
             else
             {
-                str = AzureBUSServiceWorker._midClientService.PostMID<string>(deserializeObject.JSONMensagem, deserializeObject.URL);
+                str = AzureBUSServiceWorker._midClientService.PostMID<string>(JsonConvert.SerializeObject(deserializeObject.JSONMensagem), deserializeObject.URL);
             }
 
             SpeedTracer.Trace(string.Format("Resposta: {0}", (object)str));
