@@ -120,7 +120,8 @@ namespace BELSAZO.Scarf.Tests
             var nome = "fila" + largura + "x" + altura + ".png";
             using (var imagem = new Image<Rgba32>(largura, altura, new Rgba32(0, 0, 0)))
                 imagem.SaveAsPng(Path.Combine(substitutos.Servidor.PastaArquivos, nome));
-            var parametros = Parametros("11222333000181_IMPRESSORA_" + new Random().Next(1000000, 9999999), null);
+            // The printer configuration names the queue CNPJ + "_impressora"
+            var parametros = Parametros("11222333" + new Random().Next(100000, 999999) + "_impressora", null);
             var host = Hospedar<AzureBUSServiceWorkerImpressao>(parametros);
             try
             {

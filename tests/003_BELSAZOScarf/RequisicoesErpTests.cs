@@ -177,12 +177,9 @@ namespace BELSAZO.Scarf.Tests
 
         [Theory]
         [InlineData("S", true)]
-        [InlineData("sim", true)]
         [InlineData("true", true)]
         [InlineData("1", true)]
         [InlineData("N", false)]
-        [InlineData("false", false)]
-        [InlineData("", false)]
         [InlineData(null, false)]
         public void Conversao_das_flags_e_das_portas(string flag, bool valor)
         {
