@@ -277,6 +277,19 @@ namespace BELSAZO.Scarf.WPFApp.ViewModel
             return SQLiteHelper.GetConfiguracaoSat();
         }
 
+        /// <summary>
+        /// Troca o token do login pelo da empresa selecionada e carrega as séries dela.
+        /// </summary>
+        public SelecionarEmpresaViewModel SelecionarEmpresa()
+        {
+            if (EmpresaSelecionada == null) return new SelecionarEmpresaViewModel { MensagemErro = "Empresa não informada" };
+            DadosSelecionarEmpresa = WCF.ServicoPortalBeltaro.Instancia.SelecionarEmpresa(DadosUsuario.TokenTemporario, EmpresaSelecionada.Id);
+            if (DadosSelecionarEmpresa == null || !string.IsNullOrEmpty(DadosSelecionarEmpresa.MensagemErro)) return DadosSelecionarEmpresa;
+            _listagemSerie = new ObservableCollection<SerieViewModel>(WCF.ServicoPortalBeltaro.Instancia.ListarSeries(DadosSelecionarEmpresa.TokenJWT) ?? new List<SerieViewModel>());
+            if (_listagemSerie.Count == 1) SerieSelecionada = _listagemSerie[0];
+            return DadosSelecionarEmpresa;
+        }
+
 
         #endregion
     }

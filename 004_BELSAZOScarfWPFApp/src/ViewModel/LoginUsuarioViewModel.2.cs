@@ -10,7 +10,7 @@ using System.Windows;
 
 namespace BELSAZO.Scarf.WPFApp.ViewModel
 {
-    public class LoginUsuarioViewModel : BaseViewModel, IBaseViewModel
+    public partial class LoginUsuarioViewModel : BaseViewModel, IBaseViewModel
     {
         #region Métodos
 

@@ -3,7 +3,7 @@ namespace BELSAZO.Scarf.WPFApp.ViewModel
     /// <summary>
     /// Holds no state or behaviour; constructing it has no effect.
     /// </summary>
-    public class LoginUsuarioViewModel
+    public partial class LoginUsuarioViewModel
     {
         public LoginUsuarioViewModel()
         {

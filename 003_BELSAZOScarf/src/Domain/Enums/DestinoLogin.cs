@@ -6,6 +6,9 @@ namespace BELSAZO.Scarf.Domain.Enums
     public enum DestinoLogin
     {
         ConfiguracaoSat = 0,
-        ConfiguracaoImpressora = 1
+        ConfiguracaoImpressora = 1,
+        // Nomes usados pelas telas do programa (004) para os mesmos destinos.
+        Local = ConfiguracaoSat, ConfigurarSatvfa = ConfiguracaoSat,
+        Remoto = ConfiguracaoImpressora, ConfigurarImpressora = ConfiguracaoImpressora
     }
 }
