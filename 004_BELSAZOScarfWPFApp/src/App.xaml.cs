@@ -4,6 +4,7 @@ using System.Threading.Tasks;
 using System.Windows;
 using BELSAZO.Scarf.Application;
 using BELSAZO.Scarf.Helpers;
+using BELSAZO.Scarf.Infrastructure.Api;
 using BELSAZO.Scarf.Infrastructure.Logging;
 using BELSAZO.Scarf.WPFApp.Telas;
 using BELSAZO.Scarf.WPFApp.ViewModel;
@@ -40,8 +41,9 @@ namespace BELSAZO.Scarf.WPFApp
 
             Executar("TEF", () => { NotificadorUI.Instance.QuasaZo = new QuasaZo(); new TefService().InstanciarTef(); });
             Executar("requisições do ERP", ServidorRequisicoesErp.Iniciar);
-            await ExecutarAsync("fila SAT", _mainWindowViewModel.IniciarFilaAzureServiceBusSAT);
-            await ExecutarAsync("fila impressora", _mainWindowViewModel.IniciarFilaAzureServiceBusImpressora);
+            // Fora da thread da interface, para os serviços não dependerem dela (nem ao parar).
+            await ExecutarAsync("fila SAT", () => Task.Run(_mainWindowViewModel.IniciarFilaAzureServiceBusSAT));
+            await ExecutarAsync("fila impressora", () => Task.Run(_mainWindowViewModel.IniciarFilaAzureServiceBusImpressora));
         }
 
         private void CriarIconeBandeja()
@@ -80,7 +82,7 @@ namespace BELSAZO.Scarf.WPFApp
         /// </summary>
         private void PararServicos()
         {
-            Executar("parada das filas", () => Task.WaitAll(new[] { ConfiguracaoSATViewModel.host, ConfiguracaoImpressoraViewModel.host }.Where(h => h != null).Select(h => h.StopAsync()).ToArray(), 5000));
+            Executar("parada das filas", () => Task.WaitAll(new[] { ConfiguracaoSATViewModel.host, ConfiguracaoImpressoraViewModel.host }.Where(h => h != null).Select(h => h.StopAsync()).ToArray(), 2000));
             Executar("parada das requisições do ERP", ServidorRequisicoesErp.Parar);
             _iconeBandeja?.Dispose();
         }
