@@ -34,16 +34,16 @@ namespace BELSAZO.Scarf.WPFApp
             CriarIconeBandeja();
 
             // A tela da WebCam abre na thread da interface, pedida por WebCamService de outra thread.
-            NotificadorUI.Instance.TelaWebCam = () => Dispatcher.BeginInvoke(new Action(() => new WebCam().Show()));
-            NotificadorUI.Instance.ExibirBalao = (titulo, texto, icone) => Dispatcher.BeginInvoke(new Action(() =>
-                _iconeBandeja.ShowBalloonTip(5000, titulo, texto, icone == IconeBalloon.Info ? Forms.ToolTipIcon.Info
+            NotificadorUI.Instance.AbrirTelaWebCam = () => Dispatcher.BeginInvoke(new Action(() => new WebCam().Show()));
+            NotificadorUI.Instance.ExibirBalao = (texto, icone) => Dispatcher.BeginInvoke(new Action(() =>
+                _iconeBandeja.ShowBalloonTip(5000, "Beltaro Scarf", texto, icone == IconeBalloon.Info ? Forms.ToolTipIcon.Info
                     : icone == IconeBalloon.Erro ? Forms.ToolTipIcon.Error : icone == IconeBalloon.Alerta ? Forms.ToolTipIcon.Warning : Forms.ToolTipIcon.None)));
 
-            Executar("TEF", () => { NotificadorUI.Instance.QuasaZo = new QuasaZo(); new TefService().InstanciarTef(); });
-            Executar("requisições do ERP", ServidorRequisicoesErp.Iniciar);
+            Executar("início do TEF", () => { NotificadorUI.Instance.QuasaZo = new QuasaZo(); new TefService().InstanciarTef(); });
+            Executar("início das requisições do ERP", ServidorRequisicoesErp.Iniciar);
             // Fora da thread da interface, para os serviços não dependerem dela (nem ao parar).
-            await ExecutarAsync("fila SAT", () => Task.Run(_mainWindowViewModel.IniciarFilaAzureServiceBusSAT));
-            await ExecutarAsync("fila impressora", () => Task.Run(_mainWindowViewModel.IniciarFilaAzureServiceBusImpressora));
+            await ExecutarAsync("início da fila SAT", () => Task.Run(_mainWindowViewModel.IniciarFilaAzureServiceBusSAT));
+            await ExecutarAsync("início da fila de impressão", () => Task.Run(_mainWindowViewModel.IniciarFilaAzureServiceBusImpressora));
         }
 
         private void CriarIconeBandeja()
@@ -65,16 +65,22 @@ namespace BELSAZO.Scarf.WPFApp
             };
         }
 
-        private static void Executar(string servico, Action iniciar)
+        private static void Executar(string etapa, Action iniciar)
         {
             try { iniciar(); }
-            catch (Exception ex) { SpeedTracer.Trace("Falha ao iniciar {0}: {1}", servico, ex); }
+            catch (Exception ex) { Falha(etapa, ex); }
         }
 
-        private static async Task ExecutarAsync(string servico, Func<Task> iniciar)
+        private static async Task ExecutarAsync(string etapa, Func<Task> iniciar)
         {
             try { await iniciar(); }
-            catch (Exception ex) { SpeedTracer.Trace("Falha ao iniciar {0}: {1}", servico, ex); }
+            catch (Exception ex) { Falha(etapa, ex); }
+        }
+
+        private static void Falha(string etapa, Exception ex)
+        {
+            SpeedTracer.Trace("Falha em {0}: {1}", etapa, ex);
+            NotificadorUI.Instance.ExibirBalao?.Invoke("Falha em " + etapa + ": " + ex.Message, IconeBalloon.Erro);
         }
 
         /// <summary>
