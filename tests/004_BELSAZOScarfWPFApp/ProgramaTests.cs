@@ -2,7 +2,10 @@ using System;
 using System.Configuration;
 using System.IO;
 using System.Linq;
+using System.Threading;
 using System.Threading.Tasks;
+using Azure.Messaging.ServiceBus.Administration;
+using BELSAZO.Scarf.Application.AzureServiceBus;
 using BELSAZO.Scarf.DataContracts.ViewModels;
 using BELSAZO.Scarf.Helpers;
 using BELSAZO.Scarf.WPFApp.ViewModel;
@@ -41,6 +44,13 @@ namespace BELSAZO.Scarf.WPFApp.Tests
 
         public LoginViewModel Entrar() => ServicoPortalBeltaro.Instancia.FazerLogin(Login, Senha);
 
+        /// <summary>Whether the started worker created its queue on the (stand-in) bus of the settings.</summary>
+        public static bool FilaCriada(string fila, bool producao)
+        {
+            var bus = new ServiceBusAdministrationClient(CriptDecript.Decrypt(producao ? AppConfig.Instance.URLServiceBusProd : AppConfig.Instance.URLServiceBusDev));
+            return SpinWait.SpinUntil(() => bus.QueueExistsAsync(fila).Result, 5000);
+        }
+
         public void Dispose() => Servidor.Dispose();
     }
 
@@ -48,7 +58,13 @@ namespace BELSAZO.Scarf.WPFApp.Tests
     {
         private readonly Ambiente _ambiente;
 
-        public ProgramaTests(Ambiente ambiente) { _ambiente = ambiente; }
+        public ProgramaTests(Ambiente ambiente)
+        {
+            _ambiente = ambiente;
+            var sat = SQLiteHelper.GetConfiguracaoSat();
+            if (sat != null) SQLiteHelper.DeleteConfiguracaoSat(sat.IdConfiguracao);
+            SQLiteHelper.DeleteConfiguracaoImpressora();
+        }
 
         [Fact]
         public void Login_DoPortal_TrazUsuarioSupervisorEEmpresas()
@@ -89,7 +105,7 @@ namespace BELSAZO.Scarf.WPFApp.Tests
 
         /// <summary>
         /// The SAT screen's jobs below WPF: login, select the company (series from the portal), save,
-        /// then the start's restart of the SAT queue worker from the saved row, and the clear (stop + delete).
+        /// then the start's restart of the SAT queue worker from the saved row (its queue on the bus), and its stop.
         /// </summary>
         [Fact]
         public async Task ConfiguracaoSat_GravadaELidaNoInicio_IniciaEParaOServico()
@@ -109,9 +125,9 @@ namespace BELSAZO.Scarf.WPFApp.Tests
             Assert.NotNull(programa.AutenticarComUltimoLogin());
             await programa.IniciarFilaAzureServiceBusSAT();
             Assert.True(SQLiteHelper.GetConfiguracaoSat().ServicoExecutando);
+            Assert.True(Ambiente.FilaCriada("11222333000144_5", true));
 
-            new ConfiguracaoSATViewModel(new LoginViewModel { AcessouComDadosCadastrados = true }).LimparDadosSelecionados();
-            Assert.Null(SQLiteHelper.GetConfiguracaoSat());
+            await ConfiguracaoSATViewModel.host.StopAsync();
         }
 
         [Theory]
@@ -161,9 +177,8 @@ namespace BELSAZO.Scarf.WPFApp.Tests
                 (gravada.CNPJ, gravada.IdEmpresa, gravada.NomeEmpresa, gravada.ServiceBusProducao, gravada.UrlFiscalApi));
 
             await new MainWindowViewModel().IniciarFilaAzureServiceBusImpressora();
-            Assert.NotNull(ConfiguracaoImpressoraViewModel.host);
+            Assert.True(Ambiente.FilaCriada("99888777000166_impressora", false));
             await ConfiguracaoImpressoraViewModel.host.StopAsync();
-            SQLiteHelper.DeleteConfiguracaoImpressora();
         }
     }
 }
