@@ -23,6 +23,11 @@ namespace BELSAZO.Scarf.Infrastructure.Logging
         public Action AbrirTelaWebCam { get; set; }
 
         /// <summary>
+        /// Shows a message in a balloon of the program's tray icon; set by the program's start.
+        /// </summary>
+        public Action<string, IconeBalloon> ExibirBalao { get; set; }
+
+        /// <summary>
         /// Resets the capture state, then opens the window. With no window set nothing can be
         /// captured, so the wait ends at once with no image.
         /// </summary>
