@@ -20,9 +20,11 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
         Next
         Directory.CreateDirectory(_journal)
         Environment.SetEnvironmentVariable("STUB_JOURNAL_DIR", _journal)
-        ' The drivers' work folder and drive, as on the shop's machine (Windows names under Mono).
+        ' The drivers' work folder, drive and log folder, as on the shop's machine: Windows names under
+        ' Mono, and the log folder also as MONO_IOMAP maps it (Daruma logs its item surcharge always).
         Directory.CreateDirectory("C:\Fendatra\")
         Directory.CreateDirectory("C:\")
+        Directory.CreateDirectory("C:/fendatra")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -42,6 +44,10 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
         Return If(File.Exists(arquivo), File.ReadAllText(arquivo), "")
     End Function
 
+    Private Shared Function Numero(texto As String) As Decimal
+        Return Decimal.Parse(texto, Globalization.CultureInfo.InvariantCulture)
+    End Function
+
     <Theory>
     <InlineData("2", "Bematech")>
     <InlineData("3", "Daruma")>
@@ -57,14 +63,210 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
         Assert.Equal(0, f.VendeItem("003", "CAFE", "1", "I", "5.00", "2", "01", "0", "UN", "D$"))
         Assert.Equal(0, f.CancelaItem("2"))
         Assert.Equal(0, f.CancelaUltimoItem())
-        Assert.Equal(21D, Decimal.Parse(f.SubTotal(), Globalization.CultureInfo.InvariantCulture))
+        Assert.Equal(21D, Numero(f.SubTotal()))
         Assert.Equal(coo + 1, CInt(f.FechaCupom("Dinheiro###Cartao", "20.00###5.00", "0", "0", "Obrigado", "", "", "")))
         Assert.Equal(1, f.CupomFiscalAberto())
         Dim papel = Impresso(dispositivo)
         Assert.Contains("ITEM 001 001 ARROZ 5KG", papel)
         Assert.Contains("ITEM 002 CANCELADO -7.00", papel)
+        Assert.Contains("Cartao               5.00", papel)
         Assert.Contains("TROCO R$ 4.00", papel)
         Assert.Contains("TOTAL R$ 21.00  COO:" & (coo + 1).ToString("000000") & " CUPOM FISCAL ENCERRADO", papel)
+    End Sub
+
+    <Fact>
+    Public Sub Cupom_AcrescimoNoItemPeloDarumaFrameWorkECancelamentoDoCupomAberto()
+        Dim f = Ecf("3")
+        Assert.Equal(0, f.IniciaCupom("", "", ""))
+        Assert.Equal(0, f.VendeItem("004", "ACUCAR", "1", "I", "4.00", "2", "01", "1.50", "UN", "A$"))
+        Assert.Equal(5.5D, Numero(f.SubTotal()))
+        Assert.Equal(0, f.CancelaCupomFiscal())
+        Assert.Equal(1, f.CupomFiscalAberto())
+        Assert.Contains("ACRESCIMO ITEM 001 1.50", Impresso("Daruma"))
+        Assert.Contains("CUPOM FISCAL CANCELADO R$ 5.50", Impresso("Daruma"))
+    End Sub
+
+    <Fact>
+    Public Sub CancelaCupomFiscal_CancelaOUltimoCupomFechado()
+        Dim f = Ecf("2")
+        Assert.Equal(0, f.IniciaCupom("", "", ""))
+        Assert.Equal(0, f.VendeItem("001", "PAO", "1", "I", "3.00", "2", "01", "0", "UN", "D$"))
+        Dim coo = f.FechaCupom("Dinheiro", "3.00", "0", "0", "", "", "", "")
+        Assert.Equal(0, f.CancelaCupomFiscal())
+        Assert.Contains("CANCELAMENTO DO CUPOM COO:" & coo & " R$ 3.00", Impresso("Bematech"))
+    End Sub
+
+    <Fact>
+    Public Sub LeituraX_ImprimeEConsomeUmCoo()
+        Dim f = Ecf("3")
+        Dim coo = CInt(f.NumeroCupomFiscal())
+        Assert.Equal(0, f.LeituraX())
+        Assert.Equal(coo + 1, CInt(f.NumeroCupomFiscal()))
+        Assert.Contains("LEITURA X", Impresso("Daruma"))
+    End Sub
+
+    <Fact>
+    Public Sub ReducaoZ_IncrementaOCrzEDadosUltimaReducaoADescreve()
+        Dim f = Ecf("6")
+        Dim crz = CInt(f.ObterContador("CRZ"))
+        Assert.Equal(0, f.ReducaoZ())
+        Assert.Equal(crz + 1, CInt(f.ObterContador("CRZ")))
+        Assert.Equal(2, f.ReduzaoZ(False))
+        Assert.Contains("CRZ:" & (crz + 2).ToString("0000"), Impresso("Elgin"))
+        Dim dados = f.DadosUltimaReducao("").Split(";"c)
+        Assert.Equal(Date.Today.ToString("ddMMyyyy"), dados(1))
+        Assert.Equal("EL031006010000054321", dados(3))
+    End Sub
+
+    <Fact>
+    Public Sub DadosUltimaReducao_MontaOsTotaisDaUltimaZ()
+        Dim dados = Ecf("2").DadosUltimaReducao("")
+        Assert.DoesNotContain("[ERRO]", dados)
+        Assert.Equal(20, dados.Split(";"c).Length)
+        Assert.Contains(";BE091010100011234567;", dados)
+    End Sub
+
+    <Fact>
+    Public Sub RelatorioGerencial_ImprimeLinhasECodigoDeBarras()
+        Assert.Equal(0, Ecf("2").RelatorioGerencial("CAIXA 01" & vbLf & "<cb>7891234</cb>", "01", ""))
+        Dim papel = Impresso("Bematech")
+        Assert.Contains("RELATORIO GERENCIAL 01", papel)
+        Assert.Contains("  CAIXA 01", papel)
+        Assert.Contains("[CODE128 7891234]", papel)
+        Assert.Contains("RELATORIO GERENCIAL ENCERRADO", papel)
+    End Sub
+
+    <Fact>
+    Public Sub RelatorioGerencial_DoPafAbreORelatorioPeloNome()
+        Assert.Equal(0, Ecf("10").RelatorioGerencial("DAV 12", "", "impressao_dav"))
+        Assert.Contains("RELATORIO GERENCIAL IMPRESSAO DAV", Impresso("Daruma"))
+        Assert.Contains("  DAV 12", Impresso("Daruma"))
+    End Sub
+
+    <Fact>
+    Public Sub LeituraMemoriaFiscalPorData_PelaSerialGeraOArquivo()
+        Dim arquivo = Ecf("2").LeituraMemoriaFiscalPorData("01/12/2026", "15/12/2026", "C", "N")
+        Assert.Equal("C:\RETORNO.TXT", arquivo)
+        Assert.True(File.Exists(arquivo))
+    End Sub
+
+    <Fact>
+    Public Sub LeituraMemoriaFiscalPorReducao_Imprime()
+        Assert.Equal("", Ecf("6").LeituraMemoriaFiscalPorReducao("1", "10", "C", "S"))
+        Assert.Contains("LEITURA DA MEMORIA FISCAL 1 A 10", Impresso("Elgin"))
+    End Sub
+
+    <Fact>
+    Public Sub EspelhoMFD_GeraOTextoDaFita()
+        Dim arquivo = Ecf("2").EspelhoMFD("01/12/2026", "15/12/2026", "D")
+        Assert.Equal("C:\Fendatra\espelho_mfd.txt", arquivo)
+        Assert.True(File.Exists(arquivo))
+        Assert.False(File.Exists("C:\Fendatra\RETORNO.MFD"))
+    End Sub
+
+    <Fact>
+    Public Sub AtoCotepe1704_GeraOArquivoComONomeDoAto()
+        Dim arquivo = Ecf("10").AtoCotepe1704("100", "110", "C", 1)
+        Assert.StartsWith("C:\Fendatra\MFDDR0911BR000000012345_" & Date.Today.ToString("yyyyMMdd") & "_", arquivo)
+        Assert.True(File.Exists(arquivo))
+    End Sub
+
+    <Fact>
+    Public Sub Cat52_GeraOArquivoDoDia()
+        Dim arquivo = Ecf("6").Cat52("14/12/2026")
+        Assert.Equal("C:\Fendatra\EL10000154321.ECQ", arquivo)
+        Assert.True(File.Exists(arquivo))
+    End Sub
+
+    <Fact>
+    Public Sub SangriaESuprimento_EmitemComprovantesNaoFiscais()
+        Dim f = Ecf("3")
+        Dim gnf = CInt(f.ObterContador("GNF"))
+        Assert.Equal(0, f.Suprimento("50.00", ""))
+        Assert.Equal(0, f.Sangria("10.00", ""))
+        Assert.Equal(gnf + 2, CInt(f.ObterContador("GNF")))
+        Assert.Contains("SUPRIMENTO R$ 50.00 Dinheiro", Impresso("Daruma"))
+        Assert.Contains("SANGRIA R$ 10.00", Impresso("Daruma"))
+    End Sub
+
+    <Fact>
+    Public Sub AbreGaveta_AcionaAGaveta()
+        Assert.Equal(0, Ecf("6").AbreGaveta())
+        Assert.Contains("GAVETA ACIONADA", Impresso("Elgin"))
+    End Sub
+
+    <Fact>
+    Public Sub CupomNaoFiscalVinculado_ImprimeOComprovanteDoCartao()
+        Dim f = Ecf("10")
+        Assert.Equal(0, f.IniciaCupom("", "", ""))
+        Assert.Equal(0, f.VendeItem("001", "PAO", "1", "I", "10.00", "2", "01", "0", "UN", "D$"))
+        Dim coo = f.FechaCupom("Cartao", "10.00", "0", "0", "", "", "", "")
+        Assert.Equal(0, f.CupomNaoFiscalVinculado("Cartao", "10.00", "VIA DO CLIENTE" & vbLf & "APROVADO", coo))
+        Dim papel = Impresso("Daruma")
+        Assert.Contains("COO DO CUPOM:" & coo & " Cartao R$ 10.00", papel)
+        Assert.Contains("  APROVADO", papel)
+        Assert.Contains("COMPROVANTE DE CREDITO OU DEBITO ENCERRADO", papel)
+    End Sub
+
+    <Fact>
+    Public Sub CupomNaoFiscalNaoVinculado_RecebeEPaga()
+        Assert.Equal(0, Ecf("2").CupomNaoFiscalNaoVinculado("01", "30.00", "Dinheiro", "", "Conta de luz"))
+        Dim papel = Impresso("Bematech")
+        Assert.Contains("RECEBIMENTO 01 R$ 30.00", papel)
+        Assert.Contains("Conta de luz", papel)
+        Assert.Contains("COMPROVANTE NAO FISCAL ENCERRADO", papel)
+    End Sub
+
+    <Fact>
+    Public Sub ConsultasDeEstadoEContadores()
+        Dim f = Ecf("6")
+        Assert.Equal("EL031006010000054321", f.NumeroSerieImpressora())
+        Assert.Equal("0001", f.NumeroECF())
+        Assert.Equal("0001", f.Reinicio())
+        Assert.Matches("^\d{6}###\d{6}$", f.DataHora())
+        Assert.Equal(1, f.ImpressoraBloqueada())
+        Assert.Equal(1, f.FimDePapel())
+        Assert.Equal(1, f.PoucoPapel())
+        Assert.Equal(1, f.LeituraXPendente())
+        Assert.Equal(1, f.ReducaoZPendente())
+        Assert.Equal("T", f.VerificaTruncamento())
+        Assert.False(f.HorarioVeraoAtivo())
+        Assert.Equal(99.5D, f.RecuperarPercentualMemoriaFiscalDisponivel())
+        Assert.Matches("^\d{18}$", f.GrandeTotal())
+        For Each contador In {"COO", "CRZ", "CRO", "GNF", "CDC", "NFC", "GRG", "CCF"}
+            Assert.Matches("^\d+$", f.ObterContador(contador))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub CarregamentoDependencias_NaoAchaADllSemPastaDeSistema()
+        ' It looks for BEMAFI32.dll in Environment.SystemDirectory, which Mono leaves empty.
+        Assert.Equal(1, Ecf("2").CarregamentoDependencias())
+    End Sub
+
+    ' Each driver's own refusal (0 with status bytes, 0 with an extended error, -1 with an error
+    ' code) reaches the caller as 1; a coupon open blocks the X reading too.
+    <Theory>
+    <InlineData("2")>
+    <InlineData("3")>
+    <InlineData("6")>
+    <InlineData("10")>
+    Public Sub RecusaDaImpressora_ViraFracasso(modelo As String)
+        Dim f = Ecf(modelo)
+        Assert.Equal(0, f.IniciaCupom("", "", ""))
+        Assert.Equal(1, f.IniciaCupom("", "", ""))
+        Assert.Equal(1, f.CancelaItem("7"))
+        Assert.Equal(1, f.LeituraX())
+        Assert.Equal(0, f.CancelaCupomFiscal())
+        Assert.Equal(1, f.CupomFiscalAberto())
+    End Sub
+
+    <Fact>
+    Public Sub SemInicializa_JobsFalhamEConsultasDizem2()
+        Dim f As New ImpressorasFiscais()
+        Assert.Equal(1, f.IniciaCupom("", "", ""))
+        Assert.Equal(2, f.CupomFiscalAberto())
+        Assert.Equal("", f.FechaCupom("Dinheiro", "1.00", "0", "0", "", "", "", ""))
     End Sub
 
 End Class
