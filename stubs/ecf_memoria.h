@@ -96,6 +96,18 @@ static void ecf_data_hora(char *data, const char *fmtd, char *hora, const char *
     if (hora) strftime(hora, 16, fmth, &tm);
 }
 
+/* free fiscal memory, in percent: room for 2000 Z reductions */
+static double ecf_livre_mf(ecf_t *e) { return 100.0 - e->crz * 100.0 / 2000.0; }
+
+/* "99,50%" into a pre-sized (Space 6) string buffer */
+static void ecf_livre_mf_espaco(ecf_t *e, char *buf)
+{
+    char t[16];
+    snprintf(t, sizeof t, "%05.2f%%", ecf_livre_mf(e));
+    t[2] = ',';
+    if (strlen(buf) >= strlen(t)) memcpy(buf, t, strlen(t));
+}
+
 static int ecf_indice_aliquota(const char *a)
 {
     int i, v;

@@ -74,7 +74,7 @@ int Bematech_FI_ContadorOperacoesNaoFiscaisCanceladasMFD(char *s) { texto4(s, E(
 int Bematech_FI_ContadorRelatoriosGerenciaisMFD(char *s) { ecf_num_espaco(s, E()->grg); return R(1, 0); }
 int Bematech_FI_ContadorCupomFiscalMFD(char *s) { ecf_num_espaco(s, E()->ccf); return R(1, 0); }
 int Bematech_FI_VendaBruta(char *s) { ecf_num_espaco(s, ecf_cent(E()->gt - ecf.gt_inicial_dia)); return R(1, 0); }
-int Bematech_FI_PercentualLivreMFD(char *s) { if (strlen(s) >= 6) memcpy(s, "99,50%", 6); return R(1, 0); }
+int Bematech_FI_PercentualLivreMFD(char *s) { ecf_livre_mf_espaco(E(), s); return R(1, 0); }
 int Bematech_FI_DadosUltimaReducaoMFD(char *b) { ecf_dados_z_mfd(E(), b, 1278); return R(1, 0); }
 int Bematech_FI_DadosUltimaReducao(char *b) { ecf_dados_z_mfd(E(), b, 632); return R(1, 0); }
 

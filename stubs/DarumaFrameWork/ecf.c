@@ -68,7 +68,7 @@ int rRetornarInformacao_ECF_Daruma(const char *indice, char *b)
     case 47: sprintf(b, "%012lld", ecf_cent(ecf_subtotal(&ecf))); break;
     case 56: sprintf(b, "%d", ecf.doc); break;
     case 78: strcpy(b, ecf.serie); break;
-    case 103: strcpy(b, "09950"); break;
+    case 103: sprintf(b, "%05lld", ecf_cent(ecf_livre_mf(&ecf))); break;
     case 107: sprintf(b, "%03d", ecf.caixa); break;
     case 108: strcpy(b, ecf.horario_verao ? "1" : "0"); break;
     case 125:

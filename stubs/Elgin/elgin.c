@@ -69,7 +69,7 @@ int Elgin_VerificaIndiceAliquotasIss(char *b)
     for (i = 0; i < 16; i++) if (ecf_taxa_iss[i]) k += sprintf(b + k, k ? ",%02d" : "%02d", i + 1);
     return R(1, 0);
 }
-int Elgin_PercentualLivreMFD(char *s) { if (strlen(s) >= 6) memcpy(s, "99,50%", 6); return R(1, 0); }
+int Elgin_PercentualLivreMFD(char *s) { ecf_livre_mf_espaco(E(), s); return R(1, 0); }
 int Elgin_DadosUltimaReducaoMFD(char *b) { ecf_dados_z_mfd(E(), b, 1278); return R(1, 0); }
 
 /* fiscal coupon */

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Linq
 Imports Fendatra.ERP.ECF
 
 ''' <summary>
@@ -8,28 +7,15 @@ Imports Fendatra.ERP.ECF
 ''' (stubs/). Each printer keeps its memory for the whole run; what it prints is read from its journal.
 ''' </summary>
 Public Class ImpressorasFiscaisBematechDarumaElginTests
-    Implements IDisposable
 
-    Private ReadOnly _journal As String = Path.Combine(Path.GetTempPath(), "ecf-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _journal As String = Journal.NovaPasta()
 
     Public Sub New()
-        ' xunit shadow-copies FendatraERP.dll; its dllmap and the stand-ins must sit beside the copy.
-        Dim copia = Path.GetDirectoryName(GetType(ImpressorasFiscais).Assembly.Location)
-        For Each arquivo In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.so").Concat({Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FendatraERP.dll.config")})
-            If Not File.Exists(Path.Combine(copia, Path.GetFileName(arquivo))) Then File.Copy(arquivo, Path.Combine(copia, Path.GetFileName(arquivo)))
-        Next
-        Directory.CreateDirectory(_journal)
-        Environment.SetEnvironmentVariable("STUB_JOURNAL_DIR", _journal)
         ' The drivers' work folder, drive and log folder, as on the shop's machine: Windows names under
         ' Mono, and the log folder also as MONO_IOMAP maps it (Daruma logs its item surcharge always).
         Directory.CreateDirectory("C:\Fendatra\")
         Directory.CreateDirectory("C:\")
         Directory.CreateDirectory("C:/fendatra")
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.SetEnvironmentVariable("STUB_JOURNAL_DIR", Nothing)
-        Directory.Delete(_journal, True)
     End Sub
 
     Private Shared Function Ecf(modelo As String) As ImpressorasFiscais
@@ -40,8 +26,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
     End Function
 
     Private Function Impresso(dispositivo As String) As String
-        Dim arquivo = Path.Combine(_journal, dispositivo & ".log")
-        Return If(File.Exists(arquivo), File.ReadAllText(arquivo), "")
+        Return String.Join(vbLf, Journal.Linhas(_journal, dispositivo))
     End Function
 
     Private Shared Function Numero(texto As String) As Decimal
@@ -231,7 +216,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
         Assert.Equal(1, f.ReducaoZPendente())
         Assert.Equal("T", f.VerificaTruncamento())
         Assert.False(f.HorarioVeraoAtivo())
-        Assert.Equal(99.5D, f.RecuperarPercentualMemoriaFiscalDisponivel())
+        Assert.InRange(f.RecuperarPercentualMemoriaFiscalDisponivel(), 1D, 99.99D)
         Assert.Matches("^\d{18}$", f.GrandeTotal())
         For Each contador In {"COO", "CRZ", "CRO", "GNF", "CDC", "NFC", "GRG", "CCF"}
             Assert.Matches("^\d+$", f.ObterContador(contador))
