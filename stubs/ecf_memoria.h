@@ -21,6 +21,7 @@ typedef struct {
     int coo, crz, cro, gnf, ccf, grg, cdc, nfc, cfc;
     int doc;                 /* 0 none, 1 fiscal coupon, 2 non-fiscal (CNF), 3 CCD, 4 management report */
     int ultimo_doc;          /* type of the last document closed (1 CF, 2 CNF), for cancellation */
+    int coo_ultimo_doc;      /* its COO */
     int nitens;
     double item[ECF_MAX_ITENS + 1]; /* item value, index 1..nitens; cancelled items hold 0 */
     char cancelado[ECF_MAX_ITENS + 1];
@@ -227,6 +228,7 @@ static int ecf_encerra(ecf_t *e, const char *mensagem)
     }
     e->total_ultimo = total;
     e->ultimo_doc = e->doc;
+    e->coo_ultimo_doc = e->coo;
     e->doc = 0;
     return 1;
 }
@@ -241,13 +243,13 @@ static int ecf_cancela_cupom(ecf_t *e)
         return 1;
     }
     if (e->doc == 0 && e->ultimo_doc == 1) {
-        int original = e->coo;
+        int original = e->coo_ultimo_doc;
         e->coo++; e->cfc++; e->cancelamentos += e->total_ultimo; e->gt -= e->total_ultimo; e->ultimo_doc = 0;
         journal(e->dev, "COO:%06d CANCELAMENTO DO CUPOM COO:%06d R$ %.2f", e->coo, original, e->total_ultimo);
         return 1;
     }
     if (e->doc == 0 && e->ultimo_doc == 2) {
-        int original = e->coo;
+        int original = e->coo_ultimo_doc;
         e->coo++; e->nfc++; e->ultimo_doc = 0;
         journal(e->dev, "COO:%06d CANCELAMENTO DO COMPROVANTE NAO FISCAL COO:%06d", e->coo, original);
         return 1;
@@ -264,6 +266,7 @@ static int ecf_nao_fiscal(ecf_t *e, const char *titulo, double valor, const char
     journal(e->dev, "COO:%06d GNF:%06d COMPROVANTE NAO FISCAL", e->coo, e->gnf);
     journal(e->dev, "%s R$ %.2f %s", titulo, valor, forma ? forma : "");
     e->ultimo_doc = 2;
+    e->coo_ultimo_doc = e->coo;
     return 1;
 }
 
