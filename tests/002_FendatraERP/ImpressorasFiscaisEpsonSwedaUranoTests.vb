@@ -72,6 +72,20 @@ Public Class ImpressorasFiscaisEpsonSwedaUranoTests
         Assert.Equal(gt + 1350, CDec(ecf.GrandeTotal()))
     End Sub
 
+    ' "D$"/"A$": a discount or surcharge of that amount on the item just sold.
+    <Theory>
+    <InlineData(EPSON, "D$", "DESCONTO ITEM 1,00", "3.50")>
+    <InlineData(URANO_LOGGER, "D$", "DESCONTO ITEM 1,00", "3.50")>
+    <InlineData(URANO_LOGGER, "A$", "ACRESCIMO ITEM 1,00", "5.50")>
+    Public Sub VendeItem_ComDescontoOuAcrescimo(modelo As String, tipo As String, impresso As String, subtotal As String)
+        Dim ecf = Abre(modelo)
+        ecf.IniciaCupom("", "", "")
+        Assert.Equal(0, ecf.VendeItem("1", "PAO", "1", "I", "4.50", "2", If(modelo = EPSON, "T1", "0"), "1.00", "UN", tipo))
+        Assert.Equal(subtotal, ecf.SubTotal())
+        ecf.CancelaCupomFiscal()
+        Assert.Contains(impresso, Fita(modelo))
+    End Sub
+
     ' TipoAliquota overload: the rate 18% is sent as the printer's index of that ICMS rate.
     <Fact>
     Public Sub VendeItem_AliquotaPeloValor()

@@ -996,7 +996,7 @@ Namespace ECF.Impressoras
                     C_Param = "ValorPercentual"
                 End If
 
-                If ER = "D" Then
+                If ER = "A" Then
                     vl_acrescdesc = vl_acrescdesc * (-1)
                 End If
 
