@@ -325,6 +325,17 @@ Public Class ImpressorasFiscaisEpsonSwedaUranoTests
         Assert.Equal(CInt(ecf.NumeroCupomFiscal()), CInt(ecf.RecuperaCooParaCancelar()))
     End Sub
 
+    <Fact>
+    Public Sub Epson_HorarioVeraoEMemoriaFiscal()
+        Dim ecf = Abre(EPSON)
+        Dim ativo = ecf.HorarioVeraoAtivo()
+        Assert.Equal(0, ecf.ConfigurarHorarioVerao(Not ativo))
+        Assert.Equal(Not ativo, ecf.HorarioVeraoAtivo())
+        Assert.Equal(0, ecf.ConfigurarHorarioVerao(ativo))
+        Dim livre = ecf.RecuperarPercentualMemoriaFiscalDisponivel()
+        Assert.InRange(livre, 90D, 99.99D)
+    End Sub
+
     ' Sweda ST120 under Mono: LeituraX, status and the last Z's data (no "ByRef String").
     <Fact>
     Public Sub Sweda_LeituraXEDadosUltimaReducao()
