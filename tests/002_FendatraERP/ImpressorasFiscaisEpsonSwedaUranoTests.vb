@@ -198,6 +198,7 @@ Public Class ImpressorasFiscaisEpsonSwedaUranoTests
     Public Sub EspelhoMFD_PorCoo(modelo As String, esperado As String)
         Dim ecf = Abre(modelo)
         Dim coo = CupomFechado(ecf, modelo)
+        File.Delete(esperado) ' o espelho de outro modelo, deixado por outro teste, seria lido no lugar deste
         Assert.Equal(esperado, ecf.EspelhoMFD(coo, coo, "C"))
         Assert.Contains("COO " & CInt(coo).ToString("000000"), File.ReadAllText(esperado))
     End Sub
