@@ -163,6 +163,51 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
         Assert.True(File.Exists(arquivo))
     End Sub
 
+    ' Daruma "3" hands on a copy of each file its DLL wrote, made by "cmd.exe /C copy" (stubs/cmd).
+    <Theory>
+    <InlineData(True, "PERIODO: 01/12/2026 A 15/12/2026")>
+    <InlineData(False, "PERIODO: 1 A 10")>
+    Public Sub LeituraMemoriaFiscal_DarumaCopiaOArquivoDaSerial(porData As Boolean, periodo As String)
+        File.Delete("C:\Fendatra\RETORNO_COPIA.TXT")
+        Dim f = Ecf("3")
+        Dim arquivo = If(porData, f.LeituraMemoriaFiscalPorData("01/12/2026", "15/12/2026", "C", "N"),
+                         f.LeituraMemoriaFiscalPorReducao("1", "10", "S", "N"))
+        Assert.Equal("C:\Fendatra\RETORNO_COPIA.TXT", arquivo)
+        Assert.True(File.Exists(arquivo))
+        Assert.Contains(periodo, File.ReadAllText(arquivo))
+    End Sub
+
+    <Fact>
+    Public Sub EspelhoMFD_DarumaCopiaODownloadDaMFD()
+        File.Delete("C:\Fendatra\retorno_copia.txt")
+        Dim arquivo = Ecf("3").EspelhoMFD("01/12/2026", "15/12/2026", "D")
+        Assert.Equal("C:\Fendatra\retorno_copia.txt", arquivo)
+        Assert.True(File.Exists(arquivo))
+        Assert.Contains("ESPELHO DA MFD" & vbCrLf, File.ReadAllText(arquivo))
+        Assert.Contains("PERIODO: 01/12/26 A 15/12/26", File.ReadAllText(arquivo))
+    End Sub
+
+    <Fact>
+    Public Sub AtoCotepe1704_DarumaCopiaComONomeDoAtoSemALinhaEad()
+        Dim arquivo = Ecf("3").AtoCotepe1704("01/12/2026", "15/12/2026", "D", 0)
+        Assert.StartsWith("C:\Fendatra\MFDR0911BR000000012345_" & Date.Today.ToString("yyyyMMdd") & "_", arquivo)
+        Assert.True(File.Exists(arquivo))
+        Assert.False(File.Exists("C:\Fendatra\ATOCOTEPE_DARUMA.TXT"))
+        ' RemoveLinhaEad rewrites the copy where MONO_IOMAP puts written files.
+        Dim texto = File.ReadAllText(arquivo.Replace("\"c, "/"c))
+        Assert.Contains("PERIODO: 01122026 A 15122026", texto)
+        Assert.DoesNotContain("EAD", texto)
+    End Sub
+
+    <Fact>
+    Public Sub Cat52_DarumaCopiaOArquivoDoDia()
+        File.Delete("C:\Fendatra\DR10000112345.ECQ_copia")
+        Dim arquivo = Ecf("3").Cat52("14/12/2026")
+        Assert.Equal("C:\Fendatra\DR10000112345.ECQ_copia", arquivo)
+        Assert.True(File.Exists(arquivo))
+        Assert.Contains("REGISTROS CAT 52" & vbCrLf, File.ReadAllText(arquivo))
+    End Sub
+
     <Fact>
     Public Sub SangriaESuprimento_EmitemComprovantesNaoFiscais()
         Dim f = Ecf("3")
