@@ -11,6 +11,7 @@
 #include <math.h>
 #include <unistd.h>
 #include "journal.h"
+#include "arquivo_windows.h"
 
 #define ECF_MAX_ITENS 999
 
@@ -367,33 +368,6 @@ static void ecf_texto_memoria(ecf_t *e, char *out, size_t n, const char *titulo,
              "GT FINAL R$ %.2f GT INICIAL R$ %.2f\r\nALIQUOTA T01 18,00%% R$ %.2f\r\nCOO DA ULTIMA Z:%06d\r\n",
              titulo, e->caixa, e->serie, inicial ? inicial : "", final ? final : "", e->z_crz, e->z_coo, e->z_cro,
              e->z_gt, e->z_gt_inicial, e->z_aliq[0], e->z_coo);
-}
-
-/* Writes a file the DLL makes at a path in Windows form. Under Mono on Linux "C:\Fendatra\x.txt" is
-   one file name in the working directory for File.Exists/Move/Delete, a path "C:/Fendatra/x.txt" for
-   FileStream when MONO_IOMAP is set, and "<dir C:\Fendatra\>/x.txt" for Directory.GetFiles of the
-   literal folder; the file is written in each of these places. */
-static void grava_arquivo(const char *caminho, const char *conteudo)
-{
-    char mapa[1024], pasta[1024];
-    const char *barra;
-    size_t i;
-    FILE *f = fopen(caminho, "wb");
-    if (f) { fputs(conteudo, f); fclose(f); }
-    if (strchr(caminho, '\\') == NULL) return;
-    snprintf(mapa, sizeof mapa, "%s", caminho);
-    for (i = 0; mapa[i]; i++) {
-        if (mapa[i] == '\\') { mapa[i] = 0; mkdir(mapa, 0777); mapa[i] = '/'; }
-    }
-    f = fopen(mapa, "wb");
-    if (f) { fputs(conteudo, f); fclose(f); }
-    barra = strrchr(caminho, '\\');
-    snprintf(pasta, sizeof pasta, "%.*s", (int)(barra - caminho + 1), caminho);
-    if (access(pasta, F_OK) == 0) {
-        snprintf(mapa, sizeof mapa, "%s/%s", pasta, barra + 1);
-        f = fopen(mapa, "wb");
-        if (f) { fputs(conteudo, f); fclose(f); }
-    }
 }
 
 /* the last Z as the comma list the Bematech/Elgin MFD calls return (37 fields; [3] COO, [16] sixteen

@@ -7,23 +7,7 @@
 #include <string.h>
 #include <sys/stat.h>
 #include <unistd.h>
-
-/* A Windows path the driver names is one file here under both of Mono's spellings of it: the literal
-   name (File.Exists, File.Move, reads) and the one MONO_IOMAP maps "\\" to "/" (FileStream writes);
-   the two are hard links of the same file. */
-static void criaArquivo(const char *caminho, const char *conteudo)
-{
-    char mapeado[1024];
-    char *p;
-    FILE *f;
-    snprintf(mapeado, sizeof mapeado, "%s", caminho);
-    for (p = mapeado; *p; p++) if (*p == '\\') *p = '/';
-    for (p = strchr(mapeado, '/'); p; p = strchr(p + 1, '/')) { *p = 0; mkdir(mapeado, 0777); *p = '/'; }
-    unlink(mapeado);
-    f = fopen(mapeado, "w");
-    if (f) { fputs(conteudo, f); fclose(f); }
-    if (strcmp(mapeado, caminho) != 0) { unlink(caminho); link(mapeado, caminho); }
-}
+#include "arquivo_windows.h"
 
 int DLLATO17GeraArquivo(char *arquivoBinario, char *arquivoTexto, char *periodoIni, char *periodoFim, char *tipoPeriodo,
                         char *usuario, char *tipoLeitura)
@@ -50,6 +34,6 @@ int DLLATO17GeraArquivo(char *arquivoBinario, char *arquivoTexto, char *periodoI
     fclose(dump);
     snprintf(registro, sizeof registro, "EAD%s%s\n", serie, usuario);
     strncat(texto, registro, sizeof texto - strlen(texto) - 1);
-    criaArquivo(arquivoTexto, texto);
+    grava_arquivo(arquivoTexto, texto);
     return 1;
 }

@@ -11,6 +11,7 @@
 #include <sys/stat.h>
 #include <unistd.h>
 #include "journal.h"
+#include "arquivo_windows.h"
 
 #define DEV "Sweda_ST120"
 #define OK 1
@@ -62,23 +63,6 @@ static void devolve(char **p, const char *valor)
     if (n == 0) return;
     memset(*p, ' ', n);
     memcpy(*p, valor, strlen(valor) < n ? strlen(valor) : n);
-}
-
-/* A Windows path the driver names is one file here under both of Mono's spellings of it: the literal
-   name (File.Exists, File.Move, reads) and the one MONO_IOMAP maps "\\" to "/" (FileStream writes);
-   the two are hard links of the same file. */
-static void criaArquivo(const char *caminho, const char *conteudo)
-{
-    char mapeado[1024];
-    char *p;
-    FILE *f;
-    snprintf(mapeado, sizeof mapeado, "%s", caminho);
-    for (p = mapeado; *p; p++) if (*p == '\\') *p = '/';
-    for (p = strchr(mapeado, '/'); p; p = strchr(p + 1, '/')) { *p = 0; mkdir(mapeado, 0777); *p = '/'; }
-    unlink(mapeado);
-    f = fopen(mapeado, "w");
-    if (f) { fputs(conteudo, f); fclose(f); }
-    if (strcmp(mapeado, caminho) != 0) { unlink(caminho); link(mapeado, caminho); }
 }
 
 static int abre(int tipo, const char *nome)
@@ -470,7 +454,7 @@ static int leituraMF(const char *tipo, const char *ini, const char *fim, const c
 {
     char texto[512];
     snprintf(texto, sizeof texto, "LEITURA DA MEMORIA FISCAL %s %s A %s\nCRZ %04ld GT %lld,%02lld\n", tipo, ini, fim, crz, gt / 100, gt % 100);
-    if (arquivo) { criaArquivo(arquivo, texto); return OK; }
+    if (arquivo) { grava_arquivo(arquivo, texto); return OK; }
     if (!abre(0, "LEITURA DA MEMORIA FISCAL")) return ERRO;
     journal(DEV, "%s", texto);
     doc = 0; ultimoCupom = 0;
@@ -486,7 +470,7 @@ int ECF_DownloadMFD(char **arquivo, char **tipo, char **ini, char **fim, char **
 {
     char texto[512];
     snprintf(texto, sizeof texto, "ESPELHO DA MFD SW120000000000067890 %s %s A %s COO ATUAL %06ld\n", S(tipo), S(ini), S(fim), coo);
-    criaArquivo(*S(arquivo) ? S(arquivo) : "C:\\retorno.txt", texto);
+    grava_arquivo(*S(arquivo) ? S(arquivo) : "C:\\retorno.txt", texto);
     return OK;
 }
 
@@ -494,7 +478,7 @@ int ECF_DownloadMF(char **arquivo)
 {
     char texto[256];
     snprintf(texto, sizeof texto, "MF SW120000000000067890 CRZ %04ld CRO %04ld\n", crz, cro);
-    criaArquivo(*S(arquivo) ? S(arquivo) : "C:\\MFISCAL.MF", texto);
+    grava_arquivo(*S(arquivo) ? S(arquivo) : "C:\\MFISCAL.MF", texto);
     return OK;
 }
 
@@ -502,7 +486,7 @@ int ECF_ReproduzirMemoriaFiscalMFD(char **tipo, char **ini, char **fim, char **g
 {
     char texto[512];
     snprintf(texto, sizeof texto, "E01SW120000000000067890    SWEDA               ST120\nE12SW120000000000067890%06ld%06ld\nEAD\n", crz, coo);
-    criaArquivo(S(gerado), texto);
+    grava_arquivo(S(gerado), texto);
     return OK;
 }
 
@@ -517,6 +501,6 @@ int ECF_GeraRegistrosCAT52MFD(char **caminho, char **data)
     if (coo == 0) return SEM_MOVIMENTO;
     snprintf(nome, sizeof nome, "C:\\SWEDA\\RFD\\S E F A Z - ArqDigital = [CD] & [Transmitir]\\SWD67890.%c%c%c", cat52(d), cat52(m), cat52(a % 100));
     snprintf(texto, sizeof texto, "E01SW120000000000067890 CAT52 %s COO %06ld\nEAD\n", S(data), coo);
-    criaArquivo(nome, texto);
+    grava_arquivo(nome, texto);
     return OK;
 }

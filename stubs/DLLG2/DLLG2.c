@@ -9,21 +9,7 @@
 #include <ctype.h>
 #include <time.h>
 #include "journal.h"
-
-/* Under Mono a Declare "ByVal String" is an ANSI (UTF-8) buffer copied back by the string's length in
-   characters, so a printer that answers in its own 7-bit charset rewrites accented text in place. */
-static void textoDaImpressora(char *s)
-{
-    static const char latin1[] = "AAAAAAACEEEEIIIIDNOOOOOxOUUUUYTsaaaaaaaceeeeiiiidnooooo/ouuuuyty";
-    unsigned char *r = (unsigned char *)s, *w = (unsigned char *)s;
-    if (s == NULL) return;
-    while (*r) {
-        if (*r < 0x80) *w++ = *r++;
-        else if (*r == 0xC3 && r[1] >= 0x80 && r[1] <= 0xBF) { *w++ = latin1[r[1] - 0x80]; r += 2; }
-        else { *w++ = '?'; r++; while ((*r & 0xC0) == 0x80) r++; }
-    }
-    while (w < r) *w++ = 0;
-}
+#include "arquivo_windows.h"
 
 #define DEV "Urano_Logger_II"
 #define ERRO_SEQUENCIA 8000
@@ -450,8 +436,8 @@ void DLLG2_LimpaParams(int handle) { nParams = 0; }
 
 void DLLG2_AdicionaParam(int handle, char *nome, char *valor, int tipo)
 {
-    textoDaImpressora(nome);
-    textoDaImpressora(valor);
+    texto_da_impressora(nome);
+    texto_da_impressora(valor);
     if (nParams >= 16) return;
     snprintf(params[nParams].nome, sizeof params[nParams].nome, "%s", nome);
     snprintf(params[nParams].valor, sizeof params[nParams].valor, "%s", valor);
@@ -460,7 +446,7 @@ void DLLG2_AdicionaParam(int handle, char *nome, char *valor, int tipo)
 
 int DLLG2_ExecutaComando(int handle, char *comando)
 {
-    textoDaImpressora(comando);
+    texto_da_impressora(comando);
     erro = executa(comando);
     return 1;
 }

@@ -9,21 +9,7 @@
 #include <sys/stat.h>
 #include <unistd.h>
 #include "journal.h"
-
-/* Under Mono a Declare "ByVal String" is an ANSI (UTF-8) buffer copied back by the string's length in
-   characters, so a printer that answers in its own 7-bit charset rewrites accented text in place. */
-static void textoDaImpressora(char *s)
-{
-    static const char latin1[] = "AAAAAAACEEEEIIIIDNOOOOOxOUUUUYTsaaaaaaaceeeeiiiidnooooo/ouuuuyty";
-    unsigned char *r = (unsigned char *)s, *w = (unsigned char *)s;
-    if (s == NULL) return;
-    while (*r) {
-        if (*r < 0x80) *w++ = *r++;
-        else if (*r == 0xC3 && r[1] >= 0x80 && r[1] <= 0xBF) { *w++ = latin1[r[1] - 0x80]; r += 2; }
-        else { *w++ = '?'; r++; while ((*r & 0xC0) == 0x80) r++; }
-    }
-    while (w < r) *w++ = 0;
-}
+#include "arquivo_windows.h"
 
 #define DEV "Epson_TM_T81F"
 #define OK 0
@@ -80,23 +66,6 @@ static void copia(char *destino, const char *texto)
     if (destino) strcpy(destino, texto);
 }
 
-/* A Windows path the driver names is one file here under both of Mono's spellings of it: the literal
-   name (File.Exists, File.Move, reads) and the one MONO_IOMAP maps "\\" to "/" (FileStream writes);
-   the two are hard links of the same file. */
-static void criaArquivo(const char *caminho, const char *conteudo)
-{
-    char mapeado[1024];
-    char *p;
-    FILE *f;
-    snprintf(mapeado, sizeof mapeado, "%s", caminho);
-    for (p = mapeado; *p; p++) if (*p == '\\') *p = '/';
-    for (p = strchr(mapeado, '/'); p; p = strchr(p + 1, '/')) { *p = 0; mkdir(mapeado, 0777); *p = '/'; }
-    unlink(mapeado);
-    f = fopen(mapeado, "w");
-    if (f) { fputs(conteudo, f); fclose(f); }
-    if (strcmp(mapeado, caminho) != 0) { unlink(caminho); link(mapeado, caminho); }
-}
-
 static long long valorCentavos(const char *valor, int casas)
 {
     long long v = atoll(valor ? valor : "0");
@@ -131,10 +100,10 @@ int EPSON_RelatorioFiscal_Abrir_Jornada(void)
 
 int EPSON_Fiscal_Abrir_Cupom(char *cnpj, char *razao, char *end1, char *end2, int posicao)
 {
-    textoDaImpressora(cnpj);
-    textoDaImpressora(razao);
-    textoDaImpressora(end1);
-    textoDaImpressora(end2);
+    texto_da_impressora(cnpj);
+    texto_da_impressora(razao);
+    texto_da_impressora(end1);
+    texto_da_impressora(end2);
     if (doc || zPendente) return ERRO_ESTADO;
     jornada = 1;
     doc = 1; coo++; ccf++;
@@ -151,11 +120,11 @@ int EPSON_Fiscal_Vender_Item(char *codigo, char *descricao, char *quantidade, in
     long long qtde = atoll(quantidade), preco = atoll(valorUnitario), total;
     long long divisor = 1;
     int i;
-    textoDaImpressora(codigo);
-    textoDaImpressora(descricao);
-    textoDaImpressora(unidade);
-    textoDaImpressora(aliquota);
-    textoDaImpressora(linhas);
+    texto_da_impressora(codigo);
+    texto_da_impressora(descricao);
+    texto_da_impressora(unidade);
+    texto_da_impressora(aliquota);
+    texto_da_impressora(linhas);
     if (doc != 1 || nItens >= 1000) return ERRO_ESTADO;
     if (qtde <= 0 || preco <= 0 || achaAliquota(aliquota) == NULL) return ERRO_PARAM;
     for (i = 0; i < casasQtde + casasPreco - 2; i++) divisor *= 10;
@@ -205,16 +174,16 @@ static int paga(char *forma, char *valor, int casas)
 
 int EPSON_Fiscal_Pagamento(char *forma, char *valor, int casas, char *d1, char *d2)
 {
-    textoDaImpressora(forma);
-    textoDaImpressora(d1);
-    textoDaImpressora(d2);
+    texto_da_impressora(forma);
+    texto_da_impressora(d1);
+    texto_da_impressora(d2);
     if (doc != 1 || nItens == 0) return ERRO_ESTADO;
     return paga(forma, valor, casas);
 }
 
 int EPSON_Fiscal_Imprimir_MensagemEX(char *texto)
 {
-    textoDaImpressora(texto);
+    texto_da_impressora(texto);
     if (doc != 1 && doc != 5) return ERRO_ESTADO;
     journal(DEV, "MENSAGEM %s", texto);
     return OK;
@@ -222,8 +191,8 @@ int EPSON_Fiscal_Imprimir_MensagemEX(char *texto)
 
 int EPSON_Fiscal_Mensagem_Aplicacao(char *linha1, char *linha2)
 {
-    textoDaImpressora(linha1);
-    textoDaImpressora(linha2);
+    texto_da_impressora(linha1);
+    texto_da_impressora(linha2);
     if (doc != 1) return ERRO_ESTADO;
     journal(DEV, "APLICATIVO %s %s", linha1, linha2);
     return OK;
@@ -308,7 +277,7 @@ int EPSON_NaoFiscal_Abrir_Relatorio_Gerencial(char *numero)
 
 int EPSON_NaoFiscal_Imprimir_Linha(char *linha)
 {
-    textoDaImpressora(linha);
+    texto_da_impressora(linha);
     if (doc != 4 && doc != 2) return ERRO_ESTADO;
     journal(DEV, "| %s", linha);
     return OK;
@@ -406,7 +375,7 @@ int EPSON_RelatorioFiscal_Leitura_MF(char *inicio, char *fim, int tipo, char *bu
     }
     if (tipo & 16) {
         if (arquivo == NULL || *arquivo == 0) return ERRO_PARAM;
-        criaArquivo(arquivo, texto);
+        grava_arquivo(arquivo, texto);
     } else {
         coo++; gnf++; ultimoDoc = 0;
         journal(DEV, "COO %06ld %s", coo, texto);
@@ -440,10 +409,10 @@ int EPSON_NaoFiscal_Fundo_Troco(char *valor, int casas) { return operacaoNaoFisc
 
 int EPSON_NaoFiscal_Abrir_Comprovante(char *cnpj, char *razao, char *end1, char *end2, int posicao)
 {
-    textoDaImpressora(cnpj);
-    textoDaImpressora(razao);
-    textoDaImpressora(end1);
-    textoDaImpressora(end2);
+    texto_da_impressora(cnpj);
+    texto_da_impressora(razao);
+    texto_da_impressora(end1);
+    texto_da_impressora(end2);
     if (doc || zPendente) return ERRO_ESTADO;
     jornada = 1;
     doc = 5; coo++; gnf++;
@@ -456,7 +425,7 @@ int EPSON_NaoFiscal_Abrir_Comprovante(char *cnpj, char *razao, char *end1, char 
 int EPSON_NaoFiscal_Vender_Item(char *operacao, char *valor, int casas)
 {
     long long v = valorCentavos(valor, casas);
-    textoDaImpressora(operacao);
+    texto_da_impressora(operacao);
     if (doc != 5) return ERRO_ESTADO;
     if (v <= 0) return ERRO_PARAM;
     subtotal += v; nItens++;
@@ -466,9 +435,9 @@ int EPSON_NaoFiscal_Vender_Item(char *operacao, char *valor, int casas)
 
 int EPSON_NaoFiscal_Pagamento(char *forma, char *valor, int casas, char *linha1, char *linha2)
 {
-    textoDaImpressora(forma);
-    textoDaImpressora(linha1);
-    textoDaImpressora(linha2);
+    texto_da_impressora(forma);
+    texto_da_impressora(linha1);
+    texto_da_impressora(linha2);
     if (doc != 5 || nItens == 0) return ERRO_ESTADO;
     return paga(forma, valor, casas);
 }
@@ -499,8 +468,8 @@ int EPSON_NaoFiscal_Cancelar_Comprovante(void)
 int EPSON_NaoFiscal_Abrir_CCD(char *forma, char *valor, int casas, char *parcelas)
 {
     long long v = valorCentavos(valor, casas);
-    textoDaImpressora(forma);
-    textoDaImpressora(parcelas);
+    texto_da_impressora(forma);
+    texto_da_impressora(parcelas);
     if (doc || (ultimoDoc != 1 && ultimoDoc != 27)) return ERRO_ESTADO;
     if (v <= 0 || v > pago) return ERRO_PARAM;
     doc = 2; coo++; cdc++; gnf++;
@@ -611,7 +580,7 @@ int EPSON_Obter_Tabela_Aliquotas(char *buffer)
 int EPSON_Config_Forma_Pagamento(int vinculado, char *numero, char *descricao)
 {
     int n = atoi(numero);
-    textoDaImpressora(descricao);
+    texto_da_impressora(descricao);
     if (n < 1 || n > 20 || descricao == NULL || *descricao == 0) return ERRO_PARAM;
     snprintf(pagamentos[n - 1], 16, "%s", descricao);
     if (n > nPagamentos) nPagamentos = n;
@@ -659,7 +628,7 @@ int EPSON_Obter_Dados_MF_MFD(char *inicio, char *fim, int tipoEntrada, int espel
         snprintf(texto, sizeof texto, "ESPELHO DA MFD EP081000000000012345 %s A %s\n", inicio, fim);
         textoFita(texto, sizeof texto, tipoEntrada == 0, inicio, fim);
         snprintf(caminho, sizeof caminho, "%s_ESP.txt", arquivoSaida);
-        criaArquivo(caminho, texto);
+        grava_arquivo(caminho, texto);
     }
     if (atoCotepe) {
         agora("%Y%m%d%H%M%S", data, sizeof data);
@@ -676,7 +645,7 @@ int EPSON_Obter_Dados_MF_MFD(char *inicio, char *fim, int tipoEntrada, int espel
         }
         if (ead) strncat(texto, "EAD0000000000000000000000000000000000000000\n", sizeof texto - strlen(texto) - 1);
         snprintf(caminho, sizeof caminho, "%s_CTP.txt", arquivoSaida);
-        criaArquivo(caminho, texto);
+        grava_arquivo(caminho, texto);
     }
     return OK;
 }
@@ -704,7 +673,7 @@ int EPSON_Obter_GT(char *buffer)
 int EPSON_Config_Relatorio_Gerencial(char *nome)
 {
     int i;
-    textoDaImpressora(nome);
+    texto_da_impressora(nome);
     if (nome == NULL || *nome == 0) return ERRO_PARAM;
     for (i = 0; i < nGerenciais; i++) if (strcmp(gerenciais[i], nome) == 0) return OK;
     if (nGerenciais >= 19) return ERRO_ESTADO;

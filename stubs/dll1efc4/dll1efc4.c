@@ -9,21 +9,7 @@
 #include <ctype.h>
 #include <time.h>
 #include "journal.h"
-
-/* Under Mono a Declare "ByVal String" is an ANSI (UTF-8) buffer copied back by the string's length in
-   characters, so a printer that answers in its own 7-bit charset rewrites accented text in place. */
-static void textoDaImpressora(char *s)
-{
-    static const char latin1[] = "AAAAAAACEEEEIIIIDNOOOOOxOUUUUYTsaaaaaaaceeeeiiiidnooooo/ouuuuyty";
-    unsigned char *r = (unsigned char *)s, *w = (unsigned char *)s;
-    if (s == NULL) return;
-    while (*r) {
-        if (*r < 0x80) *w++ = *r++;
-        else if (*r == 0xC3 && r[1] >= 0x80 && r[1] <= 0xBF) { *w++ = latin1[r[1] - 0x80]; r += 2; }
-        else { *w++ = '?'; r++; while ((*r & 0xC0) == 0x80) r++; }
-    }
-    while (w < r) *w++ = 0;
-}
+#include "arquivo_windows.h"
 
 #define DEV "Urano_1EF"
 #define OK 33
@@ -142,10 +128,10 @@ int VendaItem(char *codigo, char *descricao, char *quant, char *preco, char *tax
 {
     long long q = milesimos(quant), p, total;
     int r;
-    textoDaImpressora(codigo);
-    textoDaImpressora(descricao);
-    textoDaImpressora(unidade);
-    textoDaImpressora(taxa);
+    texto_da_impressora(codigo);
+    texto_da_impressora(descricao);
+    texto_da_impressora(unidade);
+    texto_da_impressora(taxa);
     if (!iniciada) return NAO_INICIALIZADA;
     if (estado != 119) {
         if ((r = abreDocumento("CUPOM FISCAL")) != OK) return r;
@@ -167,7 +153,7 @@ int VendaItem(char *codigo, char *descricao, char *quant, char *preco, char *tax
 int DescontoItem(char *cancela, char *descricao, char *valorDesconto)
 {
     long long v = centavos(valorDesconto, 2);
-    textoDaImpressora(descricao);
+    texto_da_impressora(descricao);
     if (!iniciada) return NAO_INICIALIZADA;
     if (estado != 119 || nItens == 0 || cancelado[nItens - 1]) return 83;
     if (v <= 0 || v >= itens[nItens - 1]) return 61;
@@ -179,7 +165,7 @@ int DescontoItem(char *cancela, char *descricao, char *valorDesconto)
 int CancelaItem(char *descricao, char *transacao)
 {
     int n = atoi(transacao);
-    textoDaImpressora(descricao);
+    texto_da_impressora(descricao);
     if (!iniciada) return NAO_INICIALIZADA;
     if (estado != 119) return NAO_COMECOU_VENDA;
     if (n < 1 || n > nItens) return TRANSACAO_INEXISTENTE;
@@ -208,8 +194,8 @@ int Pagamento(char *forma, char *descricao, char *valorPago, char *acumular)
 {
     long long v = centavos(valorPago, 2);
     int f = atoi(forma);
-    textoDaImpressora(forma);
-    textoDaImpressora(descricao);
+    texto_da_impressora(forma);
+    texto_da_impressora(descricao);
     if (!iniciada) return NAO_INICIALIZADA;
     if (estado != 119 && estado != 120 && estado != 125) return FORA_SEQUENCIA;
     if (f < 0 || f > 9 || pagamentos[f][0] == 0) return INDICE_PAGAMENTO_INVALIDO;
@@ -223,7 +209,7 @@ int Pagamento(char *forma, char *descricao, char *valorPago, char *acumular)
 
 int Propaganda(char *tipo, char *texto)
 {
-    textoDaImpressora(texto);
+    texto_da_impressora(texto);
     if (!iniciada) return NAO_INICIALIZADA;
     if (estado != 120) return FORA_SEQUENCIA;
     journal(DEV, "MENSAGEM %s", texto);
@@ -232,7 +218,7 @@ int Propaganda(char *tipo, char *texto)
 
 int FechaCupom(char *operador)
 {
-    textoDaImpressora(operador);
+    texto_da_impressora(operador);
     if (!iniciada) return NAO_INICIALIZADA;
     if (estado == 127) {
         journal(DEV, "COO %06ld FIM DO COMPROVANTE VINCULADO", coo);
@@ -253,7 +239,7 @@ int FechaCupom(char *operador)
 
 int CancelaVenda(char *operador)
 {
-    textoDaImpressora(operador);
+    texto_da_impressora(operador);
     if (!iniciada) return NAO_INICIALIZADA;
     if (estado != 119 && estado != 120 && estado != 121) return 63;
     journal(DEV, "COO %06ld CUPOM FISCAL CANCELADO %lld,%02lld", coo, totalDoc / 100, totalDoc % 100);
@@ -266,8 +252,8 @@ int CancelaVenda(char *operador)
 int CancelaCupom(char *autorizacao, char *operador)
 {
     int r;
-    textoDaImpressora(autorizacao);
-    textoDaImpressora(operador);
+    texto_da_impressora(autorizacao);
+    texto_da_impressora(operador);
     if (!iniciada) return NAO_INICIALIZADA;
     if (cooUltimoCupom == 0 || ultimoCupomCancelado || cooUltimoCupom != coo) return 63;
     if ((r = abreDocumento("CANCELAMENTO DE CUPOM FISCAL")) != OK) return r;
@@ -299,7 +285,7 @@ int Relatorio_XZ(char *tipo)
 int LinhasLivres(char *linha)
 {
     size_t i, n;
-    textoDaImpressora(linha);
+    texto_da_impressora(linha);
     if (!iniciada) return NAO_INICIALIZADA;
     if (estado != 126 && estado != 127) return FORA_SEQUENCIA;
     n = strlen(linha);
@@ -309,7 +295,7 @@ int LinhasLivres(char *linha)
 
 int FinalizaRelatorio(char *operador)
 {
-    textoDaImpressora(operador);
+    texto_da_impressora(operador);
     if (!iniciada) return NAO_INICIALIZADA;
     if (estado != 126) return FORA_SEQUENCIA;
     journal(DEV, "COO %06ld FIM DO RELATORIO GERENCIAL", coo);
@@ -353,8 +339,8 @@ int EmiteNaoVinculado(char *codigo, char *descricao, char *valorOperacao)
     long long v = centavos(valorOperacao, 2);
     char nome[64];
     int r;
-    textoDaImpressora(codigo);
-    textoDaImpressora(descricao);
+    texto_da_impressora(codigo);
+    texto_da_impressora(descricao);
     if (!iniciada) return NAO_INICIALIZADA;
     if (v <= 0) return MONTANTE_ZERO;
     if (atoi(codigo) < 0 || atoi(codigo) > 9) return 102;
@@ -390,7 +376,7 @@ int LeituraMF(char *tipo, char *inicio, char *fim, char *arquivo)
 int FormaPagamento(char *forma, char *descricao)
 {
     int f = atoi(forma);
-    textoDaImpressora(descricao);
+    texto_da_impressora(descricao);
     if (!iniciada) return NAO_INICIALIZADA;
     if (f < 0 || f > 9) return INDICE_PAGAMENTO_INVALIDO;
     if (estado != 124 && estado != 118) return 95;

@@ -193,8 +193,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
         Assert.StartsWith("C:\Fendatra\MFDR0911BR000000012345_" & Date.Today.ToString("yyyyMMdd") & "_", arquivo)
         Assert.True(File.Exists(arquivo))
         Assert.False(File.Exists("C:\Fendatra\ATOCOTEPE_DARUMA.TXT"))
-        ' RemoveLinhaEad rewrites the copy where MONO_IOMAP puts written files.
-        Dim texto = File.ReadAllText(arquivo.Replace("\"c, "/"c))
+        Dim texto = File.ReadAllText(arquivo)
         Assert.Contains("PERIODO: 01122026 A 15122026", texto)
         Assert.DoesNotContain("EAD", texto)
     End Sub
@@ -205,7 +204,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
         Dim arquivo = Ecf("3").Cat52("14/12/2026")
         Assert.Equal("C:\Fendatra\DR10000112345.ECQ_copia", arquivo)
         Assert.True(File.Exists(arquivo))
-        Assert.Contains("REGISTROS CAT 52" & vbCrLf, File.ReadAllText(arquivo))
+        Assert.StartsWith("REGISTROS CAT 52", File.ReadAllText(arquivo))
     End Sub
 
     <Fact>
