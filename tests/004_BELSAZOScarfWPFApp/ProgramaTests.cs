@@ -28,7 +28,10 @@ namespace BELSAZO.Scarf.WPFApp.Tests
         public Ambiente()
         {
             var portal = new Uri(ConfigurationManager.AppSettings["UrlPortalBeltaro"]);
-            Servidor = new ServidorSubstituto(portal.Port, Path.Combine(Path.GetTempPath(), "portal004-" + Guid.NewGuid().ToString("N")));
+            var pasta = Path.Combine(Path.GetTempPath(), "portal004-" + Guid.NewGuid().ToString("N"));
+            // A fresh stand-in bus, so a queue left by an earlier run does not pass for one the worker created.
+            Environment.SetEnvironmentVariable("STUB_SERVICEBUS_DIR", Path.Combine(pasta, "servicebus"));
+            Servidor = new ServidorSubstituto(portal.Port, pasta);
             Servidor.GuardarUsuarioPortal(Login, Senha, JObject.Parse(@"{
                 'Usuario': { 'Id': 7, 'NomeCompleto': 'Supervisor', 'Email': 's@loja', 'SupervisorPortal': true, 'SupervisorRede': false },
                 'Portais': [
