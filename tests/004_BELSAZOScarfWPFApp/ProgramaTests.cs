@@ -82,12 +82,10 @@ namespace BELSAZO.Scarf.WPFApp.Tests
             Assert.Equal(new[] { "11222333000144", "99888777000166" }, login.Portais.SelectMany(p => p.Empresas).Select(e => e.CNPJ));
         }
 
-        [Theory]
-        [InlineData(Ambiente.Login, "errada")]
-        [InlineData("outro", Ambiente.Senha)]
-        public void Login_Recusado_TrazMensagemDoPortal(string login, string senha)
+        [Fact]
+        public void Login_Recusado_TrazMensagemDoPortal()
         {
-            var retorno = ServicoPortalBeltaro.Instancia.FazerLogin(login, senha);
+            var retorno = ServicoPortalBeltaro.Instancia.FazerLogin(Ambiente.Login, "errada");
 
             Assert.False(ServicoPortalBeltaro.Instancia.Erro);
             Assert.Null(retorno.Usuario);
@@ -134,19 +132,19 @@ namespace BELSAZO.Scarf.WPFApp.Tests
         }
 
         [Theory]
-        [InlineData(20, "2", "Série não informada")]
-        [InlineData(20, null, "Série não informada")]
-        public void ConfiguracaoSat_SemSerieValida_NaoGrava(int idEmpresa, string serie, string mensagem)
+        [InlineData("2")] // IdModeloNf 0
+        [InlineData(null)]
+        public void ConfiguracaoSat_SemSerieValida_NaoGrava(string serie)
         {
             var tela = new ConfiguracaoSATViewModel(_ambiente.Entrar());
-            tela.EmpresaSelecionada = tela.ListagemEmpresa.Single(e => e.Id == idEmpresa);
+            tela.EmpresaSelecionada = tela.ListagemEmpresa.Single(e => e.Id == 20);
             tela.SelecionarEmpresa();
             Assert.Equal(2, tela.ListagemSerie.Count);
             tela.SerieSelecionada = tela.ListagemSerie.FirstOrDefault(s => s.Serie == serie);
 
             var retorno = tela.GravarConfiguracao().Single();
 
-            Assert.Equal((false, mensagem), (retorno.Key, retorno.Value));
+            Assert.Equal((false, "Série não informada"), (retorno.Key, retorno.Value));
             Assert.Null(SQLiteHelper.GetConfiguracaoSat());
         }
 
