@@ -107,29 +107,18 @@ namespace BELSAZO.Scarf.WPFApp.ViewModel
             if (impressora == null || string.IsNullOrEmpty(impressora.CNPJ))
                 return;
 
+            // A fila e a conexão seguem a regra da fila SAT (CNPJ_Serie), com "impressora" no lugar da série.
+            var configuracaoFila = new Configuracao { CNPJ = impressora.CNPJ, Serie = "impressora", UrlFiscalApi = impressora.UrlFiscalApi, ServiceBusProducao = impressora.ServiceBusProducao };
+
             host = Host.CreateDefaultBuilder().
                                 ConfigureServices((hostContext, services) =>
                                 {
-                                    services.Add(new ServiceDescriptor(instance: RetornarParametrosExecucaoServiceBus(impressora), serviceType: typeof(ParametrosExecucao)));
+                                    services.Add(new ServiceDescriptor(instance: ConfiguracaoSATViewModel.RetornarParametrosExecucaoServiceBus(configuracaoFila), serviceType: typeof(ParametrosExecucao)));
                                     services.AddHostedService<AzureBUSServiceWorkerImpressao>();
                                 }).
                                 Build();
 
             await host.StartAsync();
-        }
-
-        /// <summary>
-        /// A fila de imagens da empresa é o CNPJ seguido de "_impressora".
-        /// </summary>
-        private ParametrosExecucao RetornarParametrosExecucaoServiceBus(Impressora impressora)
-        {
-            return new ParametrosExecucao()
-            {
-                Queue = impressora.CNPJ + "_impressora",
-                ConnectionString = CriptDecript.Decrypt(impressora.ServiceBusProducao ? AppConfig.Instance.URLServiceBusProd : AppConfig.Instance.URLServiceBusDev),
-                urlApiFiscal = impressora.UrlFiscalApi,
-                Producao = impressora.ServiceBusProducao
-            };
         }
 
         internal async void DesligarServicoLeituraAzureBus()

@@ -111,7 +111,7 @@ namespace BELSAZO.Scarf.WPFApp.ViewModel
 
         }
 
-        private ParametrosExecucao RetornarParametrosExecucaoServiceBus(Configuracao configuracao)
+        internal static ParametrosExecucao RetornarParametrosExecucaoServiceBus(Configuracao configuracao)
         {
 
             // The queue name joins the company CNPJ and the series with an underscore. For
