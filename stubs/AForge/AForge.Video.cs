@@ -29,9 +29,8 @@ namespace AForge.Video.DirectShow
 
     public class FilterInfo
     {
-        public FilterInfo(string name, string monikerString) { Name = name; MonikerString = monikerString; }
+        public FilterInfo(string monikerString) { MonikerString = monikerString; }
 
-        public string Name { get; private set; }
         public string MonikerString { get; private set; }
     }
 
@@ -43,11 +42,9 @@ namespace AForge.Video.DirectShow
         public FilterInfoCollection(Guid category)
         {
             _dispositivos = category == FilterCategory.VideoInputDevice
-                ? new[] { new FilterInfo("WebCam substituta", "@stub:webcam:0") }
+                ? new[] { new FilterInfo("@stub:webcam:0") }
                 : new FilterInfo[0];
         }
-
-        public int Count { get { return _dispositivos.Length; } }
 
         public FilterInfo this[int index] { get { return _dispositivos[index]; } }
     }
