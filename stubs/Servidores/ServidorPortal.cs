@@ -9,6 +9,7 @@
 // Users are files PastaDados/portal/usuarios/<login>.json: {"SenhaSha256": hex of SHA-256 of the UTF-8
 // password, "Usuario": {Id, NomeCompleto, Email, SupervisorPortal, SupervisorRede}, "Portais": [{Id, Nome,
 // IdClassificacao, "Empresas": [{Id, Nome, CNPJ, "Series": [{Serie, Automatica, Modelo, IdModeloNf}]}]}]}.
+// The shipped demo user is dados/portal/usuarios/supervisor.json (login "supervisor", password "supervisor").
 // Tokens live in memory while the program runs.
 using Newtonsoft.Json.Linq;
 using System;
