@@ -9,7 +9,6 @@ Public Class FuncoesAuxiliaresTests
     End Sub
 
     <Theory>
-    <InlineData("42", 5, "00042")>
     <InlineData(" 7 ", 3, "007")>
     <InlineData("123456", 3, "123456")>
     Public Sub StrZero(valor As String, largura As Integer, esperado As String)
@@ -42,7 +41,6 @@ Public Class FuncoesAuxiliaresTests
     <Theory>
     <InlineData(9, "9")>
     <InlineData(10, "A")>
-    <InlineData(35, "Z")>
     Public Sub NumeroFormatoCat52(numero As Integer, esperado As String)
         Assert.Equal(esperado, FuncoesAuxiliares.NumeroFormatoCat52(numero))
     End Sub

@@ -1,10 +1,10 @@
 Public Class GerenciadorTests
 
     <Theory>
+    <InlineData("1")>
     <InlineData("9")>
-    <InlineData("")>
-    Public Sub NovaImpressora_RecusaModeloDesconhecido(modelo As String)
-        Assert.ThrowsAny(Of Exception)(Function() New ECF.Gerenciador().NovaImpressora(modelo, False, False, "Fendatra POS"))
+    Public Sub NovaImpressora_RecusaModeloDescontinuadoOuDesconhecido(modelo As String)
+        Assert.Throws(Of NotImplementedException)(Function() New ECF.Gerenciador().NovaImpressora(modelo, False, False, "Fendatra POS"))
     End Sub
 
 End Class

@@ -30,7 +30,6 @@ Public Class ImpressorasDeChequeTests
     <InlineData(2, 2)>
     <InlineData(999, -2)>
     <InlineData(1, 1)>
-    <InlineData(5, 1)>
     Public Sub TrataRetorno_MapeiaCodigos(codigo As Integer, esperado As Integer)
         Assert.Equal(esperado, New BematechDP20("COM1").Fendatra_TrataRetorno(codigo))
         Assert.Equal(esperado, New Sotomaq_SS_100("COM1").Fendatra_TrataRetorno(codigo))

@@ -267,12 +267,6 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
         Next
     End Sub
 
-    <Fact>
-    Public Sub CarregamentoDependencias_NaoAchaADllSemPastaDeSistema()
-        ' It looks for BEMAFI32.dll in Environment.SystemDirectory, which Mono leaves empty.
-        Assert.Equal(1, Ecf("2").CarregamentoDependencias())
-    End Sub
-
     ' Each driver's own refusal (0 with status bytes, 0 with an extended error, -1 with an error
     ' code) reaches the caller as 1; a coupon open blocks the X reading too.
     <Theory>

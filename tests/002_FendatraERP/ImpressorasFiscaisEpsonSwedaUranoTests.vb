@@ -144,7 +144,7 @@ Public Class ImpressorasFiscaisEpsonSwedaUranoTests
         Assert.Equal(crz + 1, CInt(campos(If(modelo = EPSON, 6, 5))))
         Assert.Equal(ecf.NumeroSerieImpressora(), campos(3))
         Assert.Matches("^\d{8}:\d{6}$", campos(0))
-        Assert.Contains("1800:", campos(If(modelo = EPSON, 18, 18)))
+        Assert.Contains("1800:", campos(18))
     End Sub
 
     <Fact>
@@ -229,24 +229,16 @@ Public Class ImpressorasFiscaisEpsonSwedaUranoTests
     End Sub
 
     <Theory>
-    <InlineData(URANO_1EF, "01", "02")>
-    <InlineData(URANO_LOGGER, "-2", "-3")>
-    Public Sub SangriaESuprimento(modelo As String, indiceSangria As String, indiceSuprimento As String)
+    <InlineData(EPSON, "", "", "SANGRIA 50,00", "FUNDO DE TROCO 20,00")>
+    <InlineData(URANO_1EF, "01", "02", "SANGRIA( |\nVALOR )50,00", "SUPRIMENTO( |\nVALOR )20,00")>
+    <InlineData(URANO_LOGGER, "-2", "-3", "SANGRIA( |\nVALOR )50,00", "SUPRIMENTO( |\nVALOR )20,00")>
+    Public Sub SangriaESuprimento(modelo As String, indiceSangria As String, indiceSuprimento As String, sangria As String, suprimento As String)
         Dim ecf = Abre(modelo)
         Assert.Equal(0, ecf.Sangria("50.00", indiceSangria))
         Assert.Equal(0, ecf.Suprimento("20.00", indiceSuprimento))
         Dim impresso = Fita(modelo)
-        Assert.Matches("SANGRIA( |\nVALOR )50,00", impresso)
-        Assert.Matches("SUPRIMENTO( |\nVALOR )20,00", impresso)
-    End Sub
-
-    <Fact>
-    Public Sub SangriaESuprimento_Epson()
-        Dim ecf = Abre(EPSON)
-        Assert.Equal(0, ecf.Sangria("50.00", ""))
-        Assert.Equal(0, ecf.Suprimento("20.00", ""))
-        Assert.Contains("SANGRIA 50,00", Fita(EPSON))
-        Assert.Contains("FUNDO DE TROCO 20,00", Fita(EPSON))
+        Assert.Matches(sangria, impresso)
+        Assert.Matches(suprimento, impresso)
     End Sub
 
     <Theory>
@@ -307,14 +299,14 @@ Public Class ImpressorasFiscaisEpsonSwedaUranoTests
     End Sub
 
     <Theory>
-    <InlineData(EPSON, "COO", "GNF")>
-    <InlineData(URANO_LOGGER, "COO", "GNF")>
-    Public Sub ObterContador_SobeComALeituraX(modelo As String, coo As String, gnf As String)
+    <InlineData(EPSON)>
+    <InlineData(URANO_LOGGER)>
+    Public Sub ObterContador_CooEGnfSobemComASangria(modelo As String)
         Dim ecf = Abre(modelo)
-        Dim antes = {CInt(ecf.ObterContador(coo)), CInt(ecf.ObterContador(gnf))}
+        Dim antes = {CInt(ecf.ObterContador("COO")), CInt(ecf.ObterContador("GNF"))}
         ecf.Sangria("1.00", "-2")
-        Assert.Equal(antes(0) + 1, CInt(ecf.ObterContador(coo)))
-        Assert.Equal(antes(1) + 1, CInt(ecf.ObterContador(gnf)))
+        Assert.Equal(antes(0) + 1, CInt(ecf.ObterContador("COO")))
+        Assert.Equal(antes(1) + 1, CInt(ecf.ObterContador("GNF")))
     End Sub
 
     <Fact>
@@ -371,8 +363,10 @@ Public Class ImpressorasFiscaisEpsonSwedaUranoTests
         Assert.Equal(-2, ecf.CancelaCupomFiscal())
     End Sub
 
-    ' The vendor DLL is looked for in the Windows system folder, which Mono does not have.
+    ' Each driver, Bematech "2" too, looks for its vendor DLL in the Windows system folder, which
+    ' Mono does not have.
     <Theory>
+    <InlineData("2")>
     <InlineData(EPSON)>
     <InlineData(SWEDA)>
     <InlineData(URANO_1EF)>
