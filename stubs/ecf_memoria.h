@@ -370,6 +370,58 @@ static void ecf_texto_memoria(ecf_t *e, char *out, size_t n, const char *titulo,
              e->z_gt, e->z_gt_inicial, e->z_aliq[0], e->z_coo);
 }
 
+/* date (ddMMyy) and time (HHmmss) of the last Z; either may be NULL */
+static void ecf_data_hora_z(ecf_t *e, char *d, char *h)
+{
+    struct tm tm;
+    localtime_r(&e->z_quando, &tm);
+    if (d) strftime(d, 7, "%d%m%y", &tm);
+    if (h) strftime(h, 7, "%H%M%S", &tm);
+}
+
+/* the programmed rates as a comma list of 4-digit rates; the ISS ones as a list of 2-digit indexes */
+static void ecf_lista_aliquotas(char *b)
+{
+    int i, k = 0;
+    for (i = 0; i < 16; i++) k += sprintf(b + k, i ? ",%04d" : "%04d", ecf_taxas[i]);
+}
+static void ecf_lista_iss(char *b)
+{
+    int i, k = 0;
+    b[0] = 0;
+    for (i = 0; i < 16; i++) if (ecf_taxa_iss[i]) k += sprintf(b + k, k ? ",%02d" : "%02d", i + 1);
+}
+
+/* writes a file of the fiscal memory (titulo, period ini to fim; ead = signed with an EAD line) */
+static void ecf_arquivo(ecf_t *e, const char *arquivo, const char *titulo, const char *ini, const char *fim, int ead)
+{
+    char t[1024];
+    ecf_texto_memoria(e, t, sizeof t, titulo, ini, fim);
+    if (ead) strcat(t, "EAD00000000000000000000000000000000\r\n");
+    grava_arquivo(arquivo, t);
+    journal(e->dev, "%s %s A %s -> %s", titulo, ini, fim, arquivo);
+}
+
+/* fiscal-memory reading: printed (arquivo NULL, one more COO) or written to arquivo (serial) */
+static int ecf_leitura_mf(ecf_t *e, const char *ini, const char *fim, const char *arquivo)
+{
+    if (e->doc != 0) return 0;
+    if (arquivo) { ecf_arquivo(e, arquivo, "LEITURA DA MEMORIA FISCAL", ini, fim, 0); return 1; }
+    e->coo++;
+    journal(e->dev, "COO:%06d LEITURA DA MEMORIA FISCAL %s A %s", e->coo, ini, fim);
+    journal(e->dev, "  CRZ:%04d GT R$ %.2f", e->z_crz, e->z_gt);
+    return 1;
+}
+
+/* extension of a CAT 52 file of day d/m/a: ".DMA", a digit or letter each (0-9, A-Z); 0 = bad date */
+static int ecf_extensao_cat52(char *ext, int d, int m, int a)
+{
+    static const char dig[] = "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ";
+    if (d < 1 || d > 31 || m < 1 || m > 12) return 0;
+    sprintf(ext, ".%c%c%c", dig[d], dig[m], dig[a % 100 < 36 ? a % 100 : 0]);
+    return 1;
+}
+
 /* the last Z as the comma list the Bematech/Elgin MFD calls return (37 fields; [3] COO, [16] sixteen
    14-digit rate totals, [35] sixteen 4-char rate codes, [36] movement date ddMMyy) */
 static void ecf_dados_z_mfd(ecf_t *e, char *out, size_t n)

@@ -36,14 +36,7 @@ int Bematech_FI_NumeroSerieMFD(char *b) { strcpy(b, E()->serie); return R(1, 0);
 int Bematech_FI_SubTotal(char *b) { sprintf(b, "%014lld", ecf_cent(ecf_subtotal(E()))); return R(E()->doc == 1 || ecf.doc == 2, 23); }
 int Bematech_FI_GrandeTotal(char *b) { sprintf(b, "%018lld", ecf_cent(E()->gt)); return R(1, 0); }
 int Bematech_FI_DataHoraImpressora(char *d, char *h) { ecf_data_hora(d, "%d%m%y", h, "%H%M%S"); return R(1, 0); }
-int Bematech_FI_DataHoraReducao(char *d, char *h)
-{
-    struct tm tm;
-    localtime_r(&E()->z_quando, &tm);
-    strftime(d, 7, "%d%m%y", &tm);
-    strftime(h, 7, "%H%M%S", &tm);
-    return R(1, 0);
-}
+int Bematech_FI_DataHoraReducao(char *d, char *h) { ecf_data_hora_z(E(), d, h); return R(1, 0); }
 int Bematech_FI_DataMovimento(char *d)
 {
     /* day of the movement not yet reduced ("000000" when there is none) */
@@ -54,19 +47,8 @@ int Bematech_FI_InicioFimCOOsMFD(char *ini, char *fim) { sprintf(ini, "%06d", E(
 int Bematech_FI_VerificaTruncamento(char *f) { strcpy(f, "1"); return R(1, 0); }
 int Bematech_FI_NumeroSubstituicoesProprietario(char *b) { strcpy(b, "0001"); return R(1, 0); }
 int Bematech_FI_UltimoItemVendido(char *b) { sprintf(b, "%04d", E()->nitens); return R(1, 0); }
-int Bematech_FI_RetornoAliquotas(char *b)
-{
-    int i, k = 0;
-    for (i = 0; i < 16; i++) k += sprintf(b + k, i ? ",%04d" : "%04d", ecf_taxas[i]);
-    return R(1, 0);
-}
-int Bematech_FI_VerificaIndiceAliquotasIss(char *b)
-{
-    int i, k = 0;
-    b[0] = 0;
-    for (i = 0; i < 16; i++) if (ecf_taxa_iss[i]) k += sprintf(b + k, k ? ",%02d" : "%02d", i + 1);
-    return R(1, 0);
-}
+int Bematech_FI_RetornoAliquotas(char *b) { ecf_lista_aliquotas(b); return R(1, 0); }
+int Bematech_FI_VerificaIndiceAliquotasIss(char *b) { ecf_lista_iss(b); return R(1, 0); }
 int Bematech_FI_NumeroReducoes(char *s) { texto4(s, E()->crz); return R(1, 0); }
 int Bematech_FI_NumeroOperacoesNaoFiscais(char *s) { ecf_num_espaco(s, E()->gnf); return R(1, 0); }
 int Bematech_FI_ContadorComprovantesCreditoMFD(char *s) { texto4(s, E()->cdc); return R(1, 0); }
@@ -178,79 +160,48 @@ int Bematech_FI_ConfiguraCodigoBarrasMFD(int a, int l, int p, int f, int m) { (v
 int Bematech_FI_CodigoBarrasCODE128MFD(const char *c) { if (E()->doc != 4) return R(0, 42); journal(DEV, "  [CODE128 %s]", c); return R(1, 0); }
 
 /* fiscal memory and files */
-static int leitura_mf(const char *tipo, const char *ini, const char *fim, const char *arquivo)
-{
-    char t[1024];
-    if (E()->doc != 0) return R(0, 9);
-    ecf_texto_memoria(&ecf, t, sizeof t, tipo, ini, fim);
-    if (arquivo) { grava_arquivo(arquivo, t); journal(DEV, "%s %s A %s PELA SERIAL -> %s", tipo, ini, fim, arquivo); return R(1, 0); }
-    ecf.coo++;
-    journal(DEV, "COO:%06d %s %s A %s", ecf.coo, tipo, ini, fim);
-    journal(DEV, "  CRZ:%04d GT R$ %.2f", ecf.z_crz, ecf.z_gt);
-    return R(1, 0);
-}
-int Bematech_FI_LeituraMemoriaFiscalData(const char *i, const char *f) { return leitura_mf("LEITURA DA MEMORIA FISCAL", i, f, NULL); }
-int Bematech_FI_LeituraMemoriaFiscalReducao(const char *i, const char *f) { return leitura_mf("LEITURA DA MEMORIA FISCAL", i, f, NULL); }
-int Bematech_FI_LeituraMemoriaFiscalDataMFD(const char *i, const char *f, const char *t) { (void)t; return leitura_mf("LEITURA DA MEMORIA FISCAL", i, f, NULL); }
-int Bematech_FI_LeituraMemoriaFiscalReducaoMFD(const char *i, const char *f, const char *t) { (void)t; return leitura_mf("LEITURA DA MEMORIA FISCAL", i, f, NULL); }
-int Bematech_FI_LeituraMemoriaFiscalSerialDataMFD(const char *i, const char *f, const char *t) { (void)t; return leitura_mf("LEITURA DA MEMORIA FISCAL", i, f, "C:\\RETORNO.TXT"); }
-int Bematech_FI_LeituraMemoriaFiscalSerialReducaoMFD(const char *i, const char *f, const char *t) { (void)t; return leitura_mf("LEITURA DA MEMORIA FISCAL", i, f, "C:\\RETORNO.TXT"); }
+int Bematech_FI_LeituraMemoriaFiscalData(const char *i, const char *f) { return R(ecf_leitura_mf(E(), i, f, NULL), 9); }
+int Bematech_FI_LeituraMemoriaFiscalReducao(const char *i, const char *f) { return R(ecf_leitura_mf(E(), i, f, NULL), 9); }
+int Bematech_FI_LeituraMemoriaFiscalDataMFD(const char *i, const char *f, const char *t) { (void)t; return R(ecf_leitura_mf(E(), i, f, NULL), 9); }
+int Bematech_FI_LeituraMemoriaFiscalReducaoMFD(const char *i, const char *f, const char *t) { (void)t; return R(ecf_leitura_mf(E(), i, f, NULL), 9); }
+int Bematech_FI_LeituraMemoriaFiscalSerialDataMFD(const char *i, const char *f, const char *t) { (void)t; return R(ecf_leitura_mf(E(), i, f, "C:\\RETORNO.TXT"), 9); }
+int Bematech_FI_LeituraMemoriaFiscalSerialReducaoMFD(const char *i, const char *f, const char *t) { (void)t; return R(ecf_leitura_mf(E(), i, f, "C:\\RETORNO.TXT"), 9); }
 int Bematech_FI_DownloadMFD(const char *arq, const char *tipo, const char *i, const char *f, const char *u)
 {
-    char t[1024];
     (void)tipo; (void)u;
-    ecf_texto_memoria(E(), t, sizeof t, "MFD BINARIA", i, f);
-    grava_arquivo(arq, t);
-    journal(DEV, "DOWNLOAD DA MFD %s A %s -> %s", i, f, arq);
+    ecf_arquivo(E(), arq, "MFD BINARIA", i, f, 0);
     return R(1, 0);
 }
-int Bematech_FI_DownloadMF(const char *arq)
-{
-    char t[1024];
-    ecf_texto_memoria(E(), t, sizeof t, "MF BINARIA", "", "");
-    grava_arquivo(arq, t);
-    journal(DEV, "DOWNLOAD DA MF -> %s", arq);
-    return R(1, 0);
-}
+int Bematech_FI_DownloadMF(const char *arq) { ecf_arquivo(E(), arq, "MF BINARIA", "", "", 0); return R(1, 0); }
 int Bematech_FI_FormatoDadosMFD(const char *orig, const char *dest, const char *fmt, const char *tipo, const char *i, const char *f, const char *u)
 {
-    char t[1024];
-    FILE *o = fopen(orig, "rb");
     (void)fmt; (void)tipo; (void)u;
-    if (o == NULL) return R(0, 2);
-    fclose(o);
-    ecf_texto_memoria(E(), t, sizeof t, "ESPELHO DA MFD", i, f);
-    grava_arquivo(dest, t);
-    journal(DEV, "ESPELHO DA MFD %s A %s -> %s", i, f, dest);
+    if (access(orig, F_OK) != 0) return R(0, 2);
+    ecf_arquivo(E(), dest, "ESPELHO DA MFD", i, f, 0);
     return R(1, 0);
 }
 int Bematech_FI_ArquivoMFD(const char *orig, const char *i, const char *f, const char *tipo, const char *u, int geracao,
                            const char *pub, const char *priv, int unico)
 {
     static const char *pref[] = {"MF", "MFD", "TDM"};
-    char nome[256], data[16], hora[16], t[1024];
+    char nome[256], data[16], hora[16];
     (void)orig; (void)tipo; (void)u; (void)pub; (void)priv; (void)unico;
     if (geracao < 0 || geracao > 2) return R(0, 4);
     ecf_data_hora(data, "%Y%m%d", hora, "%H%M%S");
     snprintf(nome, sizeof nome, "C:\\%s%s_%s_%s.txt", pref[geracao], E()->serie, data, hora);
-    ecf_texto_memoria(&ecf, t, sizeof t, "ARQUIVO DO ATO COTEPE 17/04", i, f);
-    strcat(t, "EAD00000000000000000000000000000000\r\n");
-    grava_arquivo(nome, t);
-    journal(DEV, "ATO COTEPE 17/04 %s %s A %s -> %s", pref[geracao], i, f, nome);
+    ecf_arquivo(&ecf, nome, "ARQUIVO DO ATO COTEPE 17/04", i, f, 1);
     return R(1, 0);
 }
 int Bematech_FI_GeraRegistrosCAT52MFDEx(const char *arq, const char *data, char *destino)
 {
-    static const char dig[] = "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ";
-    char nome[256], t[1024];
+    char nome[256], ext[8];
     int d, m, a;
     (void)arq;
-    if (sscanf(data, "%2d%2d%4d", &d, &m, &a) != 3 || d < 1 || d > 31 || m < 1 || m > 12) return R(0, 4);
-    snprintf(nome, sizeof nome, "C:\\BE%s.%c%c%c", E()->serie + strlen(ecf.serie) - 5, dig[d], dig[m], dig[a % 100 < 36 ? a % 100 : 0]);
-    ecf_texto_memoria(&ecf, t, sizeof t, "REGISTROS CAT 52", data, data);
-    grava_arquivo(nome, t);
+    if (sscanf(data, "%2d%2d%4d", &d, &m, &a) != 3 || !ecf_extensao_cat52(ext, d, m, a)) return R(0, 4);
+    E();
+    snprintf(nome, sizeof nome, "C:\\BE%s%s", ecf.serie + strlen(ecf.serie) - 5, ext);
+    ecf_arquivo(&ecf, nome, "REGISTROS CAT 52", data, data, 0);
     if (strlen(destino) >= strlen(nome)) memcpy(destino, nome, strlen(nome));
-    journal(DEV, "CAT 52 DE %s -> %s", data, nome);
     return R(1, 0);
 }
 

@@ -64,14 +64,7 @@ int Daruma_FI_NumeroOperacoesNaoFiscais(char *b) { sprintf(b, "%06d", E()->gnf);
 int Daruma_FI_GrandeTotal(char *b) { sprintf(b, "%018lld", ecf_cent(E()->gt)); return R(1, 0); }
 int Daruma_FI_SubTotal(char *b) { sprintf(b, "%014lld", ecf_cent(ecf_subtotal(E()))); return R(ecf->doc == 1 || ecf->doc == 2, 1); }
 int Daruma_FI_DataHoraImpressora(char *d, char *h) { ecf_data_hora(d, "%d%m%y", h, "%H%M%S"); return R(1, 0); }
-int Daruma_FI_DataHoraReducao(char *d, char *h)
-{
-    struct tm tm;
-    localtime_r(&E()->z_quando, &tm);
-    strftime(d, 7, "%d%m%y", &tm);
-    strftime(h, 7, "%H%M%S", &tm);
-    return R(1, 0);
-}
+int Daruma_FI_DataHoraReducao(char *d, char *h) { ecf_data_hora_z(E(), d, h); return R(1, 0); }
 int Daruma_FI_VerificaTruncamento(char *b) { strcpy(b, "1"); return R(1, 0); }
 int Daruma_FI_VendaBruta(char *s) { ecf_num_espaco(s, ecf_cent(E()->gt - ecf->gt_inicial_dia)); return R(1, 0); }
 
@@ -206,58 +199,41 @@ int Daruma_FI_EfetuaFormaPagamentoNaoFiscal(const char *forma, const char *valor
 }
 
 /* fiscal memory and files */
-static int leitura(const char *titulo, const char *ini, const char *fim, int serial)
+static int leitura(const char *ini, const char *fim, int serial)
 {
-    char t[1024], arq[600];
-    if (E()->doc != 0) return R(0, 1);
-    ecf_texto_memoria(ecf, t, sizeof t, titulo, ini, fim);
-    if (serial) {
-        snprintf(arq, sizeof arq, "%sRETORNO.TXT", pasta);
-        grava_arquivo(arq, t);
-        journal(DEV, "%s %s A %s PELA SERIAL -> %s", titulo, ini, fim, arq);
-    } else {
-        ecf->coo++;
-        journal(DEV, "COO:%06d %s %s A %s", ecf->coo, titulo, ini, fim);
-        journal(DEV, "  CRZ:%04d GT R$ %.2f", ecf->z_crz, ecf->z_gt);
-    }
-    return R(1, 0);
+    char arq[600];
+    snprintf(arq, sizeof arq, "%sRETORNO.TXT", pasta);
+    return R(ecf_leitura_mf(E(), ini, fim, serial ? arq : NULL), 1);
 }
-int Daruma_FI_LeituraMemoriaFiscalData(const char *i, const char *f) { return leitura("LEITURA DA MEMORIA FISCAL", i, f, 0); }
-int Daruma_FI_LeituraMemoriaFiscalReducao(const char *i, const char *f) { return leitura("LEITURA DA MEMORIA FISCAL", i, f, 0); }
-int Daruma_FI_LeituraMemoriaFiscalSerialData(const char *i, const char *f) { return leitura("LEITURA DA MEMORIA FISCAL", i, f, 1); }
-int Daruma_FI_LeituraMemoriaFiscalSerialReducao(const char *i, const char *f) { return leitura("LEITURA DA MEMORIA FISCAL", i, f, 1); }
+int Daruma_FI_LeituraMemoriaFiscalData(const char *i, const char *f) { return leitura(i, f, 0); }
+int Daruma_FI_LeituraMemoriaFiscalReducao(const char *i, const char *f) { return leitura(i, f, 0); }
+int Daruma_FI_LeituraMemoriaFiscalSerialData(const char *i, const char *f) { return leitura(i, f, 1); }
+int Daruma_FI_LeituraMemoriaFiscalSerialReducao(const char *i, const char *f) { return leitura(i, f, 1); }
 int Daruma_FIMFD_DownloadDaMFD(const char *i, const char *f)
 {
-    char t[1024], arq[600];
-    ecf_texto_memoria(E(), t, sizeof t, "ESPELHO DA MFD", i, f);
+    char arq[600];
     snprintf(arq, sizeof arq, "%sretorno.txt", pasta);
-    grava_arquivo(arq, t);
-    journal(DEV, "DOWNLOAD DA MFD %s A %s -> %s", i, f, arq);
+    ecf_arquivo(E(), arq, "ESPELHO DA MFD", i, f, 0);
     return R(1, 0);
 }
 static int ato_cotepe(const char *i, const char *f)
 {
-    char t[1024], arq[600];
-    ecf_texto_memoria(E(), t, sizeof t, "ARQUIVO DO ATO COTEPE 17/04", i, f);
-    strcat(t, "EAD00000000000000000000000000000000\r\n");
+    char arq[600];
     snprintf(arq, sizeof arq, "%sATOCOTEPE_DARUMA.TXT", pasta_ato);
-    grava_arquivo(arq, t);
+    ecf_arquivo(E(), arq, "ARQUIVO DO ATO COTEPE 17/04", i, f, 1);
     snprintf(arq, sizeof arq, "%sMFD%s.mfd", pasta_ato, ecf->serie);
-    grava_arquivo(arq, t);
-    journal(DEV, "ATO COTEPE 17/04 %s A %s -> %sATOCOTEPE_DARUMA.TXT", i, f, pasta_ato);
+    ecf_arquivo(ecf, arq, "ARQUIVO DO ATO COTEPE 17/04", i, f, 1);
     return R(1, 0);
 }
 int Daruma_FIMFD_GerarAtoCotepePafData(const char *i, const char *f) { return ato_cotepe(i, f); }
 int Daruma_FIMFD_GerarAtoCotepePafCOO(const char *i, const char *f) { return ato_cotepe(i, f); }
 int Daruma_FIMFD_GerarAtoCotepeData(const char *i, const char *f)
 {
-    static const char dig[] = "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ";
-    char t[1024], arq[600];
+    char arq[600], ext[8];
     int d, m, a;
-    if (sscanf(i, "%2d%2d%4d", &d, &m, &a) != 3 || d < 1 || d > 31 || m < 1 || m > 12) return R(0, 1);
-    ecf_texto_memoria(E(), t, sizeof t, "REGISTROS CAT 52", i, f);
-    snprintf(arq, sizeof arq, "%sDR100001%s.%c%c%c", pasta_ato, ecf->serie + strlen(ecf->serie) - 5, dig[d], dig[m], dig[a % 100 < 36 ? a % 100 : 0]);
-    grava_arquivo(arq, t);
-    journal(DEV, "CAT 52 %s A %s -> %s", i, f, arq);
+    if (sscanf(i, "%2d%2d%4d", &d, &m, &a) != 3 || !ecf_extensao_cat52(ext, d, m, a)) return R(0, 1);
+    E();
+    snprintf(arq, sizeof arq, "%sDR100001%s%s", pasta_ato, ecf->serie + strlen(ecf->serie) - 5, ext);
+    ecf_arquivo(ecf, arq, "REGISTROS CAT 52", i, f, 0);
     return R(1, 0);
 }

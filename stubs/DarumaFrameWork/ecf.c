@@ -198,34 +198,24 @@ int iSuprimento_ECF_Daruma(const char *v, const char *msg) { return R(ecf_nao_fi
 int eAbrirGaveta_ECF_Daruma(void) { journal(DEV, "GAVETA ACIONADA"); return R(1, 0); }
 
 /* fiscal memory and files */
-int iMFLer_ECF_Daruma(const char *i, const char *f)
-{
-    if (E()->doc != 0) return R(0, 78);
-    ecf.coo++;
-    journal(DEV, "COO:%06d LEITURA DA MEMORIA FISCAL %s A %s", ecf.coo, i, f);
-    journal(DEV, "  CRZ:%04d GT R$ %.2f", ecf.z_crz, ecf.z_gt);
-    return R(1, 0);
-}
+int iMFLer_ECF_Daruma(const char *i, const char *f) { return R(ecf_leitura_mf(E(), i, f, NULL), 78); }
 static int arquivo(const char *pasta, const char *nome, const char *titulo, const char *i, const char *f, int ead)
 {
-    char t[1024], arq[1024];
-    ecf_texto_memoria(E(), t, sizeof t, titulo, i, f);
-    if (ead) strcat(t, "EAD00000000000000000000000000000000\r\n");
+    char arq[1024];
     snprintf(arq, sizeof arq, "%s%s", pasta, nome);
-    grava_arquivo(arq, t);
-    journal(DEV, "%s %s A %s -> %s", titulo, i, f, arq);
+    ecf_arquivo(E(), arq, titulo, i, f, ead);
     return R(1, 0);
 }
 int iMFLerSerial_ECF_Daruma(const char *i, const char *f) { return arquivo(pasta_mf, "retorno.txt", "LEITURA DA MEMORIA FISCAL", i, f, 0); }
 int rGerarEspelhoMFD_ECF_Daruma(const char *tipo, const char *i, const char *f) { (void)tipo; return arquivo(pasta_rel, "Espelho_MFD.txt", "ESPELHO DA MFD", i, f, 0); }
 int rGerarRelatorio_ECF_Daruma(const char *rel, const char *tipo, const char *i, const char *f)
 {
-    static const char dig[] = "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ";
-    char nome[256];
+    char nome[256], ext[8];
     int d, m, a;
     if (strcmp(rel, "NFP") == 0) {
-        if (sscanf(i, "%2d%2d%4d", &d, &m, &a) != 3 || d < 1 || d > 31 || m < 1 || m > 12) return R(0, 1);
-        snprintf(nome, sizeof nome, "DR100001%s.%c%c%c", E()->serie + strlen(ecf.serie) - 5, dig[d], dig[m], dig[a % 100 < 36 ? a % 100 : 0]);
+        if (sscanf(i, "%2d%2d%4d", &d, &m, &a) != 3 || !ecf_extensao_cat52(ext, d, m, a)) return R(0, 1);
+        E();
+        snprintf(nome, sizeof nome, "DR100001%s%s", ecf.serie + strlen(ecf.serie) - 5, ext);
         return arquivo(pasta_rel, nome, "REGISTROS CAT 52", i, f, 1);
     }
     if (strcmp(rel, "MF") && strcmp(rel, "MFD") && strcmp(rel, "TDM")) return R(0, 1);

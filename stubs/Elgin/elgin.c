@@ -45,30 +45,12 @@ int Elgin_ContadorOperacoesNaoFiscaisCanceladasMFD(char *b) { sprintf(b, "%04d",
 int Elgin_ContadorRelatoriosGerenciaisMFD(char *b) { sprintf(b, "%06d", E()->grg); return R(1, 0); }
 int Elgin_ContadorCupomFiscalMFD(char *b) { sprintf(b, "%06d", E()->ccf); return R(1, 0); }
 int Elgin_DataHoraImpressora(char *d, char *h) { ecf_data_hora(d, "%d%m%y", h, "%H%M%S"); return R(1, 0); }
-int Elgin_DataHoraReducao(char *d, char *h)
-{
-    struct tm tm;
-    localtime_r(&E()->z_quando, &tm);
-    strftime(d, 7, "%d%m%y", &tm);
-    strftime(h, 7, "%H%M%S", &tm);
-    return R(1, 0);
-}
-int Elgin_DataMovimentoUltimaReducaoMFD(char *d) { struct tm tm; localtime_r(&E()->z_quando, &tm); strftime(d, 7, "%d%m%y", &tm); return R(1, 0); }
+int Elgin_DataHoraReducao(char *d, char *h) { ecf_data_hora_z(E(), d, h); return R(1, 0); }
+int Elgin_DataMovimentoUltimaReducaoMFD(char *d) { ecf_data_hora_z(E(), d, NULL); return R(1, 0); }
 int Elgin_InicioFimCOOsMFD(char *ini, char *fim) { sprintf(ini, "%06d", E()->coo_inicial_dia); sprintf(fim, "%06d", ecf.coo); return R(1, 0); }
 int Elgin_VerificaTruncamento(char *f) { strcpy(f, "1"); return R(1, 0); }
-int Elgin_RetornoAliquotas(char *b)
-{
-    int i, k = 0;
-    for (i = 0; i < 16; i++) k += sprintf(b + k, i ? ",%04d" : "%04d", ecf_taxas[i]);
-    return R(1, 0);
-}
-int Elgin_VerificaIndiceAliquotasIss(char *b)
-{
-    int i, k = 0;
-    b[0] = 0;
-    for (i = 0; i < 16; i++) if (ecf_taxa_iss[i]) k += sprintf(b + k, k ? ",%02d" : "%02d", i + 1);
-    return R(1, 0);
-}
+int Elgin_RetornoAliquotas(char *b) { ecf_lista_aliquotas(b); return R(1, 0); }
+int Elgin_VerificaIndiceAliquotasIss(char *b) { ecf_lista_iss(b); return R(1, 0); }
 int Elgin_PercentualLivreMFD(char *s) { ecf_livre_mf_espaco(E(), s); return R(1, 0); }
 int Elgin_DadosUltimaReducaoMFD(char *b) { ecf_dados_z_mfd(E(), b, 1278); return R(1, 0); }
 
@@ -152,76 +134,45 @@ int Elgin_IniciaFechamentoRecebimentoNaoFiscalMFD(const char *ad, const char *ti
 int Elgin_FechaRecebimentoNaoFiscalMFD(const char *msg) { return R(E()->doc == 2 && ecf_encerra(&ecf, msg), 1); }
 
 /* fiscal memory and files */
-static int leitura(const char *ini, const char *fim, const char *arquivo)
-{
-    char t[1024];
-    if (E()->doc != 0) return R(0, 1);
-    ecf_texto_memoria(&ecf, t, sizeof t, "LEITURA DA MEMORIA FISCAL", ini, fim);
-    if (arquivo) { grava_arquivo(arquivo, t); journal(DEV, "LEITURA DA MEMORIA FISCAL %s A %s PELA SERIAL -> %s", ini, fim, arquivo); return R(1, 0); }
-    ecf.coo++;
-    journal(DEV, "COO:%06d LEITURA DA MEMORIA FISCAL %s A %s", ecf.coo, ini, fim);
-    journal(DEV, "  CRZ:%04d GT R$ %.2f", ecf.z_crz, ecf.z_gt);
-    return R(1, 0);
-}
-int Elgin_LeituraMemoriaFiscalData(const char *i, const char *f, const char *t) { (void)t; return leitura(i, f, NULL); }
-int Elgin_LeituraMemoriaFiscalReducao(const char *i, const char *f, const char *t) { (void)t; return leitura(i, f, NULL); }
-int Elgin_LeituraMemoriaFiscalSerialData(const char *i, const char *f, const char *t) { (void)t; return leitura(i, f, "C:\\IMPRESSAO.TXT"); }
-int Elgin_LeituraMemoriaFiscalSerialReducao(const char *i, const char *f, const char *t) { (void)t; return leitura(i, f, "C:\\IMPRESSAO.TXT"); }
+int Elgin_LeituraMemoriaFiscalData(const char *i, const char *f, const char *t) { (void)t; return R(ecf_leitura_mf(E(), i, f, NULL), 1); }
+int Elgin_LeituraMemoriaFiscalReducao(const char *i, const char *f, const char *t) { (void)t; return R(ecf_leitura_mf(E(), i, f, NULL), 1); }
+int Elgin_LeituraMemoriaFiscalSerialData(const char *i, const char *f, const char *t) { (void)t; return R(ecf_leitura_mf(E(), i, f, "C:\\IMPRESSAO.TXT"), 1); }
+int Elgin_LeituraMemoriaFiscalSerialReducao(const char *i, const char *f, const char *t) { (void)t; return R(ecf_leitura_mf(E(), i, f, "C:\\IMPRESSAO.TXT"), 1); }
 int Elgin_DownloadMFD(const char *arq, const char *tipo, const char *i, const char *f, const char *u)
 {
-    char t[1024];
     (void)tipo; (void)u;
-    ecf_texto_memoria(E(), t, sizeof t, "MFD BINARIA", i, f);
-    grava_arquivo(arq, t);
-    journal(DEV, "DOWNLOAD DA MFD %s A %s -> %s", i, f, arq);
+    ecf_arquivo(E(), arq, "MFD BINARIA", i, f, 0);
     return R(1, 0);
 }
 int Elgin_FormatoDadosMFD(const char *orig, const char *dest, const char *fmt, const char *tipo, const char *i, const char *f, const char *u)
 {
-    char t[1024];
-    FILE *o = fopen(orig, "rb");
     (void)fmt; (void)tipo; (void)u;
-    if (o == NULL) return R(0, 1);
-    fclose(o);
-    ecf_texto_memoria(E(), t, sizeof t, "ESPELHO DA MFD", i, f);
-    grava_arquivo(dest, t);
-    journal(DEV, "ESPELHO DA MFD %s A %s -> %s", i, f, dest);
+    if (access(orig, F_OK) != 0) return R(0, 1);
+    ecf_arquivo(E(), dest, "ESPELHO DA MFD", i, f, 0);
     return R(1, 0);
 }
 int Elgin_LeMemoriasBinario(const char *arq, const char *serie, int aguarda)
 {
-    char t[1024];
     (void)aguarda;
     if (strcmp(serie, E()->serie) != 0) return R(0, 1);
-    ecf_texto_memoria(&ecf, t, sizeof t, "MEMORIAS DO ECF (TDM)", "", "");
-    grava_arquivo(arq, t);
-    journal(DEV, "LEITURA DAS MEMORIAS -> %s", arq);
+    ecf_arquivo(&ecf, arq, "MEMORIAS DO ECF (TDM)", "", "", 0);
     return R(1, 0);
 }
-int Elgin_GeraArquivoATO17Binario(const char *bin, const char *dest, const char *i, const char *f, int tipo, const char *u, const char *leitura_)
+int Elgin_GeraArquivoATO17Binario(const char *bin, const char *dest, const char *i, const char *f, int tipo, const char *u, const char *leitura)
 {
-    char t[1024];
-    FILE *o = fopen(bin, "rb");
-    (void)tipo; (void)u;
-    if (o == NULL) return R(0, 1);
-    fclose(o);
-    ecf_texto_memoria(E(), t, sizeof t, "ARQUIVO DO ATO COTEPE 17/04", i, f);
-    strcat(t, "EAD00000000000000000000000000000000\r\n");
-    grava_arquivo(dest, t);
-    journal(DEV, "ATO COTEPE 17/04 %s %s A %s -> %s", leitura_, i, f, dest);
+    (void)tipo; (void)u; (void)leitura;
+    if (access(bin, F_OK) != 0) return R(0, 1);
+    ecf_arquivo(E(), dest, "ARQUIVO DO ATO COTEPE 17/04", i, f, 1);
     return R(1, 0);
 }
-int Elgin_GeraRFDBinario(const char *i, const char *f, int tipo, int leitura_, char *gerado)
+int Elgin_GeraRFDBinario(const char *i, const char *f, int tipo, int leitura, char *gerado)
 {
-    static const char dig[] = "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ";
-    char t[1024];
+    char ext[8];
     int d, m, a;
-    (void)tipo; (void)leitura_;
-    if (sscanf(i, "%4d%2d%2d", &a, &m, &d) != 3 || d < 1 || d > 31 || m < 1 || m > 12) return R(0, 1);
-    ecf_texto_memoria(E(), t, sizeof t, "REGISTROS CAT 52", i, f);
-    strcat(t, "EAD00000000000000000000000000000000\r\n");
-    sprintf(gerado, "C:\\Fendatra\\EL100001%s.%c%c%c", ecf.serie + strlen(ecf.serie) - 5, dig[d], dig[m], dig[a % 100 < 36 ? a % 100 : 0]);
-    grava_arquivo(gerado, t);
-    journal(DEV, "CAT 52 %s -> %s", i, gerado);
+    (void)tipo; (void)leitura;
+    if (sscanf(i, "%4d%2d%2d", &a, &m, &d) != 3 || !ecf_extensao_cat52(ext, d, m, a)) return R(0, 1);
+    E();
+    sprintf(gerado, "C:\\Fendatra\\EL100001%s%s", ecf.serie + strlen(ecf.serie) - 5, ext);
+    ecf_arquivo(&ecf, gerado, "REGISTROS CAT 52", i, f, 1);
     return R(1, 0);
 }
