@@ -51,6 +51,12 @@ static void agora(const char *fmt, char *saida, size_t n)
     strftime(saida, n, fmt, localtime(&t));
 }
 
+/* ddMMyyyy → yyyyMMdd, so that dates compare as text */
+static void dataAmd(char *amd, const char *dma)
+{
+    snprintf(amd, 9, "%.4s%.2s%.2s", dma + 4, dma + 2, dma);
+}
+
 static void registraDoc(const char *tipo, long long valor)
 {
     if (nDocs >= 2000) return;
@@ -163,23 +169,21 @@ int EPSON_Fiscal_Desconto_Acrescimo_Subtotal(char *valor, int casas, int descont
     return descontoAcrescimo("SUBTOTAL", -1, valor, casas, desconto, percentual);
 }
 
-static int paga(char *forma, char *valor, int casas)
+/* payment of the open fiscal coupon (1) or non-fiscal receipt (5), once it holds an item */
+static int paga(int documento, char *forma, char *valor, int casas, char *d1, char *d2)
 {
     long long v = valorCentavos(valor, casas);
+    texto_da_impressora(forma);
+    texto_da_impressora(d1);
+    texto_da_impressora(d2);
+    if (doc != documento || nItens == 0) return ERRO_ESTADO;
     if (v <= 0) return ERRO_PARAM;
     pago += v;
     journal(DEV, "PAGAMENTO %s %lld,%02lld", forma, v / 100, v % 100);
     return OK;
 }
 
-int EPSON_Fiscal_Pagamento(char *forma, char *valor, int casas, char *d1, char *d2)
-{
-    texto_da_impressora(forma);
-    texto_da_impressora(d1);
-    texto_da_impressora(d2);
-    if (doc != 1 || nItens == 0) return ERRO_ESTADO;
-    return paga(forma, valor, casas);
-}
+int EPSON_Fiscal_Pagamento(char *forma, char *valor, int casas, char *d1, char *d2) { return paga(1, forma, valor, casas, d1, d2); }
 
 int EPSON_Fiscal_Imprimir_MensagemEX(char *texto)
 {
@@ -359,10 +363,10 @@ int EPSON_RelatorioFiscal_Leitura_MF(char *inicio, char *fim, int tipo, char *bu
     int i, porData = tipo & 1, simplificada = tipo & 2;
     long a = atol(inicio), b = atol(fim);
     if (doc) return ERRO_ESTADO;
-    if (porData) {   /* ddMMyyyy → yyyyMMdd */
+    if (porData) {
         if (strlen(inicio) != 8 || strlen(fim) != 8) return ERRO_PARAM;
-        snprintf(ini, 9, "%.4s%.2s%.2s", inicio + 4, inicio + 2, inicio);
-        snprintf(fin, 9, "%.4s%.2s%.2s", fim + 4, fim + 2, fim);
+        dataAmd(ini, inicio);
+        dataAmd(fin, fim);
     }
     snprintf(texto, sizeof texto, "LEITURA DA MEMORIA FISCAL %s %s %s A %s\n", simplificada ? "SIMPLIFICADA" : "COMPLETA",
              porData ? "DATA" : "CRZ", inicio, fim);
@@ -433,14 +437,7 @@ int EPSON_NaoFiscal_Vender_Item(char *operacao, char *valor, int casas)
     return OK;
 }
 
-int EPSON_NaoFiscal_Pagamento(char *forma, char *valor, int casas, char *linha1, char *linha2)
-{
-    texto_da_impressora(forma);
-    texto_da_impressora(linha1);
-    texto_da_impressora(linha2);
-    if (doc != 5 || nItens == 0) return ERRO_ESTADO;
-    return paga(forma, valor, casas);
-}
+int EPSON_NaoFiscal_Pagamento(char *forma, char *valor, int casas, char *linha1, char *linha2) { return paga(5, forma, valor, casas, linha1, linha2); }
 
 int EPSON_NaoFiscal_Fechar_Comprovante(int cortarPapel)
 {
@@ -607,8 +604,8 @@ static void textoFita(char *texto, size_t n, int porData, const char *inicio, co
     long a = atol(inicio), b = atol(fim);
     char ini[9], fin[9];
     if (porData) {
-        snprintf(ini, 9, "%.4s%.2s%.2s", inicio + 4, inicio + 2, inicio);
-        snprintf(fin, 9, "%.4s%.2s%.2s", fim + 4, fim + 2, fim);
+        dataAmd(ini, inicio);
+        dataAmd(fin, fim);
     }
     for (i = 0; i < nDocs; i++) {
         struct documento *d = &docs[i];
