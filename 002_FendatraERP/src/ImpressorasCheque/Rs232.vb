@@ -3,7 +3,7 @@ Imports System.IO.Ports
 Namespace ImpressorasCheque
     ''' <summary>
     ''' Porta serial COM n usada pela impressora de cheques Sotomaq (System.IO.Ports.SerialPort).
-    ''' O texto é enviado byte a byte em Latin-1, para que os códigos de campo (ESC Chr(160) ...
+    ''' O texto sai em Latin-1, um byte por caractere, para que os códigos de campo (ESC Chr(160) ...
     ''' ESC Chr(176)) cheguem à impressora como um só byte.
     ''' </summary>
     Friend Class Rs232
