@@ -11,22 +11,11 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
     Private ReadOnly _journal As String = Journal.NovaPasta()
 
     Public Sub New()
-        ' The drivers' work folder, drive and log folder, as on the shop's machine: Windows names under
-        ' Mono, and the log folder also as MONO_IOMAP maps it (Daruma logs its item surcharge always).
-        Directory.CreateDirectory("C:\Fendatra\")
-        Directory.CreateDirectory("C:\")
-        Directory.CreateDirectory("C:/fendatra")
+        Fiscal.CriaPastas()
     End Sub
 
-    Private Shared Function Ecf(modelo As String) As ImpressorasFiscais
-        Dim f As New ImpressorasFiscais()
-        f.inicializa(modelo, "False", "", "False")
-        Assert.Equal(0, f.IniciaComunicacao("COM1"))
-        Return f
-    End Function
-
     Private Function Impresso(dispositivo As String) As String
-        Return String.Join(vbLf, Journal.Linhas(_journal, dispositivo))
+        Return Journal.Texto(_journal, dispositivo)
     End Function
 
     Private Shared Function Numero(texto As String) As Decimal
@@ -39,7 +28,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
     <InlineData("6", "Elgin")>
     <InlineData("10", "Daruma")>
     Public Sub Cupom_VendeCancelaItemEFechaComPagamentos(modelo As String, dispositivo As String)
-        Dim f = Ecf(modelo)
+        Dim f = Abre(modelo)
         Dim coo = CInt(f.ObterContador("COO"))
         Assert.Equal(0, f.IniciaCupom("Maria", "12345678909", "Rua A, 1"))
         Assert.Equal(0, f.CupomFiscalAberto())
@@ -61,7 +50,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
 
     <Fact>
     Public Sub Cupom_AcrescimoNoItemPeloDarumaFrameWorkECancelamentoDoCupomAberto()
-        Dim f = Ecf("3")
+        Dim f = Abre("3")
         Assert.Equal(0, f.IniciaCupom("", "", ""))
         Assert.Equal(0, f.VendeItem("004", "ACUCAR", "1", "I", "4.00", "2", "01", "1.50", "UN", "A$"))
         Assert.Equal(5.5D, Numero(f.SubTotal()))
@@ -73,7 +62,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
 
     <Fact>
     Public Sub CancelaCupomFiscal_CancelaOUltimoCupomFechado()
-        Dim f = Ecf("2")
+        Dim f = Abre("2")
         Assert.Equal(0, f.IniciaCupom("", "", ""))
         Assert.Equal(0, f.VendeItem("001", "PAO", "1", "I", "3.00", "2", "01", "0", "UN", "D$"))
         Dim coo = f.FechaCupom("Dinheiro", "3.00", "0", "0", "", "", "", "")
@@ -83,7 +72,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
 
     <Fact>
     Public Sub LeituraX_ImprimeEConsomeUmCoo()
-        Dim f = Ecf("3")
+        Dim f = Abre("3")
         Dim coo = CInt(f.NumeroCupomFiscal())
         Assert.Equal(0, f.LeituraX())
         Assert.Equal(coo + 1, CInt(f.NumeroCupomFiscal()))
@@ -92,7 +81,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
 
     <Fact>
     Public Sub ReducaoZ_IncrementaOCrzEDadosUltimaReducaoADescreve()
-        Dim f = Ecf("6")
+        Dim f = Abre("6")
         Dim crz = CInt(f.ObterContador("CRZ"))
         Assert.Equal(0, f.ReducaoZ())
         Assert.Equal(crz + 1, CInt(f.ObterContador("CRZ")))
@@ -105,7 +94,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
 
     <Fact>
     Public Sub DadosUltimaReducao_MontaOsTotaisDaUltimaZ()
-        Dim dados = Ecf("2").DadosUltimaReducao("")
+        Dim dados = Abre("2").DadosUltimaReducao("")
         Assert.DoesNotContain("[ERRO]", dados)
         Assert.Equal(20, dados.Split(";"c).Length)
         Assert.Contains(";BE091010100011234567;", dados)
@@ -113,7 +102,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
 
     <Fact>
     Public Sub RelatorioGerencial_ImprimeLinhasECodigoDeBarras()
-        Assert.Equal(0, Ecf("2").RelatorioGerencial("CAIXA 01" & vbLf & "<cb>7891234</cb>", "01", ""))
+        Assert.Equal(0, Abre("2").RelatorioGerencial("CAIXA 01" & vbLf & "<cb>7891234</cb>", "01", ""))
         Dim papel = Impresso("Bematech")
         Assert.Contains("RELATORIO GERENCIAL 01", papel)
         Assert.Contains("  CAIXA 01", papel)
@@ -123,27 +112,27 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
 
     <Fact>
     Public Sub RelatorioGerencial_DoPafAbreORelatorioPeloNome()
-        Assert.Equal(0, Ecf("10").RelatorioGerencial("DAV 12", "", "impressao_dav"))
+        Assert.Equal(0, Abre("10").RelatorioGerencial("DAV 12", "", "impressao_dav"))
         Assert.Contains("RELATORIO GERENCIAL IMPRESSAO DAV", Impresso("Daruma"))
         Assert.Contains("  DAV 12", Impresso("Daruma"))
     End Sub
 
     <Fact>
     Public Sub LeituraMemoriaFiscalPorData_PelaSerialGeraOArquivo()
-        Dim arquivo = Ecf("2").LeituraMemoriaFiscalPorData("01/12/2026", "15/12/2026", "C", "N")
+        Dim arquivo = Abre("2").LeituraMemoriaFiscalPorData("01/12/2026", "15/12/2026", "C", "N")
         Assert.Equal("C:\RETORNO.TXT", arquivo)
         Assert.True(File.Exists(arquivo))
     End Sub
 
     <Fact>
     Public Sub LeituraMemoriaFiscalPorReducao_Imprime()
-        Assert.Equal("", Ecf("6").LeituraMemoriaFiscalPorReducao("1", "10", "C", "S"))
+        Assert.Equal("", Abre("6").LeituraMemoriaFiscalPorReducao("1", "10", "C", "S"))
         Assert.Contains("LEITURA DA MEMORIA FISCAL 1 A 10", Impresso("Elgin"))
     End Sub
 
     <Fact>
     Public Sub EspelhoMFD_GeraOTextoDaFita()
-        Dim arquivo = Ecf("2").EspelhoMFD("01/12/2026", "15/12/2026", "D")
+        Dim arquivo = Abre("2").EspelhoMFD("01/12/2026", "15/12/2026", "D")
         Assert.Equal("C:\Fendatra\espelho_mfd.txt", arquivo)
         Assert.True(File.Exists(arquivo))
         Assert.False(File.Exists("C:\Fendatra\RETORNO.MFD"))
@@ -151,14 +140,14 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
 
     <Fact>
     Public Sub AtoCotepe1704_GeraOArquivoComONomeDoAto()
-        Dim arquivo = Ecf("10").AtoCotepe1704("100", "110", "C", 1)
+        Dim arquivo = Abre("10").AtoCotepe1704("100", "110", "C", 1)
         Assert.StartsWith("C:\Fendatra\MFDDR0911BR000000012345_" & Date.Today.ToString("yyyyMMdd") & "_", arquivo)
         Assert.True(File.Exists(arquivo))
     End Sub
 
     <Fact>
     Public Sub Cat52_GeraOArquivoDoDia()
-        Dim arquivo = Ecf("6").Cat52("14/12/2026")
+        Dim arquivo = Abre("6").Cat52("14/12/2026")
         Assert.Equal("C:\Fendatra\EL10000154321.ECQ", arquivo)
         Assert.True(File.Exists(arquivo))
     End Sub
@@ -169,7 +158,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
     <InlineData(False, "PERIODO: 1 A 10")>
     Public Sub LeituraMemoriaFiscal_DarumaCopiaOArquivoDaSerial(porData As Boolean, periodo As String)
         File.Delete("C:\Fendatra\RETORNO_COPIA.TXT")
-        Dim f = Ecf("3")
+        Dim f = Abre("3")
         Dim arquivo = If(porData, f.LeituraMemoriaFiscalPorData("01/12/2026", "15/12/2026", "C", "N"),
                          f.LeituraMemoriaFiscalPorReducao("1", "10", "S", "N"))
         Assert.Equal("C:\Fendatra\RETORNO_COPIA.TXT", arquivo)
@@ -180,7 +169,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
     <Fact>
     Public Sub EspelhoMFD_DarumaCopiaODownloadDaMFD()
         File.Delete("C:\Fendatra\retorno_copia.txt")
-        Dim arquivo = Ecf("3").EspelhoMFD("01/12/2026", "15/12/2026", "D")
+        Dim arquivo = Abre("3").EspelhoMFD("01/12/2026", "15/12/2026", "D")
         Assert.Equal("C:\Fendatra\retorno_copia.txt", arquivo)
         Assert.True(File.Exists(arquivo))
         Assert.Contains("ESPELHO DA MFD" & vbCrLf, File.ReadAllText(arquivo))
@@ -189,7 +178,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
 
     <Fact>
     Public Sub AtoCotepe1704_DarumaCopiaComONomeDoAtoSemALinhaEad()
-        Dim arquivo = Ecf("3").AtoCotepe1704("01/12/2026", "15/12/2026", "D", 0)
+        Dim arquivo = Abre("3").AtoCotepe1704("01/12/2026", "15/12/2026", "D", 0)
         Assert.StartsWith("C:\Fendatra\MFDR0911BR000000012345_" & Date.Today.ToString("yyyyMMdd") & "_", arquivo)
         Assert.True(File.Exists(arquivo))
         Assert.False(File.Exists("C:\Fendatra\ATOCOTEPE_DARUMA.TXT"))
@@ -201,7 +190,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
     <Fact>
     Public Sub Cat52_DarumaCopiaOArquivoDoDia()
         File.Delete("C:\Fendatra\DR10000112345.ECQ_copia")
-        Dim arquivo = Ecf("3").Cat52("14/12/2026")
+        Dim arquivo = Abre("3").Cat52("14/12/2026")
         Assert.Equal("C:\Fendatra\DR10000112345.ECQ_copia", arquivo)
         Assert.True(File.Exists(arquivo))
         Assert.StartsWith("REGISTROS CAT 52", File.ReadAllText(arquivo))
@@ -209,7 +198,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
 
     <Fact>
     Public Sub SangriaESuprimento_EmitemComprovantesNaoFiscais()
-        Dim f = Ecf("3")
+        Dim f = Abre("3")
         Dim gnf = CInt(f.ObterContador("GNF"))
         Assert.Equal(0, f.Suprimento("50.00", ""))
         Assert.Equal(0, f.Sangria("10.00", ""))
@@ -220,13 +209,13 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
 
     <Fact>
     Public Sub AbreGaveta_AcionaAGaveta()
-        Assert.Equal(0, Ecf("6").AbreGaveta())
+        Assert.Equal(0, Abre("6").AbreGaveta())
         Assert.Contains("GAVETA ACIONADA", Impresso("Elgin"))
     End Sub
 
     <Fact>
     Public Sub CupomNaoFiscalVinculado_ImprimeOComprovanteDoCartao()
-        Dim f = Ecf("10")
+        Dim f = Abre("10")
         Assert.Equal(0, f.IniciaCupom("", "", ""))
         Assert.Equal(0, f.VendeItem("001", "PAO", "1", "I", "10.00", "2", "01", "0", "UN", "D$"))
         Dim coo = f.FechaCupom("Cartao", "10.00", "0", "0", "", "", "", "")
@@ -239,7 +228,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
 
     <Fact>
     Public Sub CupomNaoFiscalNaoVinculado_RecebeEPaga()
-        Assert.Equal(0, Ecf("2").CupomNaoFiscalNaoVinculado("01", "30.00", "Dinheiro", "", "Conta de luz"))
+        Assert.Equal(0, Abre("2").CupomNaoFiscalNaoVinculado("01", "30.00", "Dinheiro", "", "Conta de luz"))
         Dim papel = Impresso("Bematech")
         Assert.Contains("RECEBIMENTO 01 R$ 30.00", papel)
         Assert.Contains("Conta de luz", papel)
@@ -248,7 +237,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
 
     <Fact>
     Public Sub ConsultasDeEstadoEContadores()
-        Dim f = Ecf("6")
+        Dim f = Abre("6")
         Assert.Equal("EL031006010000054321", f.NumeroSerieImpressora())
         Assert.Equal("0001", f.NumeroECF())
         Assert.Equal("0001", f.Reinicio())
@@ -275,7 +264,7 @@ Public Class ImpressorasFiscaisBematechDarumaElginTests
     <InlineData("6")>
     <InlineData("10")>
     Public Sub RecusaDaImpressora_ViraFracasso(modelo As String)
-        Dim f = Ecf(modelo)
+        Dim f = Abre(modelo)
         Assert.Equal(0, f.IniciaCupom("", "", ""))
         Assert.Equal(1, f.IniciaCupom("", "", ""))
         Assert.Equal(1, f.CancelaItem("7"))

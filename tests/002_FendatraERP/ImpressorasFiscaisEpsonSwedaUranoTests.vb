@@ -14,22 +14,12 @@ Public Class ImpressorasFiscaisEpsonSwedaUranoTests
     Private ReadOnly pasta As String = Journal.NovaPasta()
 
     Public Sub New()
-        ' The drivers' work folder C:\Fendatra: Directory.Exists sees the literal name, FileStream
-        ' under MONO_IOMAP the one with "/".
-        Directory.CreateDirectory("C:\Fendatra\")
-        Directory.CreateDirectory("C:/Fendatra")
+        Fiscal.CriaPastas()
     End Sub
-
-    Private Shared Function Abre(modelo As String) As ImpressorasFiscais
-        Dim ecf As New ImpressorasFiscais()
-        ecf.inicializa(modelo, "False", "", "False")
-        ecf.IniciaComunicacao("COM1")
-        Return ecf
-    End Function
 
     Private Function Fita(modelo As String) As String
         Dim dispositivo = If(modelo = EPSON, "Epson_TM_T81F", If(modelo = SWEDA, "Sweda_ST120", If(modelo = URANO_1EF, "Urano_1EF", "Urano_Logger_II")))
-        Return String.Join(vbLf, Journal.Linhas(pasta, dispositivo))
+        Return Journal.Texto(pasta, dispositivo)
     End Function
 
     Private Shared Sub VendeDoisItens(ecf As ImpressorasFiscais, modelo As String)

@@ -37,7 +37,7 @@ Public Class ImpressorasNaoFiscaisTests
         Assert.Equal(corte, enf.Fendatra_AcionaGuilhotina())
         Assert.Equal(gaveta, enf.AbreGaveta())
         enf.FinalizaComunicacao()
-        Dim impresso = String.Join(vbLf, Journal.Linhas(pasta, dispositivo))
+        Dim impresso = Journal.Texto(pasta, dispositivo)
         Assert.Contains("[QRCODE https://fendatra/nfce?p=1", impresso)
         Assert.Contains("CORTE", impresso)
         Assert.Contains("[GAVETA ABERTA]", impresso)

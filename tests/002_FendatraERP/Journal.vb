@@ -17,4 +17,8 @@ Friend Module Journal
         Return If(File.Exists(arquivo), File.ReadAllLines(arquivo), New String() {})
     End Function
 
+    Function Texto(pasta As String, dispositivo As String) As String
+        Return String.Join(vbLf, Linhas(pasta, dispositivo))
+    End Function
+
 End Module
