@@ -163,6 +163,7 @@ namespace BELSAZO.Scarf.Tests
         [InlineData("api/impressao/cheque", "{\"porta\":\"COM1\",\"banco\":\"1\",\"id_tipo_impressora\":2}", 500, "O banco 1 não é válido.")]
         [InlineData("api/impressao/cheque", "{\"porta\":\"COM1\",\"banco\":\"341\",\"id_tipo_impressora\":1}", 500, null)]
         [InlineData("api/impressao/naofiscal", "não é JSON", 500, null)]
+        [InlineData("api/tef/pinpad/imagem/apagar", "{}", 500, null)]
         [InlineData("api/impressao/desconhecida", "{}", 404, "Requisição desconhecida: api/impressao/desconhecida")]
         public void Erro_volta_como_ResultErroApiViewModel(string rota, string json, int status, string mensagem)
         {

@@ -16,6 +16,7 @@ using System.Net;
 using System.Runtime.ExceptionServices;
 using System.Text;
 using System.Threading;
+using System.Windows.Threading;
 
 namespace BELSAZO.Scarf.Infrastructure.Api
 {
@@ -174,27 +175,40 @@ namespace BELSAZO.Scarf.Infrastructure.Api
         }
 
         /// <summary>
-        /// Runs on a thread of its own in a single-threaded apartment, as WPF (printing, the TEF and
-        /// webcam windows) requires.
+        /// One thread in a single-threaded apartment, with its dispatcher running, for what needs WPF
+        /// (printing, the TEF and webcam windows). The TEF library (NotificadorUI.Instance.QuasaZo) keeps
+        /// its screen, and the screen's option list, on the thread that first shows it, and drives a
+        /// single terminal: its requests all run on this thread, one at a time.
         /// </summary>
+        private static readonly Lazy<Dispatcher> _threadSta = new Lazy<Dispatcher>(() =>
+        {
+            Dispatcher dispatcher = null;
+            var iniciada = new ManualResetEventSlim();
+            var thread = new Thread(() => { dispatcher = Dispatcher.CurrentDispatcher; iniciada.Set(); Dispatcher.Run(); }) { IsBackground = true, Name = "ServidorRequisicoesErp STA" };
+            thread.SetApartmentState(ApartmentState.STA);
+            thread.Start();
+            iniciada.Wait();
+            return dispatcher;
+        });
+
+        private static readonly object _travaSta = new object();
+
         private static object EmSta(Func<object> acao)
         {
             object resultado = null;
             ExceptionDispatchInfo erro = null;
-            var thread = new Thread(() =>
-            {
-                try
+            lock (_travaSta)
+                _threadSta.Value.Invoke(new Action(() =>
                 {
-                    resultado = acao();
-                }
-                catch (Exception ex)
-                {
-                    erro = ExceptionDispatchInfo.Capture(ex);
-                }
-            });
-            thread.SetApartmentState(ApartmentState.STA);
-            thread.Start();
-            thread.Join();
+                    try
+                    {
+                        resultado = acao();
+                    }
+                    catch (Exception ex)
+                    {
+                        erro = ExceptionDispatchInfo.Capture(ex);
+                    }
+                }));
 
             erro?.Throw();
             return resultado;
