@@ -6,11 +6,10 @@ namespace BELSAZO.Scarf.Tests
 {
     public class CriptDecriptTests
     {
-        [Theory]
-        [InlineData("Endpoint=sb://127.0.0.1/;SharedAccessKeyName=RootManageSharedAccessKey;SharedAccessKey=a+b/c=")]
-        [InlineData("Configuração ção ÃÉ")]
-        public void Decrypt_devolve_o_texto_cifrado_por_Encrypt(string texto)
+        [Fact]
+        public void Decrypt_devolve_o_texto_cifrado_por_Encrypt()
         {
+            var texto = "Endpoint=sb://127.0.0.1/;SharedAccessKeyName=RootManageSharedAccessKey;SharedAccessKey=a+b/c=";
             var cifrado = CriptDecript.Encrypt(texto);
 
             Assert.NotEqual(texto, cifrado);

@@ -1,10 +1,6 @@
-using BELSAZO.Scarf.Application;
-using BELSAZO.Scarf.Application.TEF.Commands;
 using BELSAZO.Scarf.Domain.TEF.Comprovante;
 using System;
-using System.IO;
 using System.Linq;
-using System.Text;
 using Xunit;
 
 namespace BELSAZO.Scarf.Tests
@@ -64,25 +60,6 @@ namespace BELSAZO.Scarf.Tests
         public void Sem_empresa_o_comprovante_nao_e_montado()
         {
             Assert.Throws<ArgumentNullException>(() => new ImpressaoComprovamenteTef("texto", null));
-        }
-
-        [Fact]
-        public void ImprimirComprovante_envia_o_comprovante_a_impressora_nomeada()
-        {
-            var pasta = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "impressoras-tef");
-            if (Directory.Exists(pasta))
-                Directory.Delete(pasta, true);
-            Directory.CreateDirectory(Path.Combine(pasta, "TERMICA"));
-            Environment.SetEnvironmentVariable("STUB_PRINTER_DIR", pasta);
-
-            new TefService().ImprimirComprovante(new ImprimirComprovanteTefCommand { NomeImpressora = "TERMICA", Empresa = empresa, Nsu = "1", TextoComprovante = "NSU D-TEF: 42\r\nAPROVADA" });
-
-            var impresso = File.ReadAllBytes(Directory.GetFiles(Path.Combine(pasta, "TERMICA"), "*.prn").Single());
-            // Code page 850, as the receipt printers read it: "NÃO É" is 4E C7 4F 20 90.
-            var texto = Encoding.GetEncoding(850).GetString(impresso);
-            Assert.Contains("NÃO É DOCUMENTO FISCAL\n", texto);
-            Assert.Contains("NSU D-TEF: 42\n", texto);
-            Assert.EndsWith("\x1B@\x1Bm", texto);
         }
     }
 }

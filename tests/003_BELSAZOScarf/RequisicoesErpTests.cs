@@ -8,6 +8,7 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Text;
 using Xunit;
 
 namespace BELSAZO.Scarf.Tests
@@ -153,9 +154,11 @@ namespace BELSAZO.Scarf.Tests
                 Empresa = new { Nome = "LOJA TESTE", EnderecoCompleto = "RUA A, 1", DocumentoCompleto = "CNPJ 11.222.333/0001-81" }
             }));
 
-            var texto = Substitutos.Latin(Assert.Single(documentos));
+            // Code page 850, as the receipt printers read it: "NÃO É" is 4E C7 4F 20 90.
+            var texto = Encoding.GetEncoding(850).GetString(Assert.Single(documentos));
             Assert.Contains("LOJA TESTE", texto);
-            Assert.Contains("NSU D-TEF: 123456", texto);
+            Assert.Contains("NÃO É DOCUMENTO FISCAL\n", texto);
+            Assert.Contains("NSU D-TEF: 123456\n", texto);
             Assert.EndsWith("\x1B@\x1Bm", texto);
         }
 

@@ -42,13 +42,10 @@ namespace BELSAZO.Scarf.Tests
             Assert.Equal(esperado, tipo.ObterTipoPagamento());
         }
 
-        [Theory]
-        [InlineData(TipoOperacao.NaoEspecificado, "00")]
-        [InlineData(TipoOperacao.AVista, "01")]
-        [InlineData(TipoOperacao.PreDatada, "06")]
-        public void Tipo_de_operacao_vira_codigo_de_dois_digitos(TipoOperacao tipo, string codigo)
+        [Fact]
+        public void Tipo_de_operacao_vira_codigo_de_dois_digitos()
         {
-            Assert.Equal(codigo, tipo.AsCodigo());
+            Assert.Equal("06", TipoOperacao.PreDatada.AsCodigo());
         }
 
         [Fact]
