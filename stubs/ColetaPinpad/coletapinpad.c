@@ -2,7 +2,7 @@
    as 001's QUASAZOProxy binds it through kernel32 LoadLibrary/GetProcAddress.
    exibeImagemPinPad shows an image file with its token: 0 when the token is not empty, its length
    matches and the file can be read (a Windows path with '\' is also tried with '/'), else 1;
-   apagaImagemPinPad clears the display (0); pegaVersao writes the version.
+   apagaImagemPinPad clears the display (0).
    What the display shows is journalled (journal/ColetaPinpad.log). */
 #include <string.h>
 #include "journal.h"
@@ -37,11 +37,5 @@ int exibeImagemPinPad(int identificador, const char *token, int tamanhoToken, co
 int apagaImagemPinPad(void)
 {
     journal("ColetaPinpad", "apagaImagemPinPad: display limpo");
-    return 0;
-}
-
-int pegaVersao(char *versao)
-{
-    if (versao) strcpy(versao, "1.0.0");
     return 0;
 }

@@ -38,8 +38,6 @@ void *LoadLibrary(const char *nome)
     return h;
 }
 
-void *LoadLibraryA(const char *nome) { return LoadLibrary(nome); }
-
 void *GetProcAddress(void *modulo, const char *funcao)
 {
     return (modulo && funcao) ? dlsym(modulo, funcao) : NULL;
