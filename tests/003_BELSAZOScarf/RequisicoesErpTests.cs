@@ -166,7 +166,6 @@ namespace BELSAZO.Scarf.Tests
         [InlineData("api/impressao/cheque", "{\"porta\":\"COM1\",\"banco\":\"1\",\"id_tipo_impressora\":2}", 500, "O banco 1 não é válido.")]
         [InlineData("api/impressao/cheque", "{\"porta\":\"COM1\",\"banco\":\"341\",\"id_tipo_impressora\":1}", 500, null)]
         [InlineData("api/impressao/naofiscal", "não é JSON", 500, null)]
-        [InlineData("api/tef/pinpad/imagem/apagar", "{}", 500, null)]
         [InlineData("api/impressao/desconhecida", "{}", 404, "Requisição desconhecida: api/impressao/desconhecida")]
         public void Erro_volta_como_ResultErroApiViewModel(string rota, string json, int status, string mensagem)
         {
@@ -177,6 +176,17 @@ namespace BELSAZO.Scarf.Tests
             Assert.False(string.IsNullOrEmpty((string)erro["Mensagem"]));
             if (mensagem != null)
                 Assert.Equal(mensagem, (string)erro["Mensagem"]);
+        }
+
+        // The WPF and TEF requests run on the listener's STA thread; their errors come back the same
+        // way (here the TEF service has no terminal instance).
+        [Fact]
+        public void Erro_de_requisicao_TEF_volta_da_thread_STA()
+        {
+            var (status, corpo) = Substitutos.Enviar("api/tef/pinpad/imagem/apagar", "{}");
+
+            Assert.Equal(500, status);
+            Assert.Contains("TefService.ApagarImagemPinpad", (string)JObject.Parse(corpo)["Excecao"]["StackTraceString"]);
         }
 
         [Theory]

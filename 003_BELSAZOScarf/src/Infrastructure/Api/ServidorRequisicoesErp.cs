@@ -9,6 +9,7 @@ using BELSAZO.Scarf.ViewModels;
 using BELSAZO.Scarf.ViewModels.Erp;
 using Newtonsoft.Json;
 using System;
+using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
@@ -16,7 +17,6 @@ using System.Net;
 using System.Runtime.ExceptionServices;
 using System.Text;
 using System.Threading;
-using System.Windows.Threading;
 
 namespace BELSAZO.Scarf.Infrastructure.Api
 {
@@ -175,30 +175,33 @@ namespace BELSAZO.Scarf.Infrastructure.Api
         }
 
         /// <summary>
-        /// One thread in a single-threaded apartment, with its dispatcher running, for what needs WPF
-        /// (printing, the TEF and webcam windows). The TEF library (NotificadorUI.Instance.QuasaZo) keeps
+        /// One thread in a single-threaded apartment for what needs WPF (printing, the TEF and webcam
+        /// windows), taking its requests in turn. The TEF library (NotificadorUI.Instance.QuasaZo) keeps
         /// its screen, and the screen's option list, on the thread that first shows it, and drives a
-        /// single terminal: its requests all run on this thread, one at a time.
+        /// single terminal.
         /// </summary>
-        private static readonly Lazy<Dispatcher> _threadSta = new Lazy<Dispatcher>(() =>
+        private static readonly BlockingCollection<Action> _filaSta = IniciarThreadSta();
+
+        private static BlockingCollection<Action> IniciarThreadSta()
         {
-            Dispatcher dispatcher = null;
-            var iniciada = new ManualResetEventSlim();
-            var thread = new Thread(() => { dispatcher = Dispatcher.CurrentDispatcher; iniciada.Set(); Dispatcher.Run(); }) { IsBackground = true, Name = "ServidorRequisicoesErp STA" };
+            var fila = new BlockingCollection<Action>();
+            var thread = new Thread(() =>
+            {
+                foreach (var acao in fila.GetConsumingEnumerable())
+                    acao();
+            }) { IsBackground = true, Name = "ServidorRequisicoesErp STA" };
             thread.SetApartmentState(ApartmentState.STA);
             thread.Start();
-            iniciada.Wait();
-            return dispatcher;
-        });
-
-        private static readonly object _travaSta = new object();
+            return fila;
+        }
 
         private static object EmSta(Func<object> acao)
         {
             object resultado = null;
             ExceptionDispatchInfo erro = null;
-            lock (_travaSta)
-                _threadSta.Value.Invoke(new Action(() =>
+            using (var concluida = new ManualResetEventSlim())
+            {
+                _filaSta.Add(() =>
                 {
                     try
                     {
@@ -208,7 +211,13 @@ namespace BELSAZO.Scarf.Infrastructure.Api
                     {
                         erro = ExceptionDispatchInfo.Capture(ex);
                     }
-                }));
+                    finally
+                    {
+                        concluida.Set();
+                    }
+                });
+                concluida.Wait();
+            }
 
             erro?.Throw();
             return resultado;
