@@ -9,6 +9,7 @@ using BELSAZO.Scarf.ViewModels;
 using BELSAZO.Scarf.ViewModels.Erp;
 using Newtonsoft.Json;
 using System;
+using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
@@ -174,27 +175,49 @@ namespace BELSAZO.Scarf.Infrastructure.Api
         }
 
         /// <summary>
-        /// Runs on a thread of its own in a single-threaded apartment, as WPF (printing, the TEF and
-        /// webcam windows) requires.
+        /// One thread in a single-threaded apartment for what needs WPF (printing, the TEF and webcam
+        /// windows), taking its requests in turn. The TEF library (NotificadorUI.Instance.QuasaZo) keeps
+        /// its screen, and the screen's option list, on the thread that first shows it, and drives a
+        /// single terminal.
         /// </summary>
+        private static readonly BlockingCollection<Action> _filaSta = IniciarThreadSta();
+
+        private static BlockingCollection<Action> IniciarThreadSta()
+        {
+            var fila = new BlockingCollection<Action>();
+            var thread = new Thread(() =>
+            {
+                foreach (var acao in fila.GetConsumingEnumerable())
+                    acao();
+            }) { IsBackground = true, Name = "ServidorRequisicoesErp STA" };
+            thread.SetApartmentState(ApartmentState.STA);
+            thread.Start();
+            return fila;
+        }
+
         private static object EmSta(Func<object> acao)
         {
             object resultado = null;
             ExceptionDispatchInfo erro = null;
-            var thread = new Thread(() =>
+            using (var concluida = new ManualResetEventSlim())
             {
-                try
+                _filaSta.Add(() =>
                 {
-                    resultado = acao();
-                }
-                catch (Exception ex)
-                {
-                    erro = ExceptionDispatchInfo.Capture(ex);
-                }
-            });
-            thread.SetApartmentState(ApartmentState.STA);
-            thread.Start();
-            thread.Join();
+                    try
+                    {
+                        resultado = acao();
+                    }
+                    catch (Exception ex)
+                    {
+                        erro = ExceptionDispatchInfo.Capture(ex);
+                    }
+                    finally
+                    {
+                        concluida.Set();
+                    }
+                });
+                concluida.Wait();
+            }
 
             erro?.Throw();
             return resultado;
