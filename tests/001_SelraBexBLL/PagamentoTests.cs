@@ -1,11 +1,13 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Text;
 using SelraBex.BLL.Parametros;
 using SelraBex.BLL.QuasaZo;
 using SelraBex.BLL.QuasaZo.OperacaoConfiguracao;
 using SelraBex.BLL.QuasaZo.OperacaoConfiguracao.Classes;
 using SelraBex.BLL.QuasaZo.OperacaoConfiguracao.StateMachine;
+using SelraBex.BLL.QuasaZo.OperacaoFuncoesAdministrativas;
 using SelraBex.BLL.QuasaZo.OperacaoPagamento;
 using Xunit;
 
@@ -73,6 +75,40 @@ namespace SelraBex.Tests
             PagamentoFactory.CriarPagamento(tipo, Proxy, new ParametrosPagamentoVitrine()).GeraConclusao(new StringBuilder(pagamento.NumeroControle.ToString()));
             // A confirmed transaction can no longer be undone.
             Assert.NotEqual(0, Proxy.DesfazerCartao(new StringBuilder(nsu)));
+        }
+
+        /// <summary>
+        /// Every amount reaches the terminal in cents: the total and instalment of a credit and of a crediário.
+        /// </summary>
+        [Theory]
+        [InlineData(TipoPagamento.Credito, "99.90", 3, "33.30", "VALOR R$ 99,90", "PARCELAS 03 DE R$ 33,30")]
+        [InlineData(TipoPagamento.Crediario, "80.00", 4, "20.00", "VALOR R$ 80,00", "PARCELAS 04 DE R$ 20,00")]
+        public void Parcelas_com_centavos_chegam_ao_terminal(TipoPagamento tipo, string valor, int parcelas, string valorParcela, string total, string noCupom)
+        {
+            var parametros = Parametros(tipo, decimal.Parse(valor, CultureInfo.InvariantCulture));
+            parametros.NumeroParcelas = parcelas;
+            parametros.ValorParcela = decimal.Parse(valorParcela, CultureInfo.InvariantCulture);
+
+            var cupom = new StatusPagamento(Paga(parametros, new ParametrosPagamentoVitrine()), parametros).CupomFiscal;
+
+            Assert.Contains(total, cupom);
+            Assert.Contains(noCupom, cupom);
+        }
+
+        /// <summary>
+        /// FuncoesAdministrativas.RealizaCompraSaque: purchase and cash back reach the terminal in cents (the receipt
+        /// shows their sum and the cash back).
+        /// </summary>
+        [Fact]
+        public void Compra_com_saque_chega_ao_terminal_em_centavos()
+        {
+            var funcoes = new FuncoesAdministrativas(Proxy);
+
+            funcoes.RealizaCompraSaque(45.60m, 0, 20.00m);
+            funcoes.ReimprimirUltimoCupom();
+
+            Assert.Contains("VALOR R$ 65,60", funcoes.DadosCupom);
+            Assert.Contains("SAQUE R$ 20,00", funcoes.DadosCupom);
         }
 
         [Theory]

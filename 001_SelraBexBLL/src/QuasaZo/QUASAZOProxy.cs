@@ -347,21 +347,21 @@ namespace SelraBex.BLL.QuasaZo
         }
 
         /// <summary>
-        /// The amount is formatted without the ×100 scaling used by the card sale methods.
+        /// The amount is scaled to cents, as in the card sale methods.
         /// </summary>
         public int SimulacaoCrediario(decimal valorTransacao, int numeroCupom, out StringBuilder numeroControle)
         {
             numeroControle = new StringBuilder();
-            return _transacaoSimulacaoCrediario(new StringBuilder(valorTransacao.ToString("000000000000")), new StringBuilder(numeroCupom.ToString("000000")), numeroControle);
+            return _transacaoSimulacaoCrediario(new StringBuilder((valorTransacao * 100).ToString("000000000000")), new StringBuilder(numeroCupom.ToString("000000")), numeroControle);
         }
 
         /// <summary>
-        /// Both purchase and withdrawal amounts are formatted without ×100 scaling.
+        /// Both purchase and withdrawal amounts are scaled to cents.
         /// </summary>
         public int TransacaoCompraSaqueCompleta(decimal valorCompra, decimal valorSaque, int numeroCupom, string permiteAlteracao, out StringBuilder numeroControle)
         {
             numeroControle = new StringBuilder();
-            return _transacaoCartaoCompraSaqueCompleta(new StringBuilder(valorCompra.ToString("000000000000")), new StringBuilder(valorSaque.ToString("000000000000")), new StringBuilder(numeroCupom.ToString("000000")), numeroControle, new StringBuilder(String.Format("{0,1}", permiteAlteracao)));
+            return _transacaoCartaoCompraSaqueCompleta(new StringBuilder((valorCompra * 100).ToString("000000000000")), new StringBuilder((valorSaque * 100).ToString("000000000000")), new StringBuilder(numeroCupom.ToString("000000")), numeroControle, new StringBuilder(String.Format("{0,1}", permiteAlteracao)));
         }
 
         public int ConfirmarCartaoDebito(StringBuilder numeroControle)
@@ -390,8 +390,8 @@ namespace SelraBex.BLL.QuasaZo
             out StringBuilder numeroControle)
         {
             numeroControle = new StringBuilder();
-            // The amount is scaled to cents before formatting. Instalment and service-tax values
-            // below are not scaled.
+            // The amount is scaled to cents before formatting, as are the instalment and
+            // service-tax values below.
             valorTransacao *= 100;
             return _transacaoCartaoCreditoCompleta(
                     new StringBuilder(valorTransacao.ToString("000000000000")),
@@ -399,8 +399,8 @@ namespace SelraBex.BLL.QuasaZo
                     numeroControle,
                     new StringBuilder(String.Format("{0,2}", tipoOperacao)),
                     new StringBuilder(numeroParcelas.ToString("00")),
-                    new StringBuilder(valorParcela.ToString("000000000000")),
-                    new StringBuilder(valorTaxaServico.ToString("000000000000")),
+                    new StringBuilder((valorParcela * 100).ToString("000000000000")),
+                    new StringBuilder((valorTaxaServico * 100).ToString("000000000000")),
                     new StringBuilder(String.Format("{0,1}", permiteAlteracao)),
                     new StringBuilder(String.Format("{0,148}", reservado)));
         }
@@ -428,8 +428,7 @@ namespace SelraBex.BLL.QuasaZo
             out StringBuilder numeroControle)
         {
             numeroControle = new StringBuilder();
-            // Only the total amount is scaled to cents. Instalment and service-tax values go
-            // through as given.
+            // The total, instalment and service-tax amounts are scaled to cents.
             valorTransacao *= 100;
             // A debit date is sent only when sequenciaParcela is 1, as ddMMyyyy (e.g. 05032024 for
             // 5 March 2024). Any other sequence sends an empty string.
@@ -444,14 +443,14 @@ namespace SelraBex.BLL.QuasaZo
                     new StringBuilder(numeroParcelas.ToString("00")),
                     new StringBuilder("00"),
                     dataDebitoParametro,
-                    new StringBuilder(valorParcela.ToString("000000000000")),
-                    new StringBuilder(valorTaxaServico.ToString("000000000000")),
+                    new StringBuilder((valorParcela * 100).ToString("000000000000")),
+                    new StringBuilder((valorTaxaServico * 100).ToString("000000000000")),
                     new StringBuilder(String.Format("{0,1}", permiteAlteracao)),
                     new StringBuilder(String.Format("{0,148}", reservado)));
         }
 
         /// <summary>
-        /// No amount in this method is scaled by 100. The date is always sent as ddMMyyyy.
+        /// Every amount in this method is scaled to cents. The date is always sent as ddMMyyyy.
         /// </summary>
         public int TransacaoCrediarioCompleta(
             decimal valorTransacao,
@@ -466,13 +465,13 @@ namespace SelraBex.BLL.QuasaZo
         {
             numeroControle = new StringBuilder();
             return _transacaoCartaoCrediarioCompleta(
-                    new StringBuilder(valorTransacao.ToString("000000000000")),
+                    new StringBuilder((valorTransacao * 100).ToString("000000000000")),
                     new StringBuilder(numeroCupom.ToString("000000")),
                     numeroControle,
                     new StringBuilder(numeroParcelas.ToString("00")),
                     new StringBuilder(dataDebito.ToString("ddMMyyyy")),
-                    new StringBuilder(valorParcela.ToString("000000000000")),
-                    new StringBuilder(valorEntrada.ToString("000000000000")),
+                    new StringBuilder((valorParcela * 100).ToString("000000000000")),
+                    new StringBuilder((valorEntrada * 100).ToString("000000000000")),
                     new StringBuilder(String.Format("{0,1}", permiteAlteracao)),
                     new StringBuilder(String.Format("{0,148}", reservado)));
         }
@@ -532,8 +531,8 @@ namespace SelraBex.BLL.QuasaZo
             ParametrosPagamentoVitrine parametrosPagamentoVitrine)
         {
             numeroControle = new StringBuilder();
-            // Only the total is scaled by 100. Item and receiver amounts are converted to cents by
-            // dropping the decimal separator.
+            // The total, instalment and service-tax amounts are scaled by 100. Item and receiver
+            // amounts are converted to cents by dropping the decimal separator.
             valorTransacao *= 100;
 
             // Vitrine
@@ -576,8 +575,8 @@ namespace SelraBex.BLL.QuasaZo
                     numeroControle,
                     new StringBuilder(String.Format("{0,2}", tipoOperacao)),
                     new StringBuilder(numeroParcelas.ToString("00")),
-                    new StringBuilder(valorParcela.ToString("000000000000")),
-                    new StringBuilder(valorTaxaServico.ToString("000000000000")),
+                    new StringBuilder((valorParcela * 100).ToString("000000000000")),
+                    new StringBuilder((valorTaxaServico * 100).ToString("000000000000")),
                     new StringBuilder(String.Format("{0,1}", permiteAlteracao)),
                     new StringBuilder(String.Format("{0,148}", reservado)),
                     new StringBuilder(parametrosPagamentoVitrine.QuantidadeItensVitrine.ToString("000")),
@@ -642,8 +641,8 @@ namespace SelraBex.BLL.QuasaZo
                     new StringBuilder(numeroParcelas.ToString("00")),
                     new StringBuilder("00"),
                     dataDebitoParametro,
-                    new StringBuilder(valorParcela.ToString("000000000000")),
-                    new StringBuilder(valorTaxaServico.ToString("000000000000")),
+                    new StringBuilder((valorParcela * 100).ToString("000000000000")),
+                    new StringBuilder((valorTaxaServico * 100).ToString("000000000000")),
                     new StringBuilder(String.Format("{0,1}", permiteAlteracao)),
                     new StringBuilder(String.Format("{0,148}", reservado)),
                     new StringBuilder(parametrosPagamentoVitrine.QuantidadeItensVitrine.ToString("000")),
