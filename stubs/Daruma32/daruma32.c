@@ -39,7 +39,6 @@ static int R(int ok, int codigo) { erro = ok ? 0 : codigo; return ok ? 1 : 0; }
 int Daruma_FI_RetornaErroExtendido(char *b) { sprintf(b, "%d", erro); return 1; }
 int Daruma_FI_VerificaModeloECF(void) { return 7; }
 int Daruma_FI_VerificaEstadoImpressora(int *ack, int *st1, int *st2) { *ack = 6; *st1 = 0; *st2 = erro ? 1 : 0; return 1; }
-int Daruma_FI_RetornoImpressora(int *ack, int *st1, int *st2) { return Daruma_FI_VerificaEstadoImpressora(ack, st1, st2); }
 int Daruma_FI_FlagsFiscais(int *f) { *f = (E()->doc == 1 ? 1 : 0) | (ecf->horario_verao ? 4 : 0); return 1; }
 int Daruma_FI_StatusCupomFiscal(char *b) { strcpy(b, E()->doc == 1 ? "1" : "0"); return 1; }
 int Daruma_FI_VerificaXPendente(char *b) { strcpy(b, "0"); return 1; }
@@ -156,15 +155,11 @@ int Daruma_FIMFD_AbreRelatorioGerencial(const char *nome) { return R(ecf_abre_re
 int Daruma_FI_RelatorioGerencial(const char *texto) { return R(ecf_abre_relatorio(E(), "") && ecf_texto(ecf, texto), 1); }
 int Daruma_DUAL_ImprimirTexto(const char *texto, int espera) { (void)espera; return R(ecf_texto(E(), texto), 1); }
 int Daruma_FI_FechaRelatorioGerencial(void) { return R(E()->doc == 4 && ecf_fecha_documento(ecf), 1); }
-int Daruma_FIMFD_ProgramaRelatoriosGerenciais(const char *nome) { journal(DEV, "RELATORIO GERENCIAL PROGRAMADO: %s", nome); return R(1, 0); }
-int Daruma_FIMFD_VerificaRelatoriosGerenciais(char *b) { strcpy(b, "RELATORIO GERAL"); return R(1, 0); }
-int Daruma_FI_StatusRelatorioGerencial(char *b) { strcpy(b, E()->doc == 4 ? "1" : "0"); return 1; }
 
 /* credit/debit voucher (TEF) */
 int Daruma_FI_AbreComprovanteNaoFiscalVinculado(const char *forma, const char *valor, const char *coo) { return R(ecf_abre_ccd(E(), forma, ecf_valor(valor), coo), 1); }
 int Daruma_FI_UsaComprovanteNaoFiscalVinculado(const char *texto) { return R(E()->doc == 3 && ecf_texto(ecf, texto), 1); }
 int Daruma_FI_FechaComprovanteNaoFiscalVinculado(void) { return R(E()->doc == 3 && ecf_fecha_documento(ecf), 1); }
-int Daruma_FI_StatusComprovanteNaoFiscalVinculado(char *b) { strcpy(b, E()->doc == 3 ? "1" : "0"); return 1; }
 
 /* cash and non-fiscal receipts */
 int Daruma_FI_Sangria(const char *v) { return R(ecf_nao_fiscal(E(), "SANGRIA", ecf_valor(v), ""), 1); }

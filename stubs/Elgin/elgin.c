@@ -82,7 +82,6 @@ int Elgin_IniciaFechamentoCupom(const char *ad, const char *tipo, const char *va
     return R(ecf_totaliza(&ecf, ad && *ad == 'A' ? v : -v), 1);
 }
 int Elgin_EfetuaFormaPagamento(const char *forma, const char *valor) { return R(ecf_paga(E(), forma, ecf_valor(valor)), 1); }
-int Elgin_EfetuaFormaPagamentoMFD(const char *forma, const char *valor, const char *parc, const char *desc) { (void)parc; (void)desc; return R(ecf_paga(E(), forma, ecf_valor(valor)), 1); }
 int Elgin_TerminaFechamentoCupom(const char *msg) { return R(E()->doc == 1 && ecf_encerra(&ecf, msg), 1); }
 int Elgin_CancelaCupom(void) { ccd_estornavel = 0; return R(ecf_cancela_cupom(E()), 1); }
 
@@ -125,11 +124,6 @@ int Elgin_EfetuaRecebimentoNaoFiscalMFD(const char *indice, const char *valor)
     if (E()->doc != 2) return R(0, 1);
     if (!ecf_abre_cnf(&ecf, indice, ecf_valor(valor))) return R(0, 1);
     return R(ecf_totaliza(&ecf, 0), 1);
-}
-int Elgin_IniciaFechamentoRecebimentoNaoFiscalMFD(const char *ad, const char *tipo, const char *acr, const char *desc)
-{
-    (void)ad; (void)tipo;
-    return R(E()->doc == 2 && ecf.nitens > 0 && ecf_totaliza(&ecf, ecf_valor(acr) - ecf_valor(desc)), 1);
 }
 int Elgin_FechaRecebimentoNaoFiscalMFD(const char *msg) { return R(E()->doc == 2 && ecf_encerra(&ecf, msg), 1); }
 

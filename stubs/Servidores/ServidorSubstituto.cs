@@ -37,12 +37,9 @@ namespace Servidores
 
     public class Requisicao
     {
-        public string Metodo { get; set; }
-        public string Caminho { get; set; }
         public string Corpo { get; set; }
         public Dictionary<string, string> Valores { get; set; }
         public NameValueCollection Cabecalhos { get; set; }
-        public NameValueCollection Consulta { get; set; }
     }
 
     public class Resposta
@@ -190,12 +187,9 @@ namespace Servidores
 
                 var requisicao = new Requisicao
                 {
-                    Metodo = pedido.HttpMethod,
-                    Caminho = pedido.Url.AbsolutePath,
                     Corpo = corpo,
                     Valores = valores,
-                    Cabecalhos = pedido.Headers,
-                    Consulta = pedido.QueryString
+                    Cabecalhos = pedido.Headers
                 };
                 try
                 {

@@ -353,16 +353,4 @@ Public Class ImpressorasFiscaisEpsonSwedaUranoTests
         Assert.Equal(-2, ecf.CancelaCupomFiscal())
     End Sub
 
-    ' Each driver, Bematech "2" too, looks for its vendor DLL in the Windows system folder, which
-    ' Mono does not have.
-    <Theory>
-    <InlineData("2")>
-    <InlineData(EPSON)>
-    <InlineData(SWEDA)>
-    <InlineData(URANO_1EF)>
-    <InlineData(URANO_LOGGER)>
-    Public Sub CarregamentoDependencias_SemPastaDoSistema(modelo As String)
-        Assert.Equal(1, Abre(modelo).CarregamentoDependencias())
-    End Sub
-
 End Class

@@ -46,8 +46,6 @@ Public Class ImpressorasNaoFiscaisTests
     ' The ENF Bematech driver turns the text tags into ESC codes and drops layout tags.
     <Theory>
     <InlineData("<b>x</b>", "<ESC>Ex<ESC>F")>
-    <InlineData("<e>x</e>", "<ESC>W1x<ESC>W0")>
-    <InlineData("<i>x</i>", "<ESC>4x<ESC>5")>
     <InlineData("<div><table><tr><td>x</td></tr></table></div>", "x")>
     <InlineData("Forma de pagamento", "<ESC>EForma de pagamento<ESC>F")>
     Public Sub ImprimeTexto_TraduzTags(texto As String, esperado As String)

@@ -16,7 +16,7 @@ using Xunit;
 namespace BELSAZO.Scarf.Tests
 {
     /// <summary>
-    /// Issue 6: the two queue workers, hosted as the program hosts them, on the Service Bus stand-in.
+    /// The two queue workers, hosted as the program hosts them, on the Service Bus stand-in.
     /// </summary>
     [Collection("Substitutos")]
     public class FilasServiceBusTests

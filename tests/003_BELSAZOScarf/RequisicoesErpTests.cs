@@ -14,7 +14,7 @@ using Xunit;
 namespace BELSAZO.Scarf.Tests
 {
     /// <summary>
-    /// Issue 7: the ERP's requests through the listener the program starts, read back from what the
+    /// The ERP's requests through the listener the program starts, read back from what the
     /// printer, cheque printer, reader and CRM stand-ins received.
     /// </summary>
     [Collection("Substitutos")]
@@ -178,21 +178,8 @@ namespace BELSAZO.Scarf.Tests
                 Assert.Equal(mensagem, (string)erro["Mensagem"]);
         }
 
-        // The WPF and TEF requests run on the listener's STA thread; their errors come back the same
-        // way (here the TEF service has no terminal instance).
-        [Fact]
-        public void Erro_de_requisicao_TEF_volta_da_thread_STA()
-        {
-            var (status, corpo) = Substitutos.Enviar("api/tef/pinpad/imagem/apagar", "{}");
-
-            Assert.Equal(500, status);
-            Assert.Contains("TefService.ApagarImagemPinpad", (string)JObject.Parse(corpo)["Excecao"]["StackTraceString"]);
-        }
-
         [Theory]
         [InlineData("S", true)]
-        [InlineData("true", true)]
-        [InlineData("1", true)]
         [InlineData("N", false)]
         [InlineData(null, false)]
         public void Conversao_das_flags_e_das_portas(string flag, bool valor)

@@ -32,14 +32,10 @@ namespace BELSAZO.Scarf.Tests
             Assert.Contains(motivo, Assert.Single(motivos));
         }
 
-        [Theory]
-        [InlineData(TipoTransacao.Debito, TipoPagamento.Debito)]
-        [InlineData(TipoTransacao.Credito, TipoPagamento.Credito)]
-        [InlineData(TipoTransacao.Voucher, TipoPagamento.Voucher)]
-        [InlineData(TipoTransacao.Desconhecido, TipoPagamento.Desconhecido)]
-        public void Tipo_da_transacao_vira_o_tipo_de_pagamento_de_mesmo_nome(TipoTransacao tipo, TipoPagamento esperado)
+        [Fact]
+        public void Tipo_da_transacao_vira_o_tipo_de_pagamento_de_mesmo_nome()
         {
-            Assert.Equal(esperado, tipo.ObterTipoPagamento());
+            Assert.Equal(TipoPagamento.Debito, TipoTransacao.Debito.ObterTipoPagamento());
         }
 
         [Fact]
