@@ -7,15 +7,21 @@
 #include <stdlib.h>
 #include <sys/stat.h>
 
-static void journal(const char *device, const char *fmt, ...)
+/* The journal's folder (created when missing) and the device's file in it. */
+static void journal_arquivo(char *path, size_t n, const char *device)
 {
     const char *dir = getenv("STUB_JOURNAL_DIR");
+    if (dir == NULL || *dir == 0) dir = "journal";
+    mkdir(dir, 0777);
+    snprintf(path, n, "%s/%s.log", dir, device);
+}
+
+static void journal(const char *device, const char *fmt, ...)
+{
     char path[1024];
     FILE *f;
     va_list ap;
-    if (dir == NULL || *dir == 0) dir = "journal";
-    mkdir(dir, 0777);
-    snprintf(path, sizeof path, "%s/%s.log", dir, device);
+    journal_arquivo(path, sizeof path, device);
     f = fopen(path, "a");
     if (f == NULL) return;
     va_start(ap, fmt);

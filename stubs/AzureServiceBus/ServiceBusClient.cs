@@ -63,13 +63,11 @@ namespace Azure.Messaging.ServiceBus
 
     public class ProcessErrorEventArgs
     {
-        internal ProcessErrorEventArgs(Exception exception, string entityPath)
+        internal ProcessErrorEventArgs(Exception exception)
         {
             Exception = exception;
-            EntityPath = entityPath;
         }
 
         public Exception Exception { get; }
-        public string EntityPath { get; }
     }
 }

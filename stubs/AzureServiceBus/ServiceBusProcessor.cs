@@ -129,7 +129,7 @@ namespace Azure.Messaging.ServiceBus
             }
             catch (Exception ex)
             {
-                await ProcessErrorAsync(new ProcessErrorEventArgs(ex, EntityPath));
+                await ProcessErrorAsync(new ProcessErrorEventArgs(ex));
             }
 
             if (concluida)

@@ -6,7 +6,7 @@
 
 #define DISPOSITIVO "BEMADP32"
 
-static int aberta = 0, travado = 0;
+static int aberta = 0;
 
 int Bematech_DP_IniciaPorta(const char *porta)
 {
@@ -17,9 +17,7 @@ int Bematech_DP_IniciaPorta(const char *porta)
 
 int Bematech_DP_TravaDocumento(int trava)
 {
-    if (!aberta) return 0;
-    travado = trava;
-    return 1;
+    return aberta;
 }
 
 int Bematech_DP_ImprimeCheque(const char *banco, const char *valor, const char *favorecido,

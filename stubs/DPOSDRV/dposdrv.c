@@ -86,11 +86,9 @@ typedef struct {
 } Transacao;
 
 static Transacao trans[512];
-static int ntrans, inicializado, finalizado = 1, modoDesfazimento;
+static int ntrans, inicializado, modoDesfazimento;
 static char pdv[4] = "001", cupons[512] = "cupons", ultimoCupom[600];
 static char logBase[256], logEstendido[256];
-static struct { int codigo; char valor[64]; } parametros[32];
-static int nparametros;
 
 /* ---------- operator (callbacks) ---------- */
 
@@ -430,18 +428,21 @@ static int leCartao(Transacao *t, int pedeCodigoSeguranca)
 }
 
 /* Receivers of a split: records of 12-digit cents + 14-digit CNPJ + "0"; they must add up to the total. */
+static long valorRecebedor(const char *recebedores, int i)
+{
+    char v[13];
+    memcpy(v, recebedores + i * 27, 12);
+    v[12] = 0;
+    return atol(v);
+}
+
 static int splitValido(long total, const char *qtdItens, const char *itens, const char *qtdRecebedores, const char *recebedores)
 {
     int n = atoi(qtdRecebedores), i;
     long soma = 0;
     if (atoi(qtdItens) <= 0 || (int)strlen(itens) != atoi(qtdItens) * 50) return 0;
     if (n <= 0 || (int)strlen(recebedores) != n * 27) return 0;
-    for (i = 0; i < n; i++) {
-        char v[13];
-        memcpy(v, recebedores + i * 27, 12);
-        v[12] = 0;
-        soma += atol(v);
-    }
+    for (i = 0; i < n; i++) soma += valorRecebedor(recebedores, i);
     return soma == total;
 }
 
@@ -482,11 +483,7 @@ static int transacaoCartao(const char *tipo, const char *titulo, const char *val
         if (split) {
             int i, q = atoi(split[2]);
             for (i = 0; i < q; i++) {
-                char v[13];
-                long c;
-                memcpy(v, split[3] + i * 27, 12);
-                v[12] = 0;
-                c = atol(v);
+                long c = valorRecebedor(split[3], i);
                 snprintf(extra + strlen(extra), sizeof extra - strlen(extra), "RECEBEDOR %.14s R$ %ld,%02ld\n", split[3] + i * 27 + 12, c / 100, c % 100);
             }
         }
@@ -545,27 +542,20 @@ int TransacaoCartaoCompraSaqueCompleta(char *valorCompra, char *valorSaque, char
 
 /* ---------- confirmation, undo, finalisation ---------- */
 
-static int confirmaControle(const char *funcao, const char *controle)
+/* A pending transaction moves to the new state (confirmed or undone); one already there answers OK again. */
+static int encerraPendente(const char *funcao, const char *controle, int novo)
 {
     Transacao *t = procura(atoi(controle));
     journal("DPOSDRV", "%s(%s) %s", funcao, controle, t ? NOME_ESTADO[t->estado] : "nao encontrada");
     if (t == NULL) return RET_NAO_ENCONTRADA;
-    if (t->estado == PENDENTE) t->estado = CONFIRMADA;
-    return t->estado == CONFIRMADA ? RET_OK : RET_NEGADA;
+    if (t->estado == PENDENTE) t->estado = novo;
+    return t->estado == novo ? RET_OK : RET_NEGADA;
 }
 
-int ConfirmaCartaoCredito(char *controle) { return confirmaControle("ConfirmaCartaoCredito", controle); }
-int ConfirmaCartaoDebito(char *controle) { return confirmaControle("ConfirmaCartaoDebito", controle); }
-int ConfirmaCartaoVoucher(char *controle) { return confirmaControle("ConfirmaCartaoVoucher", controle); }
-
-int DesfazCartao(char *controle)
-{
-    Transacao *t = procura(atoi(controle));
-    journal("DPOSDRV", "DesfazCartao(%s) %s", controle, t ? NOME_ESTADO[t->estado] : "nao encontrada");
-    if (t == NULL) return RET_NAO_ENCONTRADA;
-    if (t->estado == PENDENTE) t->estado = DESFEITA;
-    return t->estado == DESFEITA ? RET_OK : RET_NEGADA;
-}
+int ConfirmaCartaoCredito(char *controle) { return encerraPendente("ConfirmaCartaoCredito", controle, CONFIRMADA); }
+int ConfirmaCartaoDebito(char *controle) { return encerraPendente("ConfirmaCartaoDebito", controle, CONFIRMADA); }
+int ConfirmaCartaoVoucher(char *controle) { return encerraPendente("ConfirmaCartaoVoucher", controle, CONFIRMADA); }
+int DesfazCartao(char *controle) { return encerraPendente("DesfazCartao", controle, DESFEITA); }
 
 int FinalizaTransacao(void)
 {
@@ -723,11 +713,10 @@ int InicializaDPOS(void)
 {
     Transacao *t;
     carregaIni();
-    t = nova(inicializado && !finalizado ? "REI" : "INI", 0);
+    t = nova(inicializado ? "REI" : "INI", 0);
     t->estado = CONFIRMADA;
     gravaLog(t);
     inicializado = 1;
-    finalizado = 0;
     journal("DPOSDRV", "InicializaDPOS PDV=%s CUPONS=%s (%s)", pdv, cupons, t->tipo);
     return RET_OK;
 }
@@ -737,7 +726,6 @@ int FinalizaDPOS(void)
     Transacao *t = nova("FIM", 0);
     t->estado = CONFIRMADA;
     gravaLog(t);
-    finalizado = 1;
     inicializado = 0;
     journal("DPOSDRV", "FinalizaDPOS");
     return RET_OK;
@@ -764,13 +752,7 @@ int ConfiguraFluxoExternoQUASAZO5(void)
 
 int DefineParametroTransacao(int codigo, const char *valor, int tamanho)
 {
-    int i;
-    for (i = 0; i < nparametros && parametros[i].codigo != codigo; i++);
-    if (i == 32) return RET_NEGADA;
-    if (i == nparametros) nparametros++;
-    parametros[i].codigo = codigo;
-    snprintf(parametros[i].valor, sizeof parametros[i].valor, "%.*s", tamanho, valor ? valor : "");
-    journal("DPOSDRV", "DefineParametroTransacao(%d, %s)", codigo, parametros[i].valor);
+    journal("DPOSDRV", "DefineParametroTransacao(%d, %.*s)", codigo, tamanho, valor ? valor : "");
     return RET_OK;
 }
 

@@ -2,8 +2,6 @@
 // ImpressaoNaoFiscalService calls. PrintImage turns the picture into a real 1-bit raster.
 using SixLabors.ImageSharp;
 using SixLabors.ImageSharp.PixelFormats;
-using SixLabors.ImageSharp.Processing;
-using System;
 using System.IO;
 
 namespace ESCPOS_NET.Emitters
@@ -17,17 +15,14 @@ namespace ESCPOS_NET.Emitters
         public byte[] Enable() => new byte[] { 0x1B, 0x3D, 0x01 };
 
         /// <summary>
-        /// Legacy: GS v 0 raster (normal density when hiDPI, else quadruple). Otherwise the
-        /// graphics buffer: GS 8 L store (fn 112, colour 1..4) then GS ( L print (fn 50). A dot is
-        /// black where the pixel is opaque and dark. maxWidth above 0 scales wider pictures down.
+        /// The legacy GS v 0 raster (normal density when hiDPI, else quadruple), the form the only
+        /// caller asks for (legacy, no maximum width, colour 1). A dot is black where the pixel is
+        /// opaque and dark.
         /// </summary>
         public byte[] PrintImage(byte[] image, bool isHiDPI, bool isLegacy, int maxWidth = -1, int color = 1)
         {
             using (var imagem = Image.Load<Rgba32>(image))
             {
-                if (maxWidth > 0 && imagem.Width > maxWidth)
-                    imagem.Mutate(ctx => ctx.Resize(maxWidth, Math.Max(1, imagem.Height * maxWidth / imagem.Width)));
-
                 int largura = imagem.Width, altura = imagem.Height, bytesPorLinha = (largura + 7) / 8;
                 var raster = new byte[bytesPorLinha * altura];
                 for (int y = 0; y < altura; y++)
@@ -39,19 +34,8 @@ namespace ESCPOS_NET.Emitters
                     }
 
                 var saida = new MemoryStream();
-                if (isLegacy)
-                {
-                    saida.Write(new byte[] { 0x1D, 0x76, 0x30, (byte)(isHiDPI ? 0 : 3), (byte)bytesPorLinha, (byte)(bytesPorLinha >> 8), (byte)altura, (byte)(altura >> 8) }, 0, 8);
-                    saida.Write(raster, 0, raster.Length);
-                }
-                else
-                {
-                    int tamanho = 10 + raster.Length;
-                    byte escala = (byte)(isHiDPI ? 1 : 2);
-                    saida.Write(new byte[] { 0x1D, 0x38, 0x4C, (byte)tamanho, (byte)(tamanho >> 8), (byte)(tamanho >> 16), (byte)(tamanho >> 24), 48, 112, 48, escala, escala, (byte)(48 + color), (byte)largura, (byte)(largura >> 8), (byte)altura, (byte)(altura >> 8) }, 0, 17);
-                    saida.Write(raster, 0, raster.Length);
-                    saida.Write(new byte[] { 0x1D, 0x28, 0x4C, 2, 0, 48, 50 }, 0, 7);
-                }
+                saida.Write(new byte[] { 0x1D, 0x76, 0x30, (byte)(isHiDPI ? 0 : 3), (byte)bytesPorLinha, (byte)(bytesPorLinha >> 8), (byte)altura, (byte)(altura >> 8) }, 0, 8);
+                saida.Write(raster, 0, raster.Length);
                 return saida.ToArray();
             }
         }

@@ -5,14 +5,13 @@
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
+#include "journal.h"
 
 int DLLReadLeMemorias(char *portaSerial, char *nomeArquivo, char *serieEcf, char *aguardaConcluirLeitura)
 {
-    const char *dir = getenv("STUB_JOURNAL_DIR");
     char caminho[1024], linha[4096];
     FILE *fita, *dump;
-    if (dir == NULL || *dir == 0) dir = "journal";
-    snprintf(caminho, sizeof caminho, "%s/Urano_Logger_II.log", dir);
+    journal_arquivo(caminho, sizeof caminho, "Urano_Logger_II");
     dump = fopen(nomeArquivo, "w");
     if (dump == NULL) return 0;
     fprintf(dump, "TDM %s %s\n", serieEcf, portaSerial);

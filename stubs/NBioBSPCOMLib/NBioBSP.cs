@@ -12,7 +12,6 @@ namespace NBioBSPCOMLib
 {
     public interface IExtraction
     {
-        int ErrorCode { get; }
         string TextEncodeFIR { get; }
         void Enroll(object payload);
         void Capture(int purpose);
@@ -33,11 +32,9 @@ namespace NBioBSPCOMLib
         internal const int ERRO_FIR_INVALIDO = 0x201;
         internal const int ERRO_USUARIO_NAO_IDENTIFICADO = 0x601;
 
-        private readonly Leitor leitor;
-
         public NBioBSP()
         {
-            leitor = new Leitor(this);
+            var leitor = new Leitor(this);
             Device = leitor;
             Extraction = new Extracao(this, leitor);
             IndexSearch = new BuscaIndexada(this);
@@ -101,7 +98,6 @@ namespace NBioBSPCOMLib
 
         public Extracao(NBioBSP bsp, Leitor leitor) { this.bsp = bsp; this.leitor = leitor; }
 
-        public int ErrorCode { get; private set; }
         public string TextEncodeFIR { get; private set; }
 
         public void Enroll(object payload) => Ler();
@@ -111,7 +107,7 @@ namespace NBioBSPCOMLib
         private void Ler()
         {
             TextEncodeFIR = string.IsNullOrEmpty(leitor.Dedo) ? null : NBioBSP.CodificarFIR(leitor.Dedo);
-            ErrorCode = bsp.ErrorCode = TextEncodeFIR == null ? NBioBSP.ERRO_DISPOSITIVO_NAO_ABERTO : NBioBSP.SEM_ERRO;
+            bsp.ErrorCode = TextEncodeFIR == null ? NBioBSP.ERRO_DISPOSITIVO_NAO_ABERTO : NBioBSP.SEM_ERRO;
         }
     }
 

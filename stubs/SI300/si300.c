@@ -9,14 +9,11 @@
 
 #define DISPOSITIVO "SI300"
 
-static char porta[256] = "";
-
 int SI300_eBuscarPortaVelocidade(void) { return 1; }
 
 int SI300_regPortaComunicacao(char *valor)
 {
-    strncpy(porta, valor, sizeof porta - 1);
-    journal(DISPOSITIVO, "[PORTA %s]", porta);
+    journal(DISPOSITIVO, "[PORTA %s]", valor);
     return 0;
 }
 

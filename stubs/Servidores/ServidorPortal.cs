@@ -23,7 +23,7 @@ namespace Servidores
 {
     public partial class ServidorSubstituto
     {
-        private readonly ConcurrentDictionary<string, string> _sessoesPortal = new ConcurrentDictionary<string, string>();
+        private readonly ConcurrentDictionary<string, JObject> _sessoesPortal = new ConcurrentDictionary<string, JObject>();
         private readonly ConcurrentDictionary<string, JObject> _empresasPortal = new ConcurrentDictionary<string, JObject>();
 
         public string PastaUsuariosPortal => Pasta(Path.Combine("portal", "usuarios"));
@@ -50,7 +50,7 @@ namespace Servidores
                 return Resposta.Json(new { MensagemErro = "Usuário ou senha inválidos." });
 
             string token = Guid.NewGuid().ToString();
-            _sessoesPortal[token] = login;
+            _sessoesPortal[token] = usuario;
             var dadosUsuario = (JObject)usuario["Usuario"];
             dadosUsuario["Login"] = login;
             return Resposta.Json(new { Usuario = dadosUsuario, TokenTemporario = token, Portais = usuario["Portais"] });
@@ -60,10 +60,9 @@ namespace Servidores
         private Resposta SelecionarEmpresaPortal(Requisicao requisicao)
         {
             var corpo = JObject.Parse(requisicao.Corpo);
-            if (!_sessoesPortal.TryGetValue((string)corpo["tokenTemporario"] ?? "", out string login))
+            if (!_sessoesPortal.TryGetValue((string)corpo["tokenTemporario"] ?? "", out JObject usuario))
                 return Resposta.Json(new { MensagemErro = "Sessão expirada. Faça o login novamente." });
 
-            var usuario = JObject.Parse(File.ReadAllText(Path.Combine(PastaUsuariosPortal, login + ".json")));
             var empresa = usuario["Portais"].SelectMany(p => p["Empresas"]).FirstOrDefault(e => (int)e["Id"] == (int)corpo["idEmpresa"]);
             if (empresa == null)
                 return Resposta.Json(new { MensagemErro = "Empresa não encontrada para o usuário." });

@@ -70,7 +70,6 @@ namespace Servidores
 
         private readonly List<Rota> _rotas;
         private HttpListener _ouvinte;
-        private Thread _laco;
 
         public int Porta { get; }
         public string PastaDados { get; }
@@ -97,8 +96,7 @@ namespace Servidores
             _ouvinte = new HttpListener();
             _ouvinte.Prefixes.Add(Endereco);
             _ouvinte.Start();
-            _laco = new Thread(Escutar) { IsBackground = true, Name = "ServidorSubstituto" };
-            _laco.Start();
+            new Thread(Escutar) { IsBackground = true, Name = "ServidorSubstituto" }.Start();
         }
 
         public void Parar()
