@@ -360,7 +360,7 @@ static int ecf_reducao_z(ecf_t *e)
     return 1;
 }
 
-/* prints a fiscal-memory reading (mf = 1) or a detail-tape mirror (mf = 0) and returns its text */
+/* the text of a fiscal-memory reading or a detail-tape mirror: title, period and the last Z's counters */
 static void ecf_texto_memoria(ecf_t *e, char *out, size_t n, const char *titulo, const char *inicial, const char *final)
 {
     snprintf(out, n,
@@ -427,15 +427,13 @@ static int ecf_extensao_cat52(char *ext, int d, int m, int a)
 static void ecf_dados_z_mfd(ecf_t *e, char *out, size_t n)
 {
     char tot[16 * 14 + 1], cod[16 * 4 + 1], data[16];
-    struct tm tm;
     int i;
     size_t k;
     for (i = 0; i < 16; i++) {
         snprintf(tot + i * 14, 15, "%014lld", ecf_cent(e->z_aliq[i]));
         snprintf(cod + i * 4, 5, "%04d", ecf_taxas[i]);
     }
-    localtime_r(&e->z_quando, &tm);
-    strftime(data, sizeof data, "%d%m%y", &tm);
+    ecf_data_hora_z(e, data, NULL);
     k = snprintf(out, n, "00,%04d,%04d,%06d,%06d,%06d,%06d,%04d,%04d,%04d,%04d,%04d,%04d,%06d,%04d,%018lld,%s",
                  e->z_cro, e->z_crz, e->z_coo, e->gnf, e->ccf, e->grg, e->cfc, e->nfc, e->cdc, 0, 0, 0, e->z_coo_inicial, e->z_cro,
                  ecf_cent(e->z_gt), tot);

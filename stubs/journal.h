@@ -6,6 +6,7 @@
 #include <stdarg.h>
 #include <stdlib.h>
 #include <sys/stat.h>
+#include <time.h>
 
 /* The journal's folder (created when missing) and the device's file in it. */
 static void journal_arquivo(char *path, size_t n, const char *device)
@@ -14,6 +15,13 @@ static void journal_arquivo(char *path, size_t n, const char *device)
     if (dir == NULL || *dir == 0) dir = "journal";
     mkdir(dir, 0777);
     snprintf(path, n, "%s/%s.log", dir, device);
+}
+
+/* The local date and time now, in the strftime format given. */
+static void hora_local(const char *fmt, char *saida, size_t n)
+{
+    time_t t = time(NULL);
+    strftime(saida, n, fmt, localtime(&t));
 }
 
 static void journal(const char *device, const char *fmt, ...)

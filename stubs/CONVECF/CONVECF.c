@@ -34,12 +34,6 @@ struct reducao { long crz, coo, cro, cooInicial; char data[7], hora[7]; long lon
 static struct reducao ultima;
 static int temReducao;
 
-static void agora(const char *fmt, char *saida, size_t n)
-{
-    time_t t = time(NULL);
-    strftime(saida, n, fmt, localtime(&t));
-}
-
 /* "12,50", "1.234,56" ou "1250" (centavos quando casas = 2 e sem vírgula) → centavos */
 static long long centavos(const char *s)
 {
@@ -71,7 +65,7 @@ static int abre(int tipo, const char *nome)
     if (doc) return ERRO;
     doc = tipo; coo++; emPagamento = 0;
     totalDoc = pago = totalAjuste = 0; nItens = 0;
-    agora("%d/%m/%Y %H:%M:%S", data, sizeof data);
+    hora_local("%d/%m/%Y %H:%M:%S", data, sizeof data);
     journal(DEV, "COO %06ld %s %s", coo, data, nome);
     return OK;
 }
@@ -111,7 +105,7 @@ int ECF_NumeroSerieMFD(char *b) { strcpy(b, "SW120000000000067890"); return OK; 
 int ECF_NumeroIntervencoes(char *b) { sprintf(b, "%04ld", cro); return OK; }
 int ECF_SubTotal(char *b) { sprintf(b, "%014lld", doc ? totalDoc : 0); return OK; }
 int ECF_UltimoItemVendido(char *b) { sprintf(b, "%04d", nItens); return OK; }
-int ECF_DataHoraImpressora(char *data, char *hora) { agora("%d%m%y", data, 7); agora("%H%M%S", hora, 7); return OK; }
+int ECF_DataHoraImpressora(char *data, char *hora) { hora_local("%d%m%y", data, 7); hora_local("%H%M%S", hora, 7); return OK; }
 int ECF_VerificaIndiceAliquotasIss(char *b) { strcpy(b, "04"); return OK; }
 
 int ECF_LerAliquotasComIndice(char *b)
@@ -195,7 +189,7 @@ int ECF_ReducaoZ(char **data, char **hora)
     if (!abre(0, "REDUCAO Z")) return ERRO;
     crz++;
     ultima.crz = crz; ultima.coo = coo; ultima.cro = cro; ultima.cooInicial = cooInicialDia;
-    agora("%d%m%y", ultima.data, 7); agora("%H%M%S", ultima.hora, 7);
+    hora_local("%d%m%y", ultima.data, 7); hora_local("%H%M%S", ultima.hora, 7);
     ultima.vendaBruta = vendaBrutaDia; ultima.gt = gt; ultima.descontos = descontosDia; ultima.cancelamentos = cancelamentosDia;
     memcpy(ultima.base, baseAliquota, sizeof baseAliquota);
     memset(baseAliquota, 0, sizeof baseAliquota);

@@ -69,12 +69,6 @@ static long long moeda(const char *s)
     return neg ? -v : v;
 }
 
-static void agora(const char *fmt, char *saida, size_t n)
-{
-    time_t t = time(NULL);
-    strftime(saida, n, fmt, localtime(&t));
-}
-
 static void retorna(const char *nome, const char *fmt, long long v)
 {
     snprintf(retornoNome, sizeof retornoNome, "%s", nome);
@@ -94,7 +88,7 @@ static int abreDocumento(int tipo, const char *nome)
     if (diaFechado) { diaFechado = 0; cooInicialDia = coo + 1; }
     doc = tipo; coo++;
     totalDoc = pago = 0; nItens = 0;
-    agora("%d/%m/%Y %H:%M:%S", data, sizeof data);
+    hora_local("%d/%m/%Y %H:%M:%S", data, sizeof data);
     journal(DEV, "COO %06ld %s %s", coo, data, nome);
     return 0;
 }
@@ -201,7 +195,7 @@ static int leitura(const char *comando)
         int ehData = comando[2] == 'D';
         nome = param(ehData ? "NomeData" : "NomeHora");
         if (nome == NULL) return ERRO_PARAM_AUSENTE;
-        if (strcmp(nome, "Data") == 0 || strcmp(nome, "Hora") == 0) agora(ehData ? "%d/%m/%Y" : "%H:%M:%S", v, sizeof v);
+        if (strcmp(nome, "Data") == 0 || strcmp(nome, "Hora") == 0) hora_local(ehData ? "%d/%m/%Y" : "%H:%M:%S", v, sizeof v);
         else if ((r = reducao(atol(strchr(nome, '[') ? strchr(nome, '[') + 1 : "0")))) snprintf(v, sizeof v, "%s", ehData ? r->data : r->hora);
         else return ERRO_REGISTRADOR;
         snprintf(retornoNome, sizeof retornoNome, ehData ? "ValorData" : "ValorHora");
@@ -368,7 +362,7 @@ static int executa(const char *c)
         if (z && nReducoes < 200) {
             struct reducao *rz = &reducoes[nReducoes++];
             rz->crz = crz; rz->coo = coo; rz->cro = cro; rz->cooInicial = cooInicialDia;
-            agora("%d/%m/%Y", rz->data, sizeof rz->data); agora("%H:%M:%S", rz->hora, sizeof rz->hora);
+            hora_local("%d/%m/%Y", rz->data, sizeof rz->data); hora_local("%H:%M:%S", rz->hora, sizeof rz->hora);
             rz->vendaBruta = vendaBrutaDia; rz->gt = gt; rz->descontos = descontosDia; rz->acrescimos = acrescimosDia;
             rz->cancelamentos = cancelamentosDia;
             memcpy(rz->base, baseAliquota, sizeof baseAliquota);

@@ -25,14 +25,6 @@ static const char *conteudo(const char *texto, const char *tag, int *tamanho)
     return ini;
 }
 
-/* Settings the ENF driver writes (port, speed, file folders). Weak: the definition in ecf.c,
-   shared with the ECF driver, takes its place when that file is built into the library. */
-__attribute__((weak)) int regAlterarValor_Daruma(char *chave, char *valor)
-{
-    journal(DISPOSITIVO, "[%s = %s]", chave, valor);
-    return 1;
-}
-
 int regLinhasGuilhotina_DUAL_DarumaFramework(char *linhas)
 {
     linhasGuilhotina = atoi(linhas);

@@ -62,11 +62,9 @@ int rRetornarInformacao_ECF_Daruma(const char *indice, char *b)
     case 30: sprintf(b, "%06d", ecf.ccf); break;
     case 33: sprintf(b, "%06d", ecf.grg); break;
     case 37: sprintf(b, "%04d", ecf.nfc); break;
-    case 39: sprintf(b, "%04d", ecf.cfc); break;
     case 45: sprintf(b, "%04d", ecf.cdc); break;
     case 46: sprintf(b, "%d", ecf.doc == 1 || ecf.ultimo_doc == 1 ? 1 : ecf.doc == 2 || ecf.ultimo_doc == 2 ? 2 : 0); break;
     case 47: sprintf(b, "%012lld", ecf_cent(ecf_subtotal(&ecf))); break;
-    case 56: sprintf(b, "%d", ecf.doc); break;
     case 78: strcpy(b, ecf.serie); break;
     case 103: sprintf(b, "%05lld", ecf_cent(ecf_livre_mf(&ecf))); break;
     case 107: sprintf(b, "%03d", ecf.caixa); break;
@@ -181,14 +179,6 @@ int iRGAbrir_ECF_Daruma(const char *nome) { return R(ecf_abre_relatorio(E(), nom
 int iRGAbrirPadrao_ECF_Daruma(void) { return R(ecf_abre_relatorio(E(), "RELATORIO GERAL"), 78); }
 int iRGImprimirTexto_ECF_Daruma(const char *texto) { return R(E()->doc == 4 && ecf_texto(&ecf, texto), 88); }
 int iRGFechar_ECF_Daruma(void) { return R(E()->doc == 4 && ecf_fecha_documento(&ecf), 88); }
-int rLerRG_ECF_Daruma(char *b) { strcpy(b, "RELATORIO GERAL"); return R(1, 0); }
-int iImprimirCodigoBarras_ECF_Daruma(const char *tipo, const char *l, const char *a, const char *txt, const char *codigo, const char *o, const char *livre)
-{
-    (void)l; (void)a; (void)txt; (void)o; (void)livre;
-    if (E()->doc != 4) return R(0, 88);
-    journal(DEV, "  [%s %s]", tipo, codigo);
-    return R(1, 0);
-}
 
 /* reports, cash */
 int iLeituraX_ECF_Daruma(void) { return R(ecf_leitura_x(E()), 78); }

@@ -45,12 +45,6 @@ struct reducao { long crz, coo, cro; char data[9]; long long vendaBruta, gt; };
 static struct reducao reducoes[500];
 static int nReducoes;
 
-static void agora(const char *fmt, char *saida, size_t n)
-{
-    time_t t = time(NULL);
-    strftime(saida, n, fmt, localtime(&t));
-}
-
 /* ddMMyyyy → yyyyMMdd, so that dates compare as text */
 static void dataAmd(char *amd, const char *dma)
 {
@@ -62,7 +56,7 @@ static void registraDoc(const char *tipo, long long valor)
     if (nDocs >= 2000) return;
     docs[nDocs].coo = coo;
     snprintf(docs[nDocs].tipo, sizeof docs[nDocs].tipo, "%s", tipo);
-    agora("%Y%m%d", docs[nDocs].data, 9);
+    hora_local("%Y%m%d", docs[nDocs].data, 9);
     docs[nDocs].valor = valor;
     nDocs++;
 }
@@ -98,7 +92,7 @@ int EPSON_RelatorioFiscal_Abrir_Jornada(void)
     if (doc || jornada || zPendente) return ERRO_ESTADO;
     jornada = 1;
     coo++;
-    agora("%d/%m/%Y %H:%M:%S", data, sizeof data);
+    hora_local("%d/%m/%Y %H:%M:%S", data, sizeof data);
     journal(DEV, "COO %06ld LEITURA X - ABERTURA DA JORNADA %s", coo, data);
     registraDoc("LEITURA X", 0);
     return OK;
@@ -298,7 +292,7 @@ int EPSON_NaoFiscal_Fechar_Relatorio_Gerencial(int cortarPapel)
 static void textoLeituraX(char *saida, size_t n)
 {
     char data[24];
-    agora("%d/%m/%Y %H:%M:%S", data, sizeof data);
+    hora_local("%d/%m/%Y %H:%M:%S", data, sizeof data);
     snprintf(saida, n, "COO %06ld LEITURA X %s CRZ %04ld CRO %04ld GT %lld,%02lld VENDA BRUTA %lld,%02lld",
              coo, data, crz, cro, gt / 100, gt % 100, vendaBrutaDia / 100, vendaBrutaDia % 100);
 }
@@ -332,7 +326,7 @@ int EPSON_RelatorioFiscal_RZ(char *novaData, char *novoHorario, int horarioVerao
         strcat(bases, campo);
         if (a) a->base = 0;
     }
-    agora("%d%m%Y%H%M%S", data, sizeof data);
+    hora_local("%d%m%Y%H%M%S", data, sizeof data);
     /* 1 data e hora, 15 CRZ, 21 CCF, 27 COO, 33 CRO, 87 venda bruta, 105-241 totais, 258 alíquotas, 384 bases, fim: data */
     snprintf(ultimaRZ, sizeof ultimaRZ,
              "%.14s%06ld%06ld%06ld%06ld%048d%018lld%017lld%017lld%017lld%017lld%017lld%017lld%017lld%017lld%017lld%s000000%s",
@@ -342,7 +336,7 @@ int EPSON_RelatorioFiscal_RZ(char *novaData, char *novoHorario, int horarioVerao
     strncat(ultimaRZ, data, 8);
     if (nReducoes < 500) {
         reducoes[nReducoes].crz = crz; reducoes[nReducoes].coo = coo; reducoes[nReducoes].cro = cro;
-        agora("%Y%m%d", reducoes[nReducoes].data, 9);
+        hora_local("%Y%m%d", reducoes[nReducoes].data, 9);
         reducoes[nReducoes].vendaBruta = vendaBrutaDia; reducoes[nReducoes].gt = gt;
         nReducoes++;
     }
@@ -495,7 +489,7 @@ int EPSON_NaoFiscal_Fechar_CCD(int cortarPapel)
 int EPSON_Obter_Informacao_Ultimo_Documento(char *buffer)
 {
     char data[16];
-    agora("%d%m%Y%H%M%S", data, sizeof data);
+    hora_local("%d%m%Y%H%M%S", data, sizeof data);
     sprintf(buffer, "%02d%06ld%.14s%c", ultimoDocCancelado ? 0 : ultimoDoc, coo, data, doc ? '1' : '0');
     return OK;
 }
@@ -530,7 +524,7 @@ int EPSON_Obter_Estado_ImpressoraEX(char *estadoImpressora, char *estadoFiscal, 
 
 int EPSON_Obter_Hora_Relogio(char *buffer)
 {
-    agora("%d%m%Y%H%M%S", buffer, 15);
+    hora_local("%d%m%Y%H%M%S", buffer, 15);
     return OK;
 }
 
@@ -543,7 +537,7 @@ int EPSON_Obter_Numero_ECF_Loja(char *buffer)
 int EPSON_Obter_Dados_Jornada(char *buffer)
 {
     char data[16];
-    agora("%d%m%Y%H%M%S", data, sizeof data);
+    hora_local("%d%m%Y%H%M%S", data, sizeof data);
     /* 65: Z pendente, 66: dia anterior não fechado, 67: jornada a abrir */
     sprintf(buffer, "%.14s%050d%c%c%c0", data, 0, zPendente ? '1' : '0', zPendente ? '1' : '0', jornada ? '0' : '1');
     return OK;
@@ -628,7 +622,7 @@ int EPSON_Obter_Dados_MF_MFD(char *inicio, char *fim, int tipoEntrada, int espel
         grava_arquivo(caminho, texto);
     }
     if (atoCotepe) {
-        agora("%Y%m%d%H%M%S", data, sizeof data);
+        hora_local("%Y%m%d%H%M%S", data, sizeof data);
         snprintf(texto, sizeof texto, "E01EP081000000000012345    EPSON               TM-T81F             %s\n", data);
         for (i = 0; i < nReducoes; i++) {
             snprintf(linha, sizeof linha, "E12EP081000000000012345%06ld%06ld%06ld%s%014lld%018lld\n", reducoes[i].crz,

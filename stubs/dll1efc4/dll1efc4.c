@@ -60,19 +60,13 @@ static void valor(char *saida, size_t n, long long c)
     snprintf(saida, n, "%lld,%02lld", c / 100, (c < 0 ? -c : c) % 100);
 }
 
-static void dataHora(const char *fmt, char *saida, size_t n)
-{
-    time_t t = time(NULL);
-    strftime(saida, n, fmt, localtime(&t));
-}
-
 static int abreDocumento(const char *nome)
 {
     char data[24];
     if (estado != 118 && estado != 124) return FORA_SEQUENCIA;
     coo++;
     totalDoc = pago = 0;
-    dataHora("%d/%m/%Y %H:%M:%S", data, sizeof data);
+    hora_local("%d/%m/%Y %H:%M:%S", data, sizeof data);
     journal(DEV, "COO %06ld %s %s", coo, data, nome);
     return OK;
 }
@@ -101,8 +95,8 @@ int LeRegistrador(char *registrador, char *buffer)
     case 23: snprintf(v, sizeof v, "%04ld", cro); break;
     case 25: snprintf(v, sizeof v, "UR1EF0000000012345"); break;
     case 26: snprintf(v, sizeof v, "001"); break;
-    case 27: dataHora("%d/%m/%y", v, sizeof v); break;
-    case 28: dataHora("%H:%M:%S", v, sizeof v); if (verao) strcat(v, " V"); break;
+    case 27: hora_local("%d/%m/%y", v, sizeof v); break;
+    case 28: hora_local("%H:%M:%S", v, sizeof v); if (verao) strcat(v, " V"); break;
     case 33: snprintf(v, sizeof v, "%03d", nItens); break;
     case 52: valor(v, sizeof v, gtInicioCupom); break;               /* total antes do cupom em curso */
     case 53: valor(v, sizeof v, descontos); break;                   /* descontos do cupom em curso */
@@ -329,7 +323,7 @@ int Autentica(void)
 {
     char data[24];
     if (!iniciada) return NAO_INICIALIZADA;
-    dataHora("%d/%m/%Y %H:%M:%S", data, sizeof data);
+    hora_local("%d/%m/%Y %H:%M:%S", data, sizeof data);
     journal(DEV, "AUTENTICACAO COO %06ld %s", coo, data);
     return OK;
 }
