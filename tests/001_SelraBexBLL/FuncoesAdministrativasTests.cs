@@ -69,6 +69,22 @@ namespace SelraBex.Tests
         }
 
         /// <summary>
+        /// FuncoesAdministrativas.RealizaCompraSaque: purchase and cash back reach the terminal in cents (the receipt
+        /// shows their sum and the cash back).
+        /// </summary>
+        [Fact]
+        public void Compra_com_saque_chega_ao_terminal_em_centavos()
+        {
+            var funcoes = new FuncoesAdministrativas(Proxy);
+
+            funcoes.RealizaCompraSaque(45.60m, 0, 20.00m);
+            funcoes.ReimprimirUltimoCupom();
+
+            Assert.Contains("VALOR R$ 65,60", funcoes.DadosCupom);
+            Assert.Contains("SAQUE R$ 20,00", funcoes.DadosCupom);
+        }
+
+        /// <summary>
         /// Logs.CriaEstruturaLog for the records that are not card payments: each is parsed by its layout, which
         /// hands back the terminal number (the empty record has none).
         /// </summary>

@@ -7,7 +7,6 @@ using SelraBex.BLL.QuasaZo;
 using SelraBex.BLL.QuasaZo.OperacaoConfiguracao;
 using SelraBex.BLL.QuasaZo.OperacaoConfiguracao.Classes;
 using SelraBex.BLL.QuasaZo.OperacaoConfiguracao.StateMachine;
-using SelraBex.BLL.QuasaZo.OperacaoFuncoesAdministrativas;
 using SelraBex.BLL.QuasaZo.OperacaoPagamento;
 using Xunit;
 
@@ -93,22 +92,6 @@ namespace SelraBex.Tests
 
             Assert.Contains(total, cupom);
             Assert.Contains(noCupom, cupom);
-        }
-
-        /// <summary>
-        /// FuncoesAdministrativas.RealizaCompraSaque: purchase and cash back reach the terminal in cents (the receipt
-        /// shows their sum and the cash back).
-        /// </summary>
-        [Fact]
-        public void Compra_com_saque_chega_ao_terminal_em_centavos()
-        {
-            var funcoes = new FuncoesAdministrativas(Proxy);
-
-            funcoes.RealizaCompraSaque(45.60m, 0, 20.00m);
-            funcoes.ReimprimirUltimoCupom();
-
-            Assert.Contains("VALOR R$ 65,60", funcoes.DadosCupom);
-            Assert.Contains("SAQUE R$ 20,00", funcoes.DadosCupom);
         }
 
         [Theory]

@@ -12,12 +12,9 @@ Namespace ECF.Impressoras
         ''' até BUFFERMAX caracteres.
         ''' </summary>
         Private Function ImprimeTextoDocumento(ByVal Texto As String) As Boolean
-            Dim textoFormatado As String = FormataTextoImpressora(If(Texto, String.Empty))
-            Do While textoFormatado.Length > 0
-                Dim bloco As String = Left(textoFormatado, BUFFERMAX)
-                textoFormatado = textoFormatado.Substring(bloco.Length)
+            For Each bloco As String In FuncoesAuxiliares.SplitByLength(FormataTextoImpressora(If(Texto, String.Empty)), BUFFERMAX)
                 If False = Me.ExecutaComando("ImprimeTexto", New Parametro("TextoLivre", bloco, TipoDados.Texto)) Then Return False
-            Loop
+            Next
             Return True
         End Function
 
