@@ -523,8 +523,8 @@ namespace SelraBex.BLL.Formatadores
             // "(11)98765-4321". Each insert index counts the characters added before it.
             if (totalCaracteres >= 11)
             {
-                if (totalCaracteres >= 17)
-                    texto = texto.Remove(totalCaracteres - 1);
+                if (totalCaracteres > 11)
+                    texto = texto.Remove(11);
 
                 texto = texto.Insert(texto.Length - 4, "-");
                 texto = texto.Insert(texto.Length - 10, ")");
