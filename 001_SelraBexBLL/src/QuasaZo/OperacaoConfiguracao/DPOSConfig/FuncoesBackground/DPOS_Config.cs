@@ -485,7 +485,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
         private int TEFDll_OnEntraCodigoBarrasLido(StringBuilder Label, StringBuilder Campo)
         {
             QUASAZOEntraCodigoBarrasLido(Label.ToString());
-            Campo = new StringBuilder(CodigoBarrasLido);
+            Campo.Clear().Append(CodigoBarrasLido);
 
             return RetornoPDV;
         }
@@ -554,7 +554,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
         private int TEFDll_OnEntraCodigoBarras(StringBuilder Label, StringBuilder Campo)
         {
             QUASAZOEntraCodigoBarras(Label.ToString());
-            Campo = new StringBuilder(CodigoBarras);
+            Campo.Clear().Append(CodigoBarras);
 
             return RetornoPDV;
         }
