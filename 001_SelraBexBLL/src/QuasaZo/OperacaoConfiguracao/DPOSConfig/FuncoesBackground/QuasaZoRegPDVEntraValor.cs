@@ -73,7 +73,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
             QUASAZOEntraValor(pLabel.ToString(), minimo, maximo);
 
             //O segundo retorno do QuasaZo está definido como Out no C#, por isso foi necessário criar este método para capturar o retorno.
-            byte[] bytes = new byte[Valor.Length];
+            byte[] bytes = new byte[(Valor ?? string.Empty).Length];
 
             //espaço reservado para os valores que o programa retornar pelo ponteiro
             Marshal.Copy(pValor, bytes, 0, bytes.Length);
