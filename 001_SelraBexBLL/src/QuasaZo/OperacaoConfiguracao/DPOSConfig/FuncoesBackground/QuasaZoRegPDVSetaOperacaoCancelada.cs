@@ -53,9 +53,9 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
         /// </summary>
         private int TEFDll_OnSetaOperacaoCancelada(bool bCancelada)
         {
-            // An empty string still passes the null check, so subscribers are notified on every
-            // call.
-            QUASAZOOperacaoCancelada("");
+            // The flag is passed on as text, so subscribers are notified on every call and can
+            // read whether the operation was cancelled.
+            QUASAZOOperacaoCancelada(bCancelada.ToString());
             // bCancelada is passed by value, so this assignment has no effect outside the method.
             bCancelada = Convert.ToBoolean(RetornoPDV);
             // The module receives 0 every time.
