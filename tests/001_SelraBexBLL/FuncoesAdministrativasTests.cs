@@ -5,6 +5,7 @@ using SelraBex.BLL.Parametros;
 using SelraBex.BLL.QuasaZo;
 using SelraBex.BLL.QuasaZo.OperacaoConfiguracao;
 using SelraBex.BLL.QuasaZo.OperacaoConfiguracao.Classes;
+using SelraBex.BLL.QuasaZo.OperacaoConfiguracao.LayoutLogs;
 using SelraBex.BLL.QuasaZo.OperacaoFuncoesAdministrativas;
 using Xunit;
 
@@ -39,6 +40,9 @@ namespace SelraBex.Tests
             var movimento = new Logs(Proxy).CriaEstruturaLog();
             Assert.Equal("CNC", movimento.TipoRegistro);
             Assert.Equal(75.50m, movimento.ValorParcela);
+            // A card expiring in March keeps its leading zero.
+            var registro = Proxy.LogUltimaTransacao("").Remove(98, 4).Insert(98, "0328");
+            Assert.Equal("0328", new Cancelamento(registro, Proxy.LogUltimaTransacao("LOGESTENDIDO")).LayoutLog.VencimentoCartao);
         }
 
         [Fact]

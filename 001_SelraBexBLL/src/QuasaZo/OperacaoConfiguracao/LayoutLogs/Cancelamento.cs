@@ -80,7 +80,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.LayoutLogs
 
             // The authorization number string is parsed to an int here, so an alphanumeric code
             // becomes zero in that argument while the raw string is passed separately.
-            _layoutLog = new MovimentoAuxiliarCartaoTef(1, _numeroLoja.ToString(), _numeroCartao, 1, _valorTransacao, 0M, _vencimentoCartao.ToString(), ParseInt32(_numeroAutorizacaoRede), _codigoOperadora, _codigoTransacao, 0, _tipoColetaCartao, 0, _numeroAutorizacaoRede, _logEstendido.CodigoBandeira, _logEstendido.CNPJRedeAdquirente, _logEstendido.NomePortadorCartao, _numeroControleRede, _tipoRegistro, stringLog, stringLogEstendido, string.Empty);
+            _layoutLog = new MovimentoAuxiliarCartaoTef(1, _numeroLoja.ToString(), _numeroCartao, 1, _valorTransacao, 0M, _vencimentoCartao.ToString("D4"), ParseInt32(_numeroAutorizacaoRede), _codigoOperadora, _codigoTransacao, 0, _tipoColetaCartao, 0, _numeroAutorizacaoRede, _logEstendido.CodigoBandeira, _logEstendido.CNPJRedeAdquirente, _logEstendido.NomePortadorCartao, _numeroControleRede, _tipoRegistro, stringLog, stringLogEstendido, string.Empty);
         }
 
         /// <summary>
