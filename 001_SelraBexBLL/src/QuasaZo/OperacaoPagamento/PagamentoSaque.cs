@@ -62,19 +62,19 @@ namespace SelraBex.BLL.QuasaZo.OperacaoPagamento
         }
 
         /// <summary>
-        /// The trace loads the receipt before the success check, so a missing receipt file throws
-        /// here even after a failed payment.
+        /// The receipt is loaded once, only after a successful payment; otherwise it is empty.
         /// </summary>
         public string GeraCupom()
         {
+            var cupom = _retornoQuasaZo == (int)EnumRetorno.TransacaoSucesso ? CarregaCupom() : "";
             SpeedTracer.Trace
             (
                 EnumTracer.Level2,
                 Environment.StackTrace,
                 $"{nameof(PagamentoSaque)}.{nameof(GeraCupom)}()",
-                $"Cupom: {CarregaCupom()}"
+                $"Cupom: {cupom}"
             );
-            return _retornoQuasaZo == (int)EnumRetorno.TransacaoSucesso ? CarregaCupom() : "";
+            return cupom;
         }
 
         /// <summary>
