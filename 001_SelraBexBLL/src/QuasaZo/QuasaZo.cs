@@ -1355,14 +1355,15 @@ namespace SelraBex.BLL.QuasaZo
                                     numeroControle,
                                     valorTransacao.ToString("0.00"));
 
-            // The undo runs straight away. The warning text built above is not shown anywhere in
-            // this method.
+            // The undo runs straight away. The warning text built above is shown afterwards in the
+            // alert window.
             int retornoOperacao = QUASAZOProxy.DesfazerCartao(new StringBuilder(numeroControle));
 
-            // A handler for the alert's OK button is registered here, but this method does not
-            // open the alert window itself.
+            // A handler for the alert's OK button is registered here, and the alert window is
+            // then opened and waits for the operator.
             PerfilQuasazo.AddButtonEvent(quasazoWindow_OnDesfazCartaoClickMensagemAlerta);
             PerfilQuasazo.Validador = new ValidadorNull();
+            AbrirEAguardarTela(TipoPerfil.QuasaZoMensagemAlerta, mensagem, "");
             return retornoOperacao;
         }
 
