@@ -31,6 +31,7 @@ namespace SelraBex.Tests
                 case "exato": return new ValidadorNumero("NÚMERO") { ExactLength = 4 };
                 case "valor": return new ValidadorNumero("VALOR") { MinValue = 10, MaxValue = 100 };
                 case "opcao": return new ValidadorOpcao("(1,DEBITO)#(2,CREDITO)") { MaxLength = 3 };
+                case "validade": return new ValidadorData { MaxLength = 5 };
                 default: return new ValidadorData { MaxLength = 8 };
             }
         }
@@ -47,6 +48,7 @@ namespace SelraBex.Tests
         [InlineData("data", "12/30", "")]
         [InlineData("data", "13/30", "DATA INVÁLIDA!")]
         [InlineData("data", "31/02/25", "DATA INVÁLIDA!")]
+        [InlineData("validade", "12/2030", "DEVE POSSUIR NO MÁXIMO 5 DÍGITOS!")]
         public void Validadores(string validador, string valor, string mensagem)
         {
             var v = Cria(validador);

@@ -33,7 +33,8 @@ namespace SelraBex.BLL.Validadores
                 if (Value.Length > 5)
                 {
                     var parts = Value.Split('/');
-                    success = DateTime.TryParse(string.Format($"{DateTime.Today.Year.ToString().Substring(0, 2)}{parts[2]}-{parts[1]}-{parts[0]}"), out data);
+                    if (parts.Length > 2)
+                        success = DateTime.TryParse(string.Format($"{DateTime.Today.Year.ToString().Substring(0, 2)}{parts[2]}-{parts[1]}-{parts[0]}"), out data);
                 }
             }
 
