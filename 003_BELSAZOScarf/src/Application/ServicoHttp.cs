@@ -15,7 +15,7 @@ namespace BELSAZO.Scarf.Application
             _httpClient = new HttpClient();
             _httpClient.DefaultRequestHeaders.Accept.Clear();
             _httpClient.DefaultRequestHeaders.Accept.Add(new System.Net.Http.Headers.MediaTypeWithQualityHeaderValue("application/json"));
-            ServicePointManager.SecurityProtocol = SecurityProtocolType.Ssl3 | SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12;
         }
 
         public void SetHttpClientBaseAddress(string baseAddress)
@@ -71,7 +71,7 @@ namespace BELSAZO.Scarf.Application
 
         public HttpResponseMessage PatchSync(Uri uri, HttpContent content)
         {
-            ServicePointManager.SecurityProtocol = SecurityProtocolType.Ssl3 | SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12;
 
             var httpReques = new System.Net.Http.HttpRequestMessage(new HttpMethod("PATCH"), uri) { Content = content };
             var httpResult = _httpClient.SendAsync(httpReques);
