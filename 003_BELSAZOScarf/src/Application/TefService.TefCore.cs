@@ -460,7 +460,7 @@ namespace BELSAZO.Scarf.Application
 
         /// <summary>
         /// Error correction level H, one pixel per module, two-module quiet zone, rescaled to 200
-        /// by 200 pixels. Failures are swallowed and leave any existing file at the path in place.
+        /// by 200 pixels. Failures are passed on to the caller.
         /// </summary>
         private void SalvarQRCodeComoPNG(string stringQRCode, string caminhoArquivo)
         {
@@ -488,7 +488,7 @@ namespace BELSAZO.Scarf.Application
                 }
             }
             catch
-            { }
+            { throw; }
         }
     }
 }
