@@ -71,7 +71,8 @@ namespace BELSAZO.Scarf.Helpers
 
             try
             {
-                using (var cmd = DbConnection().CreateCommand())
+                using (var conexao = DbConnection())
+                using (var cmd = conexao.CreateCommand())
                 {
                     // IF NOT EXISTS leaves an existing table untouched. Adding a column here has
                     // no effect on databases created earlier.
@@ -119,7 +120,8 @@ namespace BELSAZO.Scarf.Helpers
 
             try
             {
-                using (var cmd = DbConnection().CreateCommand())
+                using (var conexao = DbConnection())
+                using (var cmd = conexao.CreateCommand())
                 {
                     cmd.CommandText = @"SELECT  id_configuracao AS IdConfiguracao, 
                                             serie AS Serie,
@@ -167,7 +169,8 @@ namespace BELSAZO.Scarf.Helpers
 
             try
             {
-                using (var cmd = DbConnection().CreateCommand())
+                using (var conexao = DbConnection())
+                using (var cmd = conexao.CreateCommand())
                 {
                     cmd.CommandText = @"SELECT  id_impressora AS IdImpressora, 
                                             cnpj AS CNPJ,
@@ -210,7 +213,8 @@ namespace BELSAZO.Scarf.Helpers
         {
             try
             {
-                using (var cmd = DbConnection().CreateCommand())
+                using (var conexao = DbConnection())
+                using (var cmd = conexao.CreateCommand())
                 {
                     cmd.CommandText = @" INSERT INTO configuracao (serie, cnpj, logado, servico_executando, id_empresa, nome_empresa, service_bus_producao, url_fiscal_api) 
                                      VALUES (@Serie, @CNPJ, @Logado, @ServicoExecutando, @IdEmpresa, @NomeEmpresa, @ServiceBusProducao, @UrlFiscalApi) ";
@@ -239,7 +243,8 @@ namespace BELSAZO.Scarf.Helpers
         {
             try
             {
-                using (var cmd = DbConnection().CreateCommand())
+                using (var conexao = DbConnection())
+                using (var cmd = conexao.CreateCommand())
                 {
                     cmd.CommandText = @" INSERT INTO impressora (cnpj, id_empresa, nome_empresa, service_bus_producao, url_fiscal_api) 
                                      VALUES (@CNPJ, @IdEmpresa, @NomeEmpresa, @ServiceBusProducao, @UrlFiscalApi) ";
@@ -265,7 +270,8 @@ namespace BELSAZO.Scarf.Helpers
         {
             try
             {
-                using (var cmd = new SQLiteCommand(DbConnection()))
+                using (var conexao = DbConnection())
+                using (var cmd = new SQLiteCommand(conexao))
                 {
                     cmd.CommandText = @"UPDATE configuracao 
                                     SET serie = @Serie, 
@@ -301,7 +307,8 @@ namespace BELSAZO.Scarf.Helpers
         {
             try
             {
-                using (var cmd = new SQLiteCommand(DbConnection()))
+                using (var conexao = DbConnection())
+                using (var cmd = new SQLiteCommand(conexao))
                 {
                     cmd.CommandText = @"UPDATE impressora 
                                     SET cnpj = @CNPJ,
@@ -331,7 +338,8 @@ namespace BELSAZO.Scarf.Helpers
         {
             try
             {
-                using (var cmd = new SQLiteCommand(DbConnection()))
+                using (var conexao = DbConnection())
+                using (var cmd = new SQLiteCommand(conexao))
                 {
                     cmd.CommandText = @"UPDATE configuracao 
                                     SET
@@ -353,7 +361,8 @@ namespace BELSAZO.Scarf.Helpers
         {
             try
             {
-                using (var cmd = new SQLiteCommand(DbConnection()))
+                using (var conexao = DbConnection())
+                using (var cmd = new SQLiteCommand(conexao))
                 {
                     cmd.CommandText = @"DELETE FROM configuracao WHERE id_configuracao = @IdConfiguracao ";
                     cmd.Parameters.AddWithValue("@IdConfiguracao", idConfiguracao);
@@ -373,7 +382,8 @@ namespace BELSAZO.Scarf.Helpers
         {
             try
             {
-                using (var cmd = new SQLiteCommand(DbConnection()))
+                using (var conexao = DbConnection())
+                using (var cmd = new SQLiteCommand(conexao))
                 {
                     cmd.CommandText = @"DELETE FROM impressora ";
                     cmd.ExecuteNonQuery();
