@@ -79,7 +79,7 @@ namespace BELSAZO.Scarf.WPFApp.Telas
         }
 
         #region Métodos
-        private void BotaoOK_Click(object sender, RoutedEventArgs e)
+        private async void BotaoOK_Click(object sender, RoutedEventArgs e)
         {
             // The caption tells saving apart from leaving: SALVAR saves, while ALTERAR (after a
             // save) sends the user back to login to redo the setup.
@@ -104,7 +104,7 @@ namespace BELSAZO.Scarf.WPFApp.Telas
                 // even when this window is not focused.
                 if (MessageBox.Show("Deseja iniciar o serviço?", "Confirmação", MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.No, MessageBoxOptions.DefaultDesktopOnly) == MessageBoxResult.Yes)
                 {                 
-                    IniciarServicoLeituraAzureBus();
+                    await IniciarServicoLeituraAzureBus();
                 }
 
                 // The save message appears only after the service-start choice, including any wait
