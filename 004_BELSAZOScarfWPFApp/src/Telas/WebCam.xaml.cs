@@ -63,8 +63,11 @@ namespace BELSAZO.Scarf.WPFApp.Telas
             }
             catch (Exception ex)
             {
-                MensagemErro mensagemErroTela = new MensagemErro("Não foi possível detectar a WebCam.", ex, false);
-                mensagemErroTela.ShowDialog();
+                Dispatcher.BeginInvoke(new ThreadStart(() =>
+                {
+                    MensagemErro mensagemErroTela = new MensagemErro("Não foi possível detectar a WebCam.", ex, false);
+                    mensagemErroTela.ShowDialog();
+                }));
             }
         }
 
