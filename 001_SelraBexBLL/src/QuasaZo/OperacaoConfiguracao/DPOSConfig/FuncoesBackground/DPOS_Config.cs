@@ -52,7 +52,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
             byte[] varByte;
 
             varAux = Data + "\0";
-            varByte = new byte[Data.Length];
+            varByte = new byte[(Data ?? string.Empty).Length];
             Marshal.Copy(pDataValidade, varByte, 0, (int)varByte.Length);
             varByte = System.Text.Encoding.ASCII.GetBytes(varAux.ToCharArray());
             Marshal.Copy(varByte, 0, pDataValidade, varByte.Length);
@@ -240,7 +240,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
             string varAux;
             byte[] varByte;
 
-            varAux = String;
+            varAux = String ?? string.Empty;
             if (MaxSize > 0 && varAux.Length > MaxSize)
                 varAux = varAux.Substring(0, MaxSize);
 
@@ -330,7 +330,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
             string varAux;
             byte[] varByte;
 
-            varAux = CodigoSeguranca;
+            varAux = CodigoSeguranca ?? string.Empty;
             if (iTamanhoMax > 0 && varAux.Length > iTamanhoMax)
                 varAux = varAux.Substring(0, iTamanhoMax);
 
@@ -413,7 +413,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
             byte[] varByte;
 
             varAux = NumeroCartao + "\0";
-            varByte = new byte[NumeroCartao.Length];
+            varByte = new byte[(NumeroCartao ?? string.Empty).Length];
             Marshal.Copy(pCartao, varByte, 0, (int)varByte.Length);
             varByte = System.Text.Encoding.ASCII.GetBytes((varAux.ToCharArray()));
             Marshal.Copy(varByte, 0, pCartao, varByte.Length);
@@ -634,7 +634,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
             byte[] varByte;
 
             varAux = DataValidade + "\0";
-            varByte = new byte[DataValidade.Length];
+            varByte = new byte[(DataValidade ?? string.Empty).Length];
             Marshal.Copy(pDataValidade, varByte, 0, (int)varByte.Length);
             varByte = System.Text.Encoding.ASCII.GetBytes((varAux.ToCharArray()));
             Marshal.Copy(varByte, 0, pDataValidade, varByte.Length);
