@@ -282,7 +282,7 @@ namespace SelraBex.BLL.Formatadores
             if (textBox != null)
             {
                 //remover máscaras
-                RemoveTodasMacaras(textBox);
+                RemoveTodasMascaras(textBox);
 
                 //atribuir máscara conforme valor
                 var mascara = ((string)e.NewValue).ToLower();
@@ -323,7 +323,7 @@ namespace SelraBex.BLL.Formatadores
         /// <summary>
         /// Remove todas as máscaras atribuídas as eventos existentes no controle TextBox.
         /// </summary>
-        private static void RemoveTodasMacaras(TextBox textBox)
+        private static void RemoveTodasMascaras(TextBox textBox)
         {
             textBox.RemoveHandler(TextBoxBase.TextChangedEvent,
                                   new RoutedEventHandler(EventoMascaraDecimal));
@@ -543,16 +543,9 @@ namespace SelraBex.BLL.Formatadores
             }
             else if (totalCaracteres >= 4)
             {
-                // Both branches put a hyphen before the last four digits, so "987654321" becomes
-                // "98765-4321". Fewer than 4 digits leave Text untouched.
-                if (totalCaracteres == 9)
-                {
-                    texto = texto.Insert(texto.Length - 4, "-");
-                }
-                else            
-                {
-                    texto = texto.Insert(texto.Length - 4, "-");
-                } 
+                // A hyphen goes before the last four digits, so "987654321" becomes "98765-4321".
+                // Fewer than 4 digits leave Text untouched.
+                texto = texto.Insert(texto.Length - 4, "-");
                 textBox.Text = texto;
             }
             //Coloca cursor no final do textbox

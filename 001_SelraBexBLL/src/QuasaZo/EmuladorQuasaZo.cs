@@ -53,8 +53,7 @@ namespace SelraBex.BLL.QuasaZo
 
         public int ExibirImagemPinPad(string tokenPayHub, string caminhoArquivo)
         {
-            int retorno = 0;
-            return retorno;
+            return 0;
         }
 
         public int ApagarImagemQuasaZo()

@@ -181,7 +181,7 @@ namespace SelraBex.BLL.QuasaZo
 
             try
             {
-                int _buscarTransacaoEspecial = _transacaoEspecial(iCodigoTransacao, pParametro);
+                int retornoTransacao = _transacaoEspecial(iCodigoTransacao, pParametro);
 
                 // Decodes the whole array as ASCII, so unused trailing bytes come back in the
                 // string as they were.
@@ -685,12 +685,12 @@ namespace SelraBex.BLL.QuasaZo
 
             // The length passed is the managed character count of tokenPayHub. For non-ASCII text
             // this can differ from the ANSI byte count.
-            int quantidadeBytes = _exibeImagemPinPad(token, tokenPtr, tokenPayHub.Length, caminhoPtr);
+            int retorno = _exibeImagemPinPad(token, tokenPtr, tokenPayHub.Length, caminhoPtr);
 
             Marshal.FreeHGlobal(tokenPtr);
             Marshal.FreeHGlobal(caminhoPtr);
 
-            return quantidadeBytes;
+            return retorno;
         }
     }
 }

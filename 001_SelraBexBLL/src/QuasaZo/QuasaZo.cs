@@ -326,7 +326,7 @@ namespace SelraBex.BLL.QuasaZo
                 // Initialization, the undo mode and the Cielo Premia registration only run when
                 // the state machine accepts Configura from this caller. Otherwise VersaoDPOS and
                 // the state machine are still set, but the library is not initialized.
-                SpeedTracer.Trace(1, Environment.StackTrace, "QuasaZo.Configura()", "--");
+                SpeedTracer.Trace(EnumTracer.Level1, Environment.StackTrace, "QuasaZo.Configura()", "--");
                 QUASAZOProxy.Inicializar();
                 // Seta o modo de desfazimento
                 QUASAZOProxy.ConfigurarModoDesfazimento(this.ModoDesfazimento);
@@ -433,11 +433,10 @@ namespace SelraBex.BLL.QuasaZo
         {
             if (maquinaEstado.ValidaEstado(localChamada, ChamadaQuasaZo.FinalizaTransacao))
             {
-                TipoPagamento tipoTransacao = tipoPagamento;
                 // A new payment object with default showcase parameters is built for the
                 // conclusion, independent of the Pagamento property.
-                IPagamento pagamento = PagamentoFactory.CriarPagamento(tipoTransacao, QUASAZOProxy, new ParametrosPagamentoVitrine());
-                SpeedTracer.Trace(1, Environment.StackTrace, "QuasaZo.ConcluiTransacao()", $"{((int)tipoTransacao).ToString("d")}-{EnumExtension.GetDescription(tipoTransacao)}");
+                IPagamento pagamento = PagamentoFactory.CriarPagamento(tipoPagamento, QUASAZOProxy, new ParametrosPagamentoVitrine());
+                SpeedTracer.Trace(EnumTracer.Level1, Environment.StackTrace, "QuasaZo.ConcluiTransacao()", $"{tipoPagamento.ToString("d")}-{EnumExtension.GetDescription(tipoPagamento)}");
                 // The conclusion call receives the NSU as its decimal text. The index parameter is
                 // not used.
                 pagamento.GeraConclusao(new StringBuilder(nsu.ToString()));
@@ -455,7 +454,7 @@ namespace SelraBex.BLL.QuasaZo
             // Confere se o estado é válido
             if (maquinaEstado.ValidaEstado(localChamada, ChamadaQuasaZo.FinalizaTransacao))
             {
-                SpeedTracer.Trace(1, Environment.StackTrace, "QuasaZo.FinalizaTransacao()", "");
+                SpeedTracer.Trace(EnumTracer.Level1, Environment.StackTrace, "QuasaZo.FinalizaTransacao()", "");
                 QUASAZOProxy.FinalizarTransacao();
                 // The payment list is only replaced when the state check passes, so a
                 // FinalizaTransacao that is refused leaves the list as it was.
@@ -515,7 +514,7 @@ namespace SelraBex.BLL.QuasaZo
 
             // Only a trimmed reply of exactly "O" counts as confirmed. Any other reply, including
             // an empty one, counts as refused.
-            return QUASAZOProxy.buscarTransacaoEspecial(107, requisicao).Trim() == "O" ? true : false;
+            return QUASAZOProxy.buscarTransacaoEspecial(107, requisicao).Trim() == "O";
         }
 
         /// <summary>
@@ -899,10 +898,10 @@ namespace SelraBex.BLL.QuasaZo
 
             // For the security code, Retorno is called with false, while most other prompts pass
             // true.
-            var mensagemValidada = PerfilQuasazo.Retorno(false);
+            var retorno = PerfilQuasazo.Retorno(false);
             var mensagem = PerfilQuasazo.Resposta();
 
-            entraCodigoSeguranca.SetaRetornoEntraCodigoSeguranca(mensagemValidada);
+            entraCodigoSeguranca.SetaRetornoEntraCodigoSeguranca(retorno);
             entraCodigoSeguranca.SetaCodigoEntraCodigoSeguranca(mensagem);
             // The input is cleared after it is handed to the library, so the security code does
             // not stay in the view model.
@@ -941,10 +940,10 @@ namespace SelraBex.BLL.QuasaZo
             perfilAnterior = PerfilQuasazo.Perfil;
             PerfilQuasazo.AlterarPerfil(TipoPerfil.QuasaZoProcessando);
 
-            var mensagemValidada = PerfilQuasazo.Retorno(true);
+            var retorno = PerfilQuasazo.Retorno(true);
             var mensagem = PerfilQuasazo.Resposta();
 
-            entraData.SetaRetornoEntraData(mensagemValidada);
+            entraData.SetaRetornoEntraData(retorno);
             entraData.SetaDataEntraData(mensagem);
         }
 
@@ -968,10 +967,10 @@ namespace SelraBex.BLL.QuasaZo
             perfilAnterior = PerfilQuasazo.Perfil;
             PerfilQuasazo.AlterarPerfil(TipoPerfil.QuasaZoProcessando);
 
-            var mensagemValidada = PerfilQuasazo.Retorno(true);
+            var retorno = PerfilQuasazo.Retorno(true);
             var mensagem = PerfilQuasazo.Resposta();
 
-            entraValidade.SetaRetornoEntraDataValidade(mensagemValidada);
+            entraValidade.SetaRetornoEntraDataValidade(retorno);
             entraValidade.SetaDataEntraDataValidade(mensagem);
         }
 
@@ -993,10 +992,10 @@ namespace SelraBex.BLL.QuasaZo
             perfilAnterior = PerfilQuasazo.Perfil;
             PerfilQuasazo.AlterarPerfil(TipoPerfil.QuasaZoProcessando);
 
-            var mensagemValidada = PerfilQuasazo.Retorno(true);
+            var retorno = PerfilQuasazo.Retorno(true);
             var mensagem = PerfilQuasazo.Resposta();
 
-            entraCodigoBarrasLido.SetaRetornoEntraCodigoBarrasLido(mensagemValidada);
+            entraCodigoBarrasLido.SetaRetornoEntraCodigoBarrasLido(retorno);
             entraCodigoBarrasLido.SetaCodigoEntraCodigoBarrasLido(mensagem);
         }
 
@@ -1018,10 +1017,10 @@ namespace SelraBex.BLL.QuasaZo
             perfilAnterior = PerfilQuasazo.Perfil;
             PerfilQuasazo.AlterarPerfil(TipoPerfil.QuasaZoProcessando);
 
-            var mensagemValidada = PerfilQuasazo.Retorno(true);
+            var retorno = PerfilQuasazo.Retorno(true);
             var mensagem = PerfilQuasazo.Resposta();
 
-            entraCodigoBarras.SetaRetornoEntraCodigoBarras(mensagemValidada);
+            entraCodigoBarras.SetaRetornoEntraCodigoBarras(retorno);
             entraCodigoBarras.SetaCodigoEntraCodigoBarras(mensagem);
         }
 
@@ -1057,10 +1056,10 @@ namespace SelraBex.BLL.QuasaZo
             // Seta o valor sem o validador para campos de cartão.
             PerfilQuasazo.Validador = new ValidadorNull();
 
-            var mensagemValidada = PerfilQuasazo.Retorno(false);
+            var retorno = PerfilQuasazo.Retorno(false);
             var mensagem = PerfilQuasazo.Resposta();
 
-            entraCartao.SetaRetornoEntraCartao(mensagemValidada);
+            entraCartao.SetaRetornoEntraCartao(retorno);
             entraCartao.SetaNumeroCartaoEntraCartao(mensagem);
             // The input is cleared after it is handed to the library, so the card number does not
             // stay in the view model.
@@ -1095,12 +1094,12 @@ namespace SelraBex.BLL.QuasaZo
             perfilAnterior = PerfilQuasazo.Perfil;
             PerfilQuasazo.AlterarPerfil(TipoPerfil.QuasaZoProcessando);
 
-            var mensagemValidada = PerfilQuasazo.Retorno(true);
+            var retorno = PerfilQuasazo.Retorno(true);
             var mensagem = PerfilQuasazo.Resposta();
 
             // The chosen plan is returned through the card-entry command object, not through
             // selecionaPlanos.
-            entraCartao.SetaRetornoEntraCartao(mensagemValidada);
+            entraCartao.SetaRetornoEntraCartao(retorno);
             entraCartao.SetaNumeroCartaoEntraCartao(mensagem);
         }
 

@@ -28,10 +28,10 @@ namespace SelraBex.BLL.QuasaZo
         /// Resets the outcome on every call, so a run where the state machine rejects the call
         /// returns false.
         /// </summary>
-        public bool EfetuaPagamento(ParametrosPagamento paramentrosPagamento)
+        public bool EfetuaPagamento(ParametrosPagamento parametrosPagamento)
         {
             _sucesso = false;
-            _parametrosPagamento = paramentrosPagamento;
+            _parametrosPagamento = parametrosPagamento;
 
             // The card-insertion screen is opened and awaited before the payment, so the operator
             // sees it before the terminal call blocks.

@@ -7,15 +7,15 @@ namespace SelraBex.BLL.Validadores
     /// </summary>
     public class ValidadorNumero : Validador
     {
-        private string _descricaoEvento;
+        private string _descricaoCampo;
 
         /// <summary>
-        /// descricaoEvento names the field in the failure message, giving "{descricaoEvento}
+        /// descricaoCampo names the field in the failure message, giving "{descricaoCampo}
         /// INVÁLIDO".
         /// </summary>
-        public ValidadorNumero(string descricaoEvento)
+        public ValidadorNumero(string descricaoCampo)
         {
-            _descricaoEvento = descricaoEvento;
+            _descricaoCampo = descricaoCampo;
         }
 
         public override bool MascaraValida()
@@ -26,7 +26,7 @@ namespace SelraBex.BLL.Validadores
             bool success = regex.Match(Value).Success;            
 
             if(!success)
-                Message = $"{_descricaoEvento} INVÁLIDO";
+                Message = $"{_descricaoCampo} INVÁLIDO";
 
             return success;
         }

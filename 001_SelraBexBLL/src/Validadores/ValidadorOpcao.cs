@@ -28,8 +28,7 @@ namespace SelraBex.BLL.Validadores
             }
             else
             {
-                List<string> opcoesList = new List<string>();
-                opcoesList = OpcaoToList(_opcoes);
+                List<string> opcoesList = OpcaoToList(_opcoes);
                                 
 
                 // Value is trimmed, but the comparison stays case-sensitive.

@@ -120,7 +120,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoPagamento
         {
             if (_numeroControle.ToString() != null && _numeroControle.ToString() != "")
             {
-                var cupom = new Cupom(Convert.ToInt32(NumeroControle.ToString()));
+                var cupom = new Cupom(NumeroControle);
                 return cupom.ComprovantePagamento;
             }
             return string.Empty;

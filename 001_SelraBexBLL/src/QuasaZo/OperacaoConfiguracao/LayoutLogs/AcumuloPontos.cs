@@ -96,7 +96,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.LayoutLogs
         public decimal ParseDecimal(string value)
         {
             // Converts cents to currency units. Input that cannot be parsed gives 0.
-            return (decimal)ParseInt32(value) / 100m;
+            return ParseInt32(value) / 100m;
         }
 
         /// <summary>

@@ -94,7 +94,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.LayoutLogs
 
             // This layout passes the authorizer number and the card collection type. The constant
             // 1 sits where the debit layout passes the parsed operation type.
-            _layoutLog = new MovimentoAuxiliarCartaoTef(1, _numeroLoja.ToString(), _numeroCartao, _numeroParcelas, _valorParcela, _valorTaxaServico, _vencimentoCartao.ToString(), _numeroAutorizador, _codigoOperadora, _codigoTransacao, _codigoResposta, _tipoColetaCartao, 1, _numeroAutorizacaoRede, _logEstendido.CodigoBandeira, _logEstendido.CNPJRedeAdquirente, _logEstendido.NomePortadorCartao, _numeroControleRede, _tipoRegistro, stringLog, stringLogEstendido, _cartaoPrePago);
+            _layoutLog = new MovimentoAuxiliarCartaoTef(1, _numeroLoja.ToString(), _numeroCartao, _numeroParcelas, _valorParcela, _valorTaxaServico, _vencimentoCartao, _numeroAutorizador, _codigoOperadora, _codigoTransacao, _codigoResposta, _tipoColetaCartao, 1, _numeroAutorizacaoRede, _logEstendido.CodigoBandeira, _logEstendido.CNPJRedeAdquirente, _logEstendido.NomePortadorCartao, _numeroControleRede, _tipoRegistro, stringLog, stringLogEstendido, _cartaoPrePago);
         }
 
         /// <summary>

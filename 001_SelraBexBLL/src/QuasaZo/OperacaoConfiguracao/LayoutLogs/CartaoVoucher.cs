@@ -121,7 +121,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.LayoutLogs
         public decimal ParseDecimal(string value)
         {
             // Divides by 100m because the log carries amounts in cents. Unparseable text yields 0.
-            return (decimal)ParseInt32(value) / 100m;
+            return ParseInt32(value) / 100m;
         }
 
         /// <summary>

@@ -5,13 +5,13 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.StateMachine
     public class QuasaZoStateMachine
     {
         /// <summary>
-        /// Returns whether localQuasaZo may be called from localChamada. Configura, EfetuaPagamento
+        /// Returns whether chamadaQuasaZo may be called from localChamada. Configura, EfetuaPagamento
         /// and CapturaTextoComprovante are restricted to the locations listed. FinalizaTransacao,
         /// FuncoesAdministrativas and any other call are always allowed.
         /// </summary>
-        public bool ValidaEstado(LocalChamada localChamada, ChamadaQuasaZo localQuasaZo)
+        public bool ValidaEstado(LocalChamada localChamada, ChamadaQuasaZo chamadaQuasaZo)
         {
-            switch (localQuasaZo)
+            switch (chamadaQuasaZo)
             {
                 case ChamadaQuasaZo.Configura:
                     if (localChamada == LocalChamada.Inicio)

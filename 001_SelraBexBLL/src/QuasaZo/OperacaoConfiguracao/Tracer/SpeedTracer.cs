@@ -26,7 +26,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.Tracer
         {
             switch (level)
             {
-                case 1:
+                case EnumTracer.Level1:
                     Writeline("<table>");
                     Writeline("<tr><td>");
                     Writeline("-> " + DateTime.Now.ToLocalTime().ToString() + " - " + local);
@@ -35,7 +35,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.Tracer
                     Writeline(" - STACK: " + stack);
                     Writeline("</td></tr>");
                     break;
-                case 2:
+                case EnumTracer.Level2:
                     Writeline("<tr><td class='Tab'></td><td>");
                     Writeline("-> " + DateTime.Now.ToLocalTime().ToString() + " - " + local);
                     Writeline(" - " + info);
@@ -43,7 +43,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.Tracer
                     Writeline(" - STACK: " + stack);
                     Writeline("</td></tr>");
                     break;
-                case 3:
+                case EnumTracer.Level3:
                     Writeline("<tr><td class='Tab'></td><td class='Tab'></td><td>");
                     Writeline("-> " + DateTime.Now.ToLocalTime().ToString() + " - " + local);
                     Writeline(" - " + info);

@@ -38,8 +38,8 @@ namespace SelraBex.BLL.QuasaZo.OperacaoFuncoesAdministrativas.Cancelamento
             );
             // The terminal asks for the transaction to cancel; no value or receipt number is
             // passed.
-            int _retornoQuasaZo = _quasaZoProxy.TransacaoCancelamento(out _numeroControle);
-            if (_retornoQuasaZo == (int)EnumRetorno.TransacaoSucesso)
+            int retornoQuasaZo = _quasaZoProxy.TransacaoCancelamento(out _numeroControle);
+            if (retornoQuasaZo == (int)EnumRetorno.TransacaoSucesso)
             {
                 SpeedTracer.Trace
                 (
@@ -75,10 +75,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoFuncoesAdministrativas.Cancelamento
             _quasaZoProxy.FinalizarTransacao();
             DadosLogTransacao = _quasaZoProxy.LogUltimaTransacao("");
 
-            if (_retornoQuasaZo == (int)EnumRetorno.TransacaoSucesso)
-                return true;
-
-            return false;
+            return retornoQuasaZo == (int)EnumRetorno.TransacaoSucesso;
         }
 
         /// <summary>

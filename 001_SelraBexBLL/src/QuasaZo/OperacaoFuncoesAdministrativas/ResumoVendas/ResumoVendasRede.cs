@@ -29,8 +29,8 @@ namespace SelraBex.BLL.QuasaZo.OperacaoFuncoesAdministrativas.ResumoVendas
                 " - "
             );
             // The out parameter replaces _numeroControle; it stays null until this call runs.
-            int _retornoQuasaZo = _quasaZoProxy.TransacaoResumirVenda(out _numeroControle);
-            if (_retornoQuasaZo == (int)EnumRetorno.TransacaoSucesso)
+            int retornoQuasaZo = _quasaZoProxy.TransacaoResumirVenda(out _numeroControle);
+            if (retornoQuasaZo == (int)EnumRetorno.TransacaoSucesso)
             {
                 SpeedTracer.Trace
                 (
@@ -63,7 +63,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoFuncoesAdministrativas.ResumoVendas
             _quasaZoProxy.FinalizarTransacao();
             DadosLogTransacao = _quasaZoProxy.LogUltimaTransacao("");
 
-            return _retornoQuasaZo == (int)EnumRetorno.TransacaoSucesso;
+            return retornoQuasaZo == (int)EnumRetorno.TransacaoSucesso;
         }
 
         /// <summary>

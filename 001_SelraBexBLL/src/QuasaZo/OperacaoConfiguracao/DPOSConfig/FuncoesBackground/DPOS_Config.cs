@@ -19,7 +19,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
         [UnmanagedFunctionPointer(CallingConvention.StdCall)]
         public delegate void RegPDVEntraData(pCallBackEntraData entraData);
         [UnmanagedFunctionPointer(CallingConvention.StdCall)]
-        public delegate int pCallBackEntraData(StringBuilder pLabel, IntPtr pDataValidade);
+        public delegate int pCallBackEntraData(StringBuilder pLabel, IntPtr pData);
 
         private event pCallBackEntraData OnEntraData;
         public event ChangedEventHandler Changed;
@@ -44,7 +44,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
             RegPDVEntraData((pCallBackEntraData)gcHandleEntraData.Target);
         }
 
-        private int TEFDll_OnEntraData(StringBuilder pLabel, IntPtr pDataValidade)
+        private int TEFDll_OnEntraData(StringBuilder pLabel, IntPtr pData)
         {
             QUASAZOEntraData(pLabel.ToString());
 
@@ -53,9 +53,9 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
 
             varAux = Data + "\0";
             varByte = new byte[(Data ?? string.Empty).Length];
-            Marshal.Copy(pDataValidade, varByte, 0, (int)varByte.Length);
+            Marshal.Copy(pData, varByte, 0, varByte.Length);
             varByte = System.Text.Encoding.ASCII.GetBytes(varAux.ToCharArray());
-            Marshal.Copy(varByte, 0, pDataValidade, varByte.Length);
+            Marshal.Copy(varByte, 0, pData, varByte.Length);
 
             return RetornoPDV;
         }
@@ -96,7 +96,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
         [UnmanagedFunctionPointer(CallingConvention.StdCall)]
         public delegate void RegPDVEntraNumero(pCallBackEntraNumero entraNumero);
         [UnmanagedFunctionPointer(CallingConvention.StdCall)]
-        public delegate int pCallBackEntraNumero(StringBuilder pLabel, IntPtr pNumero, StringBuilder pNumeroMinimo, StringBuilder pNumeroMaximo,int iMininoDigitos, int iMaximoDigitos, int iDigitosExatos);
+        public delegate int pCallBackEntraNumero(StringBuilder pLabel, IntPtr pNumero, StringBuilder pNumeroMinimo, StringBuilder pNumeroMaximo,int iMinimoDigitos, int iMaximoDigitos, int iDigitosExatos);
 
         private event pCallBackEntraNumero OnEntraNumero;
         public event ChangedEventHandler Changed;
@@ -134,11 +134,11 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
             RegPDVEntraNumero((pCallBackEntraNumero)gcHandleEntraNumero.Target);
         }
 
-        private int TEFDll_OnEntraNumero(StringBuilder pLabel, IntPtr pNumero, StringBuilder pNumeroMinimo, StringBuilder pNumeroMaximo, int iMininoDigitos, int iMaximoDigitos, int iDigitosExatos)
+        private int TEFDll_OnEntraNumero(StringBuilder pLabel, IntPtr pNumero, StringBuilder pNumeroMinimo, StringBuilder pNumeroMaximo, int iMinimoDigitos, int iMaximoDigitos, int iDigitosExatos)
         {
-            int varTamanhoMinimo = Conversor.ToIntDef(iMininoDigitos.ToString(), 0);
-            int varTamanhoMaximo = Conversor.ToIntDef(iMaximoDigitos.ToString(), 0);
-            int varTamanhoExato = Conversor.ToIntDef(iDigitosExatos.ToString(), 0);
+            int varTamanhoMinimo = iMinimoDigitos;
+            int varTamanhoMaximo = iMaximoDigitos;
+            int varTamanhoExato = iDigitosExatos;
             decimal varValorMinimo = Conversor.ToDecimalDef(pNumeroMinimo.ToString(), 0m);
             decimal varValorMaximo = Conversor.ToDecimalDef(pNumeroMaximo.ToString(), 0m);
             QUASAZOEntraNumero(pLabel.ToString(), varTamanhoMinimo, varTamanhoMaximo, varTamanhoExato, varValorMinimo, varValorMaximo);
@@ -154,7 +154,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
                 varAux = varAux.Substring(0, varTamanhoMaximo);
 
             varByte = new byte[varAux.Length];
-            Marshal.Copy(pNumero, varByte, 0, (int)varByte.Length);
+            Marshal.Copy(pNumero, varByte, 0, varByte.Length);
             varByte = System.Text.Encoding.ASCII.GetBytes((varAux + "\0").ToCharArray());
             Marshal.Copy(varByte, 0, pNumero, varByte.Length);
 
@@ -194,7 +194,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
     internal class QuasaZoRegPDVEntraString
     {
         int RetornoPDV;
-        string String;
+        string Texto;
 
         GCHandle gcHandleEntraString;
 
@@ -215,9 +215,9 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
             RetornoPDV = retorno;
         }
 
-        public void SetaStringEntraString(string varString)
+        public void SetaStringEntraString(string texto)
         {
-            String = varString;
+            Texto = texto;
         }
 
         public QuasaZoRegPDVEntraString()
@@ -230,22 +230,22 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
 
         private int TEFDll_OnEntraString(StringBuilder pLabel, IntPtr pString, StringBuilder pTamanhoMaximo)
         {
-            int MaxSize;
+            int tamanhoMaximo;
 
-            if (!int.TryParse(pTamanhoMaximo.ToString(), out MaxSize))
-                MaxSize = 15;
+            if (!int.TryParse(pTamanhoMaximo.ToString(), out tamanhoMaximo))
+                tamanhoMaximo = 15;
 
-            QUASAZOEntraString(pLabel.ToString(), MaxSize);
+            QUASAZOEntraString(pLabel.ToString(), tamanhoMaximo);
 
             string varAux;
             byte[] varByte;
 
-            varAux = String ?? string.Empty;
-            if (MaxSize > 0 && varAux.Length > MaxSize)
-                varAux = varAux.Substring(0, MaxSize);
+            varAux = Texto ?? string.Empty;
+            if (tamanhoMaximo > 0 && varAux.Length > tamanhoMaximo)
+                varAux = varAux.Substring(0, tamanhoMaximo);
 
             varByte = new byte[varAux.Length];
-            Marshal.Copy(pString, varByte, 0, (int)varByte.Length);
+            Marshal.Copy(pString, varByte, 0, varByte.Length);
             varAux = varAux + "\0";
             varByte = System.Text.Encoding.ASCII.GetBytes((varAux.ToCharArray()));
             Marshal.Copy(varByte, 0, pString, varByte.Length);
@@ -335,7 +335,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
                 varAux = varAux.Substring(0, iTamanhoMax);
 
             varByte = new byte[varAux.Length];
-            Marshal.Copy(pEntraCodigoSeguranca, varByte, 0, (int)varByte.Length);
+            Marshal.Copy(pEntraCodigoSeguranca, varByte, 0, varByte.Length);
 
             varAux = varAux + "\0";
             varByte = System.Text.Encoding.ASCII.GetBytes((varAux.ToCharArray()));
@@ -400,12 +400,12 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
         public QuasaZoRegPDVEntraCartao()
         {
             RegPDVEntraCartao RegPDVEntraCartao = (RegPDVEntraCartao)DPOSInitialize.GetDelegateFromDLL("RegPDVEntraCartao", (typeof(RegPDVEntraCartao)));
-            OnEntraCartao += new pCallBackEntraCartao(TEFDll_OnOnEntraCartao);
+            OnEntraCartao += new pCallBackEntraCartao(TEFDll_OnEntraCartao);
             gcHandleEntraCartao = GCHandle.Alloc(OnEntraCartao);
             RegPDVEntraCartao((pCallBackEntraCartao)gcHandleEntraCartao.Target);
         }
 
-        private int TEFDll_OnOnEntraCartao(StringBuilder pLabel, IntPtr pCartao)
+        private int TEFDll_OnEntraCartao(StringBuilder pLabel, IntPtr pCartao)
         {
             QUASAZOEntraCartao(pLabel.ToString());
 
@@ -414,7 +414,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
 
             varAux = NumeroCartao + "\0";
             varByte = new byte[(NumeroCartao ?? string.Empty).Length];
-            Marshal.Copy(pCartao, varByte, 0, (int)varByte.Length);
+            Marshal.Copy(pCartao, varByte, 0, varByte.Length);
             varByte = System.Text.Encoding.ASCII.GetBytes((varAux.ToCharArray()));
             Marshal.Copy(varByte, 0, pCartao, varByte.Length);
 
@@ -635,7 +635,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
 
             varAux = DataValidade + "\0";
             varByte = new byte[(DataValidade ?? string.Empty).Length];
-            Marshal.Copy(pDataValidade, varByte, 0, (int)varByte.Length);
+            Marshal.Copy(pDataValidade, varByte, 0, varByte.Length);
             varByte = System.Text.Encoding.ASCII.GetBytes((varAux.ToCharArray()));
             Marshal.Copy(varByte, 0, pDataValidade, varByte.Length);
 

@@ -64,8 +64,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
             // during this call.
             QUASAZOSelecionaOpcao(pLabel.ToString(), pOpcoes.ToString());
 
-            // Converting the int to text and back leaves the value unchanged.
-            iOpcaoSelecionada = Convert.ToInt32(OpcaoSelecionada.ToString());
+            iOpcaoSelecionada = OpcaoSelecionada;
            
             // Returns 0 if SetaRetornoSelecionaOpcao was never called.
             return RetornoPDV;

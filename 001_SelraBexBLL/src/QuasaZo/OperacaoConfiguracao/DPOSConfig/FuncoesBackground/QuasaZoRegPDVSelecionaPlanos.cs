@@ -36,7 +36,7 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
         public void SetaValorParcela(int valorParcela) { ValorParcela = Convert.ToDecimal(valorParcela); }
         public void SetaValorEntrada(int valorEntrada) { ValorEntrada = Convert.ToDecimal(valorEntrada); }
         public void SetaData(DateTime data) { Data = data; }
-        public void SetaValorMinimoParcela(int valorParcela) { ValorMinimoParcela = Convert.ToDecimal(valorParcela); }
+        public void SetaValorMinimoParcela(int valorMinimoParcela) { ValorMinimoParcela = Convert.ToDecimal(valorMinimoParcela); }
         public void SetaValorTransacao(int valorTransacao) { ValorTransacao = Convert.ToDecimal(valorTransacao); }
 
         /// <summary>
