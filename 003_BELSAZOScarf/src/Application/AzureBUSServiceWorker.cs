@@ -51,8 +51,8 @@ namespace BELSAZO.Scarf.Application
                     MaxConcurrentCalls = 4
                 };
                 this._processador = client.CreateProcessor(AzureBUSServiceWorker._parametrosExecucao.Queue, options);
-                this._processador.ProcessMessageAsync += new global::System.Func<ProcessMessageEventArgs, Task>(AzureBUSServiceWorker.ProcessarMensagemAsync);
-                this._processador.ProcessErrorAsync += new global::System.Func<ProcessErrorEventArgs, Task>(AzureBUSServiceWorker.ProcessarErroAsync);
+                this._processador.ProcessMessageAsync += AzureBUSServiceWorker.ProcessarMensagemAsync;
+                this._processador.ProcessErrorAsync += AzureBUSServiceWorker.ProcessarErroAsync;
                 SpeedTracer.Trace("Serviço INICIADO! Fila: {0}", new object[] { this._processador.EntityPath });
                 await this._processador.StartProcessingAsync(new CancellationToken());
                 await Task.Delay(-1, stoppingToken);
@@ -72,31 +72,31 @@ namespace BELSAZO.Scarf.Application
             ServiceBusReceivedMessage message = args.Message;
             string mensagem = message.Body.ToString();
             SpeedTracer.Trace("Mensagem Recebida: " + mensagem);
-            MensagemServiceBusCommand deserializeObject = JsonConvert.DeserializeObject<MensagemServiceBusCommand>(mensagem);
-            string str;
-            if (string.IsNullOrEmpty(deserializeObject.JSONMensagem.ToString()))
+            MensagemServiceBusCommand comando = JsonConvert.DeserializeObject<MensagemServiceBusCommand>(mensagem);
+            string resposta;
+            if (string.IsNullOrEmpty(comando.JSONMensagem.ToString()))
             {
-                str = AzureBUSServiceWorker._midClientService.GetMID<string>(deserializeObject.URL);
+                resposta = AzureBUSServiceWorker._midClientService.GetMID<string>(comando.URL);
             }
             else
             {
-                str = AzureBUSServiceWorker._midClientService.PostMID<string>(JsonConvert.SerializeObject(deserializeObject.JSONMensagem), deserializeObject.URL);
+                resposta = AzureBUSServiceWorker._midClientService.PostMID<string>(JsonConvert.SerializeObject(comando.JSONMensagem), comando.URL);
             }
 
-            SpeedTracer.Trace(string.Format("Resposta: {0}", (object)str));
-            bool response = AzureBUSServiceWorker._fiscalService.GravarDadosRetornoMIDe(str, deserializeObject.IdRequisicao,AzureBUSServiceWorker._parametrosExecucao.Producao);
-            SpeedTracer.Trace(string.Format("SucessoGravacao: {0}", response.ToString()));
+            SpeedTracer.Trace(string.Format("Resposta: {0}", resposta));
+            bool sucessoGravacao = AzureBUSServiceWorker._fiscalService.GravarDadosRetornoMIDe(resposta, comando.IdRequisicao,AzureBUSServiceWorker._parametrosExecucao.Producao);
+            SpeedTracer.Trace(string.Format("SucessoGravacao: {0}", sucessoGravacao.ToString()));
             SpeedTracer.Trace("Mensagem Recebida: {0} - {1} - {2}", new object[3]
               {
-                (object) mensagem,
-                (object) message.TimeToLive,
-                (object) message.ExpiresAt
+                mensagem,
+                message.TimeToLive,
+                message.ExpiresAt
               });
             await args.CompleteMessageAsync(message, new CancellationToken());
         }
         private static Task ProcessarErroAsync(ProcessErrorEventArgs args)
         {
-            SpeedTracer.Trace(string.Format("Erro: {0}", (object)args.Exception.Message));
+            SpeedTracer.Trace(string.Format("Erro: {0}", args.Exception.Message));
             return Task.CompletedTask;
         }
         protected override async Task ExecuteAsync(CancellationToken stoppingToken)

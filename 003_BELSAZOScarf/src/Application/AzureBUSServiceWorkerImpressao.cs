@@ -60,11 +60,11 @@ namespace BELSAZO.Scarf.Application
                     MaxConcurrentCalls = 4
                 };
                 this._processador = client.CreateProcessor(this._parametrosExecucao.Queue, options);
-                this._processador.ProcessMessageAsync += new Func<ProcessMessageEventArgs, Task>(AzureBUSServiceWorkerImpressao.ProcessarMensagemAsync);
-                this._processador.ProcessErrorAsync += new Func<ProcessErrorEventArgs, Task>(AzureBUSServiceWorkerImpressao.ProcessarErroAsync);
+                this._processador.ProcessMessageAsync += AzureBUSServiceWorkerImpressao.ProcessarMensagemAsync;
+                this._processador.ProcessErrorAsync += AzureBUSServiceWorkerImpressao.ProcessarErroAsync;
                 SpeedTracer.Trace("Serviço INICIADO! Fila: {0}", new object[1]
                 {
-          (object) this._processador.EntityPath
+          this._processador.EntityPath
                 });
                 await this._processador.StartProcessingAsync(new CancellationToken());
                 await Task.Delay(-1, stoppingToken);
@@ -79,7 +79,7 @@ namespace BELSAZO.Scarf.Application
         {
             SpeedTracer.Trace("Serviço PARADO! Fila: {0}", new object[1]
             {
-        (object) this._processador.EntityPath
+        this._processador.EntityPath
             });
             await this._processador.StopProcessingAsync(new CancellationToken());
         }
@@ -87,9 +87,9 @@ namespace BELSAZO.Scarf.Application
         {
             SpeedTracer.Trace("Mensagem Recebida: {0} - {1} - {2}", new object[3]
             {
-        (object) args.Message.Body.ToString(),
-        (object) args.Message.TimeToLive,
-        (object) args.Message.ExpiresAt
+        args.Message.Body.ToString(),
+        args.Message.TimeToLive,
+        args.Message.ExpiresAt
             });
             MensagemServiceBusImpressaoCommand mensagemImpressao = JsonConvert.DeserializeObject<MensagemServiceBusImpressaoCommand>(args.Message.Body.ToString());
             byte[] imageBytes = await AzureBUSServiceWorkerImpressao.GetImageAsByteArrayUrl(mensagemImpressao.UrlImagem);
@@ -104,12 +104,12 @@ namespace BELSAZO.Scarf.Application
                 }
                 else
                 {
-                    int numeroDeFatias = (int)Math.Ceiling((double)imagem.Height / (double)AzureBUSServiceWorkerImpressao._alturaMaxima);
-                    List<string> list = AzureBUSServiceWorkerImpressao.FatiarImagem(imagem, numeroDeFatias).ToList<string>();
-                    for (int index = 0; index < list.Count<string>(); ++index)
+                    int numeroDeFatias = (int)Math.Ceiling((double)imagem.Height / AzureBUSServiceWorkerImpressao._alturaMaxima);
+                    List<string> fatias = AzureBUSServiceWorkerImpressao.FatiarImagem(imagem, numeroDeFatias).ToList<string>();
+                    for (int index = 0; index < fatias.Count<string>(); ++index)
                     {
-                        string base64 = list[index];
-                        bool ultimaImpressao = index == list.Count<string>() - 1;
+                        string base64 = fatias[index];
+                        bool ultimaImpressao = index == fatias.Count<string>() - 1;
                         AzureBUSServiceWorkerImpressao.ImprimirImagem(base64, mensagemImpressao.Impressora, ultimaImpressao);
                     }
                     await args.CompleteMessageAsync(args.Message, new CancellationToken());
@@ -118,39 +118,39 @@ namespace BELSAZO.Scarf.Application
             finally
             {
                 if (imagem != null)
-                    ((IDisposable)imagem).Dispose();
+                    imagem.Dispose();
             }
         }
         private static void ImprimirImagem(
           string base64,
-          string nomeImmpressora,
+          string nomeImpressora,
           bool ultimaImpressao = true)
         {
             ImpressaoNaoFiscalService naoFiscalService = new ImpressaoNaoFiscalService();
-            ImpressaoNaoFiscalImagemViewModel imagem = new ImpressaoNaoFiscalImagemViewModel();
-            imagem.Base64Image = base64;
-            imagem.NomeImpressora = nomeImmpressora;
-            imagem.FinalizarImpressao = ultimaImpressao;
-            naoFiscalService.ImprimirImagem(imagem);
+            ImpressaoNaoFiscalImagemViewModel impressao = new ImpressaoNaoFiscalImagemViewModel();
+            impressao.Base64Image = base64;
+            impressao.NomeImpressora = nomeImpressora;
+            impressao.FinalizarImpressao = ultimaImpressao;
+            naoFiscalService.ImprimirImagem(impressao);
         }
         private static void RedimensionarImagem(Image<Rgba32> imagem)
         {
-            float escala = (float)AzureBUSServiceWorkerImpressao._larguraImpressora / (float)imagem.Width;
+            float escala = (float)AzureBUSServiceWorkerImpressao._larguraImpressora / imagem.Width;
             int novaAltura = (int)(imagem.Height * escala);
-            imagem.Mutate((Action<IImageProcessingContext>)(ctx => ctx.Resize(AzureBUSServiceWorkerImpressao._larguraImpressora, novaAltura)));
+            imagem.Mutate(ctx => ctx.Resize(AzureBUSServiceWorkerImpressao._larguraImpressora, novaAltura));
         }
         private static IEnumerable<string> FatiarImagem(
           Image<Rgba32> imagem,
           int numeroDeFatias)
         {
             int alturaFatia = imagem.Height / numeroDeFatias;
-            int altura = 0;
+            int topoFatia = 0;
             for (int i = 0; i < numeroDeFatias; ++i)
             {
                 using (Image<Rgba32> parteImagem = imagem.Clone())
                 {
-                    parteImagem.Mutate((Action<IImageProcessingContext>)(ctx => ctx.Crop(new SixLabors.ImageSharp.Rectangle(0, altura, AzureBUSServiceWorkerImpressao._larguraImpressora, i == numeroDeFatias - 1 ? imagem.Height - altura : alturaFatia))));
-                    altura += alturaFatia;
+                    parteImagem.Mutate(ctx => ctx.Crop(new SixLabors.ImageSharp.Rectangle(0, topoFatia, AzureBUSServiceWorkerImpressao._larguraImpressora, i == numeroDeFatias - 1 ? imagem.Height - topoFatia : alturaFatia)));
+                    topoFatia += alturaFatia;
                     yield return AzureBUSServiceWorkerImpressao.ImageToBase64(parteImagem);
                 }
             }
@@ -159,7 +159,7 @@ namespace BELSAZO.Scarf.Application
         {
             using (MemoryStream memoryStream = new MemoryStream())
             {
-                image.Save((Stream)memoryStream, (IImageEncoder)new PngEncoder());
+                image.Save(memoryStream, new PngEncoder());
                 return Convert.ToBase64String(memoryStream.ToArray());
             }
         }

@@ -67,14 +67,14 @@ namespace BELSAZO.Scarf.Application
             return Encoding.ASCII.GetBytes($"{avancoLinha}{new string(avancoLinha, linhasParaRetorno)}");
         }
 
-        private string RetornarConteudoParaImpressao(ImpressaoNaoFiscalViewModel imp)
+        private string RetornarConteudoParaImpressao(ImpressaoNaoFiscalViewModel impressao)
         {
             //Caracteres de controle.
             string paginaNova = "\f";
             string alturaPagina;
             string ativarModoCondensado;
 
-            string cancelarModoDobrarTamanhoCaracteres;
+            string cancelarModoCondensado;
             string spacer18 = '\x1B' + "0"; //espaçamento de 3,5mm
             string spacer16 = '\x1B' + "2" + " "; //espaçamento de 4,5mm
             string MarginLeftPrinter = '\x1B' + "x" + '\0';
@@ -83,24 +83,24 @@ namespace BELSAZO.Scarf.Application
             string startPrint = '\x1B' + "@";
             string cutPrint = '\x1B' + "m";
 
-            string conteudoParaImpressao = imp.Conteudo;
+            string conteudoParaImpressao = impressao.Conteudo;
 
-            if (imp.ImpressaoEpsonPlus)
+            if (impressao.ImpressaoEpsonPlus)
             {
                 ativarModoCondensado = '\x1B' + '\x000F'.ToString() + MarginLeftPrinter;
-                cancelarModoDobrarTamanhoCaracteres = MarginLeftPrinter + '\x1B' + '\x12';
+                cancelarModoCondensado = MarginLeftPrinter + '\x1B' + '\x12';
             }
             else
             {
                 ativarModoCondensado = '\x000F'.ToString();
-                cancelarModoDobrarTamanhoCaracteres = '\x0012'.ToString();
+                cancelarModoCondensado = '\x0012'.ToString();
             }
 
-            alturaPagina = '\x001B' + "C" + (char)imp.AlturaPagina;
+            alturaPagina = '\x001B' + "C" + (char)impressao.AlturaPagina;
 
             //Formatações para impressão não gráfica.
-            if (!imp.ImprimeSomenteTexto)
-                conteudoParaImpressao = alturaPagina + ativarModoCondensado + conteudoParaImpressao + cancelarModoDobrarTamanhoCaracteres;
+            if (!impressao.ImprimeSomenteTexto)
+                conteudoParaImpressao = alturaPagina + ativarModoCondensado + conteudoParaImpressao + cancelarModoCondensado;
 
             //Caracteres de controle.
             conteudoParaImpressao = conteudoParaImpressao.Replace("<SPACER_18/>", spacer18);
@@ -108,7 +108,7 @@ namespace BELSAZO.Scarf.Application
             conteudoParaImpressao = conteudoParaImpressao.Replace("<EJECT/>", paginaNova);
             conteudoParaImpressao = conteudoParaImpressao.Replace("<ENTER/>", putEnter);
 
-            if (!imp.ImprimeSomenteTexto)
+            if (!impressao.ImprimeSomenteTexto)
                 conteudoParaImpressao += startPrint;
 
             conteudoParaImpressao += cutPrint;

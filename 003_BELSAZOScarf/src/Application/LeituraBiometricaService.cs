@@ -86,15 +86,15 @@ namespace BELSAZO.Scarf.Application
 
         private async Task<string> ObterBiometriaCliente(int idCliente, string token, string urlCrm)
         {
-            ServicoHttp serviceHttp = new ServicoHttp();
+            ServicoHttp servicoHttp = new ServicoHttp();
 
-            serviceHttp.SetHttpRequestAuthorizationHeader(token);
+            servicoHttp.SetHttpRequestAuthorizationHeader(token);
 
             Uri uri = new Uri($"{urlCrm}/api/Biometria/ObterBiometria/{idCliente}");
 
-            var response = await serviceHttp.GetAsync(uri);
+            var response = await servicoHttp.GetAsync(uri);
 
-            serviceHttp.ClearHttpClientDefaultRequestHeaders();
+            servicoHttp.ClearHttpClientDefaultRequestHeaders();
 
             using (Stream stream = response.Content.ReadAsStreamAsync().Result)
             using (var reader = new StreamReader(stream))
@@ -145,10 +145,10 @@ namespace BELSAZO.Scarf.Application
                     break;
             }
 
-            int erroCode = componenteBiometria.ErrorCode;
+            int codigoErro = componenteBiometria.ErrorCode;
 
-            if (erroCode != 0)
-                throw new Exception($"Ocorreu um problema ao tentar capturar a impressão digital. Código do erro: [{erroCode}]");
+            if (codigoErro != 0)
+                throw new Exception($"Ocorreu um problema ao tentar capturar a impressão digital. Código do erro: [{codigoErro}]");
         }
 
         private void ChamarCadastroBiometrico()

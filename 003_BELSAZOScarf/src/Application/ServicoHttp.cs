@@ -73,8 +73,8 @@ namespace BELSAZO.Scarf.Application
         {
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12;
 
-            var httpReques = new System.Net.Http.HttpRequestMessage(new HttpMethod("PATCH"), uri) { Content = content };
-            var httpResult = _httpClient.SendAsync(httpReques);
+            var requisicao = new System.Net.Http.HttpRequestMessage(new HttpMethod("PATCH"), uri) { Content = content };
+            var httpResult = _httpClient.SendAsync(requisicao);
 
             return httpResult.Result;
         }

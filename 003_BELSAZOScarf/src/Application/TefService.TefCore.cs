@@ -55,8 +55,8 @@ namespace BELSAZO.Scarf.Application
 
             int codigoParametro = 1021;
             string valorParametro = "1";
-            int paramBlocoDados = 4;
-            quasazo.DefineParametroTransacao(codigoParametro, valorParametro, paramBlocoDados);
+            int tamanhoParametro = 4;
+            quasazo.DefineParametroTransacao(codigoParametro, valorParametro, tamanhoParametro);
             quasazo.FinalizaTransacao(LocalChamada.QUEDAENERGIA);
         }
 
@@ -174,12 +174,12 @@ namespace BELSAZO.Scarf.Application
             var tipoOperacao = solicitacao.TipoOperacao;
             var codigoOperacao = tipoOperacao.AsCodigo();
             // Debit date is now plus PrazoPrimeiraParcela days for some operation types only.
-            var prazo = CalcularDataDebitoOperacao(tipoOperacao, solicitacao.PrazoPrimeiraParcela);
+            var dataDebito = CalcularDataDebitoOperacao(tipoOperacao, solicitacao.PrazoPrimeiraParcela);
 
-            var pagamento = tef.EfetuaPagamento(tipo, solicitacao.ValorTotal, 0, codigoOperacao, solicitacao.QuantidadeParcelas, 1, prazo, solicitacao.ValorParcela, 0, LocalChamada.PAGAMENTO, solicitacao.SplitPagamento.ObterParametrosVitrine());
+            var pagamentoEfetuado = tef.EfetuaPagamento(tipo, solicitacao.ValorTotal, 0, codigoOperacao, solicitacao.QuantidadeParcelas, 1, dataDebito, solicitacao.ValorParcela, 0, LocalChamada.PAGAMENTO, solicitacao.SplitPagamento.ObterParametrosVitrine());
             // A true result still needs movAuxiliarTef to be set before the transaction is
             // authorised.
-            if (!pagamento)
+            if (!pagamentoEfetuado)
             {
                 transacao.Rejeitar("Pagamento não efetuado, verifique detalhes no sistema TEF.");
                 return transacao;
@@ -336,11 +336,11 @@ namespace BELSAZO.Scarf.Application
 
             try
             {
-                string caminho = System.IO.Path.Combine(Environment.CurrentDirectory, "ImagemPinPad");
-                System.IO.Directory.CreateDirectory(caminho);
-                string caminho2 = caminho + "\\qrBeltaro.png";
-                SalvarQRCodeComoPNG(command.QrCode, caminho2);
-                if (quasazo.ExibirImagemPinPad(command.Token, caminho2) == 0)
+                string diretorioImagem = System.IO.Path.Combine(Environment.CurrentDirectory, "ImagemPinPad");
+                System.IO.Directory.CreateDirectory(diretorioImagem);
+                string caminhoImagem = diretorioImagem + "\\qrBeltaro.png";
+                SalvarQRCodeComoPNG(command.QrCode, caminhoImagem);
+                if (quasazo.ExibirImagemPinPad(command.Token, caminhoImagem) == 0)
                 {
                     return true;
                 }
@@ -416,7 +416,7 @@ namespace BELSAZO.Scarf.Application
             if (!filename.Contains(".pdf"))
                 filename += ".pdf";
 
-            var dir = ObterDiretorioLogs();
+            var dir = ObterDiretorioComprovantes();
 
             // Nothing is saved or opened when the folder could not be created.
             if (string.IsNullOrEmpty(dir))
@@ -432,22 +432,22 @@ namespace BELSAZO.Scarf.Application
         /// <summary>
         /// Returns an empty string instead of throwing when the folder cannot be created.
         /// </summary>
-        public string ObterDiretorioLogs()
+        public string ObterDiretorioComprovantes()
         {
-            var pathDll = string.Empty;
+            var diretorio = string.Empty;
             try
             {
-                pathDll = GerarDiretorioLogs();
+                diretorio = GerarDiretorioComprovantes();
             }
             catch { }
 
-            return pathDll;
+            return diretorio;
         }
 
         /// <summary>
         /// One folder per day, named yy-MM-dd, under NSU in the application base directory.
         /// </summary>
-        private string GerarDiretorioLogs()
+        private string GerarDiretorioComprovantes()
         {
             var hojeFormatado = DateTime.Now.ToString("yy-MM-dd");
             var diretorio = AppDomain.CurrentDomain.BaseDirectory + "/NSU" + "/" + hojeFormatado;
@@ -464,31 +464,25 @@ namespace BELSAZO.Scarf.Application
         /// </summary>
         private void SalvarQRCodeComoPNG(string stringQRCode, string caminhoArquivo)
         {
-            try
+            var qrEncoder = new Gma.QrCodeNet.Encoding.QrEncoder(Gma.QrCodeNet.Encoding.ErrorCorrectionLevel.H);
+
+            var qrCode = qrEncoder.Encode(stringQRCode);
+            var renderer = new Gma.QrCodeNet.Encoding.Windows.Render.GraphicsRenderer(
+
+                    new Gma.QrCodeNet.Encoding.Windows.Render.FixedModuleSize(
+                    1, Gma.QrCodeNet.Encoding.Windows.Render.QuietZoneModules.Two),
+                    System.Drawing.Brushes.Black,
+                    System.Drawing.Brushes.White);
+
+            using (var ms = new System.IO.MemoryStream())
             {
-                var qrCode = new Gma.QrCodeNet.Encoding.QrCode();
-                var qrEncoder = new Gma.QrCodeNet.Encoding.QrEncoder(Gma.QrCodeNet.Encoding.ErrorCorrectionLevel.H);
+                renderer.WriteToStream(qrCode.Matrix, System.Drawing.Imaging.ImageFormat.Png, ms);
 
-                qrCode = qrEncoder.Encode(stringQRCode);
-                var renderer = new Gma.QrCodeNet.Encoding.Windows.Render.GraphicsRenderer(
+                var imagemRedimensionada = new System.Drawing.Bitmap(System.Drawing.Image.FromStream(ms), 200, 200);
 
-                        new Gma.QrCodeNet.Encoding.Windows.Render.FixedModuleSize(
-                        1, Gma.QrCodeNet.Encoding.Windows.Render.QuietZoneModules.Two),
-                        System.Drawing.Brushes.Black,
-                        System.Drawing.Brushes.White);
-
-                using (var ms = new System.IO.MemoryStream())
-                {
-                    renderer.WriteToStream(qrCode.Matrix, System.Drawing.Imaging.ImageFormat.Png, ms);
-
-                    var imageTemporaria = new System.Drawing.Bitmap(System.Drawing.Image.FromStream(ms), 200, 200);
-
-                    //imagem como arquivo - caminho passado por parâmetro
-                    imageTemporaria.Save(caminhoArquivo, System.Drawing.Imaging.ImageFormat.Png);
-                }
+                //imagem como arquivo - caminho passado por parâmetro
+                imagemRedimensionada.Save(caminhoArquivo, System.Drawing.Imaging.ImageFormat.Png);
             }
-            catch
-            { throw; }
         }
     }
 }

@@ -40,22 +40,17 @@ namespace BELSAZO.Scarf.Helpers
             CriarTabelasSQlite();
         }
 
-        /// <summary>
-        /// Path.Combine with a single argument returns it unchanged, so this is the same path as
-        /// sqlPath.
-        /// </summary>
         public static void CriarBancoSQLite()
         {
-            string arquivoSql = Path.Combine(sqlPath);
             try
             {
                 // CreateDirectory does nothing when the folder already exists.
-                Directory.CreateDirectory(Path.GetDirectoryName(arquivoSql));               
+                Directory.CreateDirectory(Path.GetDirectoryName(sqlPath));               
                 // SQLiteConnection.CreateFile replaces an existing file with an empty one. This
                 // check is what keeps stored settings across restarts.
-                if (!File.Exists(arquivoSql))
+                if (!File.Exists(sqlPath))
                 {
-                    SQLiteConnection.CreateFile(arquivoSql);
+                    SQLiteConnection.CreateFile(sqlPath);
                 }
             }
             catch (Exception e)

@@ -33,9 +33,9 @@ namespace BELSAZO.Scarf.Application.AzureTableStorage
         public bool PostFiscal(object body, string resource)
         {
             System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12;
-            var jsonMDE = JsonConvert.SerializeObject(body);
+            var corpoJson = JsonConvert.SerializeObject(body);
 
-            SpeedTracer.Trace($"body: {jsonMDE}");
+            SpeedTracer.Trace($"body: {corpoJson}");
             SpeedTracer.Trace($"resource: {resource.ToString()}");
             SpeedTracer.Trace($"URL_FISCAL_CONTEXT: {URL_FISCAL_CONTEXT.ToString()}");
 

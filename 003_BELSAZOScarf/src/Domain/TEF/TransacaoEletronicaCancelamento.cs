@@ -23,8 +23,7 @@ namespace BELSAZO.Scarf.Domain.TEF
         /// </summary>
         public void Rejeitar(string motivo)
         {
-            TransacaoEletronicaRejeicao rejeicao = new TransacaoEletronicaRejeicao(motivo);
-            Rejeicoes.Add(rejeicao);
+            Rejeicoes.Add(new TransacaoEletronicaRejeicao(motivo));
         }
 
         /// <summary>

@@ -19,8 +19,7 @@ namespace BELSAZO.Scarf.Domain.TEF
 
         public void Rejeitar(string motivo)
         {
-            TransacaoEletronicaRejeicao rejeicao = new TransacaoEletronicaRejeicao(motivo);
-            Rejeicoes.Add(rejeicao);
+            Rejeicoes.Add(new TransacaoEletronicaRejeicao(motivo));
         }
         
         /// <summary>

@@ -106,7 +106,7 @@ namespace BELSAZO.Scarf.Infrastructure.Api
         private void Atender(HttpListenerContext contexto)
         {
             string rota = contexto.Request.Url.AbsolutePath.Trim('/');
-            int status = 200;
+            HttpStatusCode status = HttpStatusCode.OK;
             object resultado;
             try
             {
@@ -118,7 +118,7 @@ namespace BELSAZO.Scarf.Infrastructure.Api
 
                 if (!_rotas.TryGetValue(rota, out var acao))
                 {
-                    status = 404;
+                    status = HttpStatusCode.NotFound;
                     resultado = new ResultErroApiViewModel() { Mensagem = "Requisição desconhecida: " + rota };
                 }
                 else
@@ -132,14 +132,14 @@ namespace BELSAZO.Scarf.Infrastructure.Api
                     ex = agregada.InnerException;
 
                 SpeedTracer.Trace("Erro na requisição do ERP {0}: {1}", rota, ex.ToString());
-                status = 500;
+                status = HttpStatusCode.InternalServerError;
                 resultado = new ResultErroApiViewModel() { Mensagem = ex.Message, Excecao = ex };
             }
 
             try
             {
                 byte[] resposta = Encoding.UTF8.GetBytes(Serializar(resultado));
-                contexto.Response.StatusCode = status;
+                contexto.Response.StatusCode = (int)status;
                 contexto.Response.ContentType = "application/json; charset=utf-8";
                 contexto.Response.ContentLength64 = resposta.Length;
                 contexto.Response.OutputStream.Write(resposta, 0, resposta.Length);
