@@ -227,10 +227,10 @@ static int leitura(const char *comando)
         return 0;
     }
     if (strcmp(comando, "LeImpressao") == 0) {
-        size_t resto = strlen(impressao + posImpressao), n2 = resto > 400 ? 400 : resto;
+        size_t resto = strlen(impressao + posImpressao), trecho = resto > 400 ? 400 : resto;
         snprintf(retornoNome, sizeof retornoNome, "TextoImpressao");
-        snprintf(retornoValor, sizeof retornoValor, "%.*s", (int)n2, impressao + posImpressao);
-        posImpressao += n2;
+        snprintf(retornoValor, sizeof retornoValor, "%.*s", (int)trecho, impressao + posImpressao);
+        posImpressao += trecho;
         return 0;
     }
     return -1;

@@ -51,8 +51,7 @@ static long long centavos(const char *s, int casas)
 /* quantidade "2" ou "2,500" → milésimos */
 static long long milesimos(const char *s)
 {
-    long long v = centavos(s, 0);
-    return v * 10;
+    return centavos(s, 0) * 10;
 }
 
 static void valor(char *saida, size_t n, long long c)

@@ -59,14 +59,14 @@ namespace BELSAZO.Scarf.WPFApp.Telas
 
         private void SelecionarEmpresa()
         {
-            var dadosUsuario = _viewModel.SelecionarEmpresa();
-            if (dadosUsuario is null)
+            var retorno = _viewModel.SelecionarEmpresa();
+            if (retorno is null)
             {
                 MessageBox.Show("Ocorreu um problema ao selecionar a empresa! \n \n Por favor, entre em contato com o suporte. ", "Acesso Usuário", MessageBoxButton.OK, MessageBoxImage.Error);
             }
-            else if (dadosUsuario != null && !string.IsNullOrEmpty(dadosUsuario.MensagemErro))
+            else if (retorno != null && !string.IsNullOrEmpty(retorno.MensagemErro))
             {
-                MessageBox.Show(dadosUsuario.MensagemErro, "Acesso Usuário", MessageBoxButton.OK, MessageBoxImage.Warning);
+                MessageBox.Show(retorno.MensagemErro, "Acesso Usuário", MessageBoxButton.OK, MessageBoxImage.Warning);
             }
             else
             {

@@ -50,8 +50,9 @@ namespace BELSAZO.Scarf.WPFApp.Telas
             // instead of comboboxes and the service button shown.
             if (dadosUsuario.AcessouComDadosCadastrados)
             {
-                // This must run before line 50, because it sets lblServicoExecutando visible only
-                // when the stored configuration says the service is running.
+                // This must run before the caption of botaoReautenticar is chosen below, because it
+                // sets lblServicoExecutando visible only when the stored configuration says the
+                // service is running.
                 AlterarComboboxParaLabel();
                 panelGeralSerie.Visibility = Visibility.Visible;
                 panelGeralBotaoSalvar.Visibility = Visibility.Visible;
@@ -83,8 +84,7 @@ namespace BELSAZO.Scarf.WPFApp.Telas
         {
             // The caption tells saving apart from leaving: SALVAR saves, while ALTERAR (after a
             // save) sends the user back to login to redo the setup.
-            var botaoSalvar = botaoOK.Content.ToString();
-            if (botaoSalvar == LabelSalvar)
+            if (botaoOK.Content.ToString() == LabelSalvar)
             {
                 // Only the first pair is used. Key means success and Value holds the message shown
                 // in either case.
@@ -265,8 +265,8 @@ namespace BELSAZO.Scarf.WPFApp.Telas
         public void AlterarComboboxParaLabel()
         {
             // When no configuration is stored, the comboboxes stay in place and nothing changes.
-            Configuracao buscaDadosConfiguracao = _viewModel.ObterConfiguracao();
-            if (buscaDadosConfiguracao != null)
+            Configuracao configuracao = _viewModel.ObterConfiguracao();
+            if (configuracao != null)
             {
                 listagemEmpresas.Visibility = Visibility.Hidden;
                 listagemSeries.Visibility = Visibility.Hidden;
@@ -275,9 +275,9 @@ namespace BELSAZO.Scarf.WPFApp.Telas
                 // The label is hidden by default and shown again only when the stored
                 // configuration marks the service as running.
                 lblServicoExecutando.Visibility = Visibility.Hidden;
-                lblEmpresaSelecionada.Content = buscaDadosConfiguracao.IdEmpresa + " - " + buscaDadosConfiguracao.NomeEmpresa;
-                lblSerieSelecionada.Content = buscaDadosConfiguracao.Serie;
-                if (buscaDadosConfiguracao.ServicoExecutando)
+                lblEmpresaSelecionada.Content = configuracao.IdEmpresa + " - " + configuracao.NomeEmpresa;
+                lblSerieSelecionada.Content = configuracao.Serie;
+                if (configuracao.ServicoExecutando)
                 {
                     lblServicoExecutando.Content = "Serviço em execução";
                     lblServicoExecutando.Visibility = Visibility.Visible;

@@ -116,15 +116,15 @@ namespace BELSAZO.Scarf.WPFApp.Telas
             login.Clear();
             this.Close();
 
-            ConfiguracaoImpressora configuracaoSAT = new ConfiguracaoImpressora(dadosUsuario);
-            configuracaoSAT.ShowDialog();
+            ConfiguracaoImpressora configuracaoImpressora = new ConfiguracaoImpressora(dadosUsuario);
+            configuracaoImpressora.ShowDialog();
         }
 
         #endregion
 
         #region Comportamento Caixa de Diálogo
 
-        private void BotatoMinimizar_Click(object sender, RoutedEventArgs e)
+        private void BotaoMinimizar_Click(object sender, RoutedEventArgs e)
         {
             WindowState = System.Windows.WindowState.Minimized;
         }

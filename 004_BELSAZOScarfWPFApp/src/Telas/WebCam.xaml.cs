@@ -18,7 +18,7 @@ namespace BELSAZO.Scarf.WPFApp.Telas
     {
         private VideoCaptureDevice WebcamSelecionada;
         // Receber todas as possíveis fontes de Captura como a Webcam (Externa e Interna).
-        public FilterInfoCollection ListaWebcammsDisponiveis;
+        public FilterInfoCollection ListaWebcamsDisponiveis;
         public NewFrameEventHandler eventoCapturaWebcam;
         // MemoryStream com a última imagem capturada da WebCam.
         private MemoryStream imagemCapturadaMemoryStream;
@@ -92,10 +92,10 @@ namespace BELSAZO.Scarf.WPFApp.Telas
             {
                 eventoCapturaWebcam = new NewFrameEventHandler(CapturarFrameWebcam);
                 // Retorna a lista de dispositivos de Captura disponíveis.
-                ListaWebcammsDisponiveis = new FilterInfoCollection(FilterCategory.VideoInputDevice);
+                ListaWebcamsDisponiveis = new FilterInfoCollection(FilterCategory.VideoInputDevice);
 
                 // Selecionar qual o primeiro dispositivo - Webcam - que esta na lista.
-                WebcamSelecionada = new VideoCaptureDevice(ListaWebcammsDisponiveis[0].MonikerString);
+                WebcamSelecionada = new VideoCaptureDevice(ListaWebcamsDisponiveis[0].MonikerString);
                 // Ler as imagens da Webcam.
                 WebcamSelecionada.NewFrame += eventoCapturaWebcam;
                 WebcamSelecionada.Start();

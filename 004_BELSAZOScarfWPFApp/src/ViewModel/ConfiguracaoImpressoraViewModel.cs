@@ -9,6 +9,7 @@ using BELSAZO.Scarf.Application.AzureServiceBus;
 using BELSAZO.Scarf.DataContracts.ViewModels;
 using BELSAZO.Scarf.Domain.Entities;
 using BELSAZO.Scarf.Helpers;
+using BELSAZO.Scarf.WPFApp.Enum;
 using BELSAZO.Scarf.WPFApp.WCF;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Hosting;
@@ -88,7 +89,7 @@ namespace BELSAZO.Scarf.WPFApp.ViewModel
                 IdEmpresa = EmpresaSelecionada.Id,
                 NomeEmpresa = EmpresaSelecionada.Nome,
                 UrlFiscalApi = DadosSelecionarEmpresa.Produtos.First(p => p.Produto == "BELSAZO.Fiscal.WebApi").Url.ToString(),
-                ServiceBusProducao = EmpresaSelecionada.IdClassificacao == 3
+                ServiceBusProducao = EmpresaSelecionada.IdClassificacao == (int)TipoClassificacaoPortalEnum.Cliente
             };
 
             if (SQLiteHelper.GetConfiguracaoImpressora() != null)

@@ -10,6 +10,7 @@ using BELSAZO.Scarf.Application.AzureServiceBus;
 using BELSAZO.Scarf.DataContracts.ViewModels;
 using BELSAZO.Scarf.Domain.Entities;
 using BELSAZO.Scarf.Helpers;
+using BELSAZO.Scarf.WPFApp.Enum;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Hosting;
 
@@ -238,7 +239,7 @@ namespace BELSAZO.Scarf.WPFApp.ViewModel
                 Logado = true,
                 UrlFiscalApi = DadosSelecionarEmpresa.Produtos.First(p => p.Produto == "BELSAZO.Fiscal.WebApi").Url.ToString(),
                 ServicoExecutando = false,
-                ServiceBusProducao = EmpresaSelecionada.IdClassificacao.Value == 3
+                ServiceBusProducao = EmpresaSelecionada.IdClassificacao.Value == (int)TipoClassificacaoPortalEnum.Cliente
             };
 
             // There is at most one stored configuration: an existing one is updated, otherwise a

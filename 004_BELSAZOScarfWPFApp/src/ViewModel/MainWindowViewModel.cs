@@ -174,8 +174,8 @@ namespace BELSAZO.Scarf.WPFApp.ViewModel
 
         public LoginViewModel AutenticarComUltimoLoginImpressora()
         {
-            var configuracaoSAT = SQLiteHelper.GetConfiguracaoImpressora();
-            if (configuracaoSAT is null)
+            var configuracaoImpressora = SQLiteHelper.GetConfiguracaoImpressora();
+            if (configuracaoImpressora is null)
             {
                 SpeedTracer.Trace("(AutenticarComUltimoLoginImpressora) - Configuração Impressora nula.");
                 return null;
