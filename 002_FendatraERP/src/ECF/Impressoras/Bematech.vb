@@ -1476,8 +1476,8 @@ LoopLeituraNumeroCupom:
             Dim IndiceAliquotaIss As New StringBuilder(BUFFERMIN)
             Dim array_retorno() As String
             Dim array_indice_iss() As String
-            Dim dict_iss As New Dictionary(Of String, Integer)
             Dim dict_icms As New Dictionary(Of String, Integer)
+            Dim dict_iss As New Dictionary(Of String, Integer)
 
             Bematech_FI_RetornoAliquotas(smdRetorno)
             array_retorno = smdRetorno.ToString.Split(","c)
@@ -1487,7 +1487,7 @@ LoopLeituraNumeroCupom:
 
             Dim percentual As Decimal
             Dim b_percentual As Boolean
-            Dim iss As Boolean
+            Dim icms As Boolean
             For indice = 0 To array_retorno.Length - 1
                 b_percentual = Decimal.TryParse(array_retorno(indice), percentual)
 
@@ -1495,19 +1495,19 @@ LoopLeituraNumeroCupom:
                 ' the index of later rates.
                 If b_percentual And percentual > 0 Then
                     ' The index is 1-based and compared in two-digit form with the ISS index list;
-                    ' the third rate becomes "03". iss is True when that index is absent from the
-                    ' list, so dict_iss collects the rates not listed as ISS.
-                    iss = Array.IndexOf(array_indice_iss, (indice + 1).ToString.PadLeft(2, "0"c)) = -1
+                    ' the third rate becomes "03". icms is True when that index is absent from the
+                    ' list, so dict_icms collects the rates not listed as ISS.
+                    icms = Array.IndexOf(array_indice_iss, (indice + 1).ToString.PadLeft(2, "0"c)) = -1
 
                     Try
-                        If iss Then
+                        If icms Then
                             ' Keys are the parsed rate padded to four digits: "1800" stays "1800"
                             ' and "700" becomes "0700". Callers must pass valor_aliquota in that
                             ' same form. A repeated rate raises ArgumentException, which is
                             ' swallowed, so the first index keeps the key.
-                            dict_iss.Add(percentual.ToString.PadLeft(4, "0"c), indice + 1)
-                        Else
                             dict_icms.Add(percentual.ToString.PadLeft(4, "0"c), indice + 1)
+                        Else
+                            dict_iss.Add(percentual.ToString.PadLeft(4, "0"c), indice + 1)
                         End If
                     Catch aex As ArgumentException
 
@@ -1515,13 +1515,13 @@ LoopLeituraNumeroCupom:
                 End If
             Next
 
-            ' TipoAliquota.ICMS reads dict_iss and every other type reads dict_icms, following how
-            ' iss was set above. When no key matches, TryGetValue sets indice to 0 and "0" is
+            ' TipoAliquota.ICMS reads dict_icms and every other type reads dict_iss, following how
+            ' icms was set above. When no key matches, TryGetValue sets indice to 0 and "0" is
             ' returned.
             If tipo_aliquota = TipoAliquota.ICMS Then
-                dict_iss.TryGetValue(valor_aliquota, indice)
-            Else
                 dict_icms.TryGetValue(valor_aliquota, indice)
+            Else
+                dict_iss.TryGetValue(valor_aliquota, indice)
             End If
 
             Return indice.ToString

@@ -635,14 +635,14 @@ Namespace ECF.Impressoras
         Public Function IndiceAliquota(ByVal valor_aliquota As String, ByVal tipo_aliquota As TipoAliquota) As String
 
             Dim alqValue As New StringBuilder(79)
-            Dim alqInd As New StringBuilder(48)
+            Dim alqInd As New StringBuilder(BUFFERMIN)
 
             Dim alqArray() As String
 
             Dim alqISSArray() As String
 
             Dim alqICMSDictionary As Dictionary(Of String, String) = New Dictionary(Of String, String)
-            Dim alqSCSTDictionary As Dictionary(Of String, String) = New Dictionary(Of String, String)
+            Dim alqISSDictionary As Dictionary(Of String, String) = New Dictionary(Of String, String)
             Dim alqSelecionada As Dictionary(Of String, String) = New Dictionary(Of String, String)
 
             Dim retMetodo As String
@@ -658,7 +658,7 @@ Namespace ECF.Impressoras
             ' Montando o dicionário. Cada índice corresponde a um elemento da varíável alqArray
             Dim decAliq As Decimal
             Dim eValido As Boolean
-            Dim eIss As Boolean
+            Dim eIcms As Boolean
 
             For i As Integer = 0 To alqArray.Length - 1
 
@@ -666,15 +666,15 @@ Namespace ECF.Impressoras
 
                 If eValido And decAliq > 0 Then ' se a alíquota é numérica então
 
-                    eIss = Array.IndexOf(alqISSArray, (i + 1).ToString.PadLeft(2, "0")) = -1 ' verifica se é ICMS ou ISS
+                    eIcms = Array.IndexOf(alqISSArray, (i + 1).ToString.PadLeft(2, "0")) = -1 ' verifica se é ICMS ou ISS
 
-                    If eIss Then ' Se retornar -1, não é ISS, é ICMS
+                    If eIcms Then ' Se retornar -1, não é ISS, é ICMS
                         ' Keys are the parsed value padded back to four characters: "0700" parses
                         ' to 700 and pads back to "0700". Add throws ArgumentException if the same
                         ' rate appears twice in one group.
                         alqICMSDictionary.Add(decAliq.ToString.PadLeft(4, "0"), (i + 1))
                     Else
-                        alqSCSTDictionary.Add(decAliq.ToString.PadLeft(4, "0"), (i + 1))
+                        alqISSDictionary.Add(decAliq.ToString.PadLeft(4, "0"), (i + 1))
                     End If
 
                 End If
@@ -687,7 +687,7 @@ Namespace ECF.Impressoras
 
             Else
 
-                alqSelecionada = alqSCSTDictionary
+                alqSelecionada = alqISSDictionary
 
             End If
 
@@ -1187,18 +1187,18 @@ Namespace ECF.Impressoras
             Dim data As String
             Dim COOInicial As String
 
-            Dim mFD1 As New StringBuilder(6)
-            Dim mFD2 As New StringBuilder(6)
+            Dim dataReducao As New StringBuilder(6)
+            Dim horaReducao As New StringBuilder(6)
             Dim dataMovimento As New StringBuilder(6)
 
             Dim dadosZ As New StringBuilder(1278)
             Dim x As String()
-            Dim ValTotalizadorParcial As Decimal = 0
-            Dim ValGrandeTotal As Decimal = 0
+            Dim ValTotalIcms As Decimal = 0
+            Dim ValTotalIss As Decimal = 0
             Dim ValVendaBruta As Decimal = 0
             Dim totalizadores As String
-            Dim alqIss As New StringBuilder(48)
-            Dim alqIczStr As String()
+            Dim alqIss As New StringBuilder(BUFFERMIN)
+            Dim indicesIss As String()
             Dim i As Integer = 1
             Dim indAliq As Integer = 1
 
@@ -1236,9 +1236,9 @@ Namespace ECF.Impressoras
                 Return "[ERRO] Não foi possível verificar o número de série da impressora"
             End If
 
-            ret = Elgin_DataHoraReducao(mFD1, mFD2)
+            ret = Elgin_DataHoraReducao(dataReducao, horaReducao)
 
-            gravaLog("Elgin_DataHoraReducao", "[" + mFD1.ToString + "], [" + mFD2.ToString + "]", ret.ToString, "Requisitando a data e a hora da última Redução Z", gravaLogI, LogType.Information)
+            gravaLog("Elgin_DataHoraReducao", "[" + dataReducao.ToString + "], [" + horaReducao.ToString + "]", ret.ToString, "Requisitando a data e a hora da última Redução Z", gravaLogI, LogType.Information)
 
             If ret <> 1 Then
                 Return "[ERRO] Não foi possível requisitar a data e hora da última Redução Z"
@@ -1262,15 +1262,15 @@ Namespace ECF.Impressoras
 
             ' The ISS indexes are two-digit positions such as "03" or "04". They split the sixteen
             ' totalizer blocks into ICMS and ISS.
-            alqIczStr = Split(alqIss.ToString, ",")
+            indicesIss = Split(alqIss.ToString, ",")
 
             ' Total de canceladamentos
-            ValTotalizadorParcial = 0
+            ValTotalIcms = 0
             ' ICMS side. x(17), x(18) and x(19) are the totals printed below as "I:", "N:" and
             ' "F:". The ICMS rate blocks from x(16) are added to them.
-            ValTotalizadorParcial = ValTotalizadorParcial + Decimal.Parse(x(17))
-            ValTotalizadorParcial = ValTotalizadorParcial + Decimal.Parse(x(18))
-            ValTotalizadorParcial = ValTotalizadorParcial + Decimal.Parse(x(19))
+            ValTotalIcms = ValTotalIcms + Decimal.Parse(x(17))
+            ValTotalIcms = ValTotalIcms + Decimal.Parse(x(18))
+            ValTotalIcms = ValTotalIcms + Decimal.Parse(x(19))
 
             totalizadores = x(16)
             i = 1
@@ -1281,27 +1281,26 @@ Namespace ECF.Impressoras
             ' position n. A block counts as ICMS when its two-digit position is absent from the
             ' ISS index list.
             While i < 224
-                If Array.IndexOf(Of String)(alqIczStr, indAliq.ToString.PadLeft(2, "0")) = -1 Then ' Se retornar -1, não é ISS, é ICMS
-                    ValTotalizadorParcial = ValTotalizadorParcial + Decimal.Parse(Mid(totalizadores, i, 14))
+                If Array.IndexOf(Of String)(indicesIss, indAliq.ToString.PadLeft(2, "0")) = -1 Then ' Se retornar -1, não é ISS, é ICMS
+                    ValTotalIcms = ValTotalIcms + Decimal.Parse(Mid(totalizadores, i, 14))
                 End If
                 i = i + 14
                 indAliq = indAliq + 1
             End While
 
-            ValGrandeTotal = 0
-            ValGrandeTotal = ValGrandeTotal + Decimal.Parse(x(20))
-            ValGrandeTotal = ValGrandeTotal + Decimal.Parse(x(21))
-            ValGrandeTotal = ValGrandeTotal + Decimal.Parse(x(22))
+            ValTotalIss = 0
+            ValTotalIss = ValTotalIss + Decimal.Parse(x(20))
+            ValTotalIss = ValTotalIss + Decimal.Parse(x(21))
+            ValTotalIss = ValTotalIss + Decimal.Parse(x(22))
 
             i = 1
             indAliq = 1
 
-            ' Walks the same sixteen blocks again, this time keeping only ISS positions. Despite
-            ' its name, ValGrandeTotal ends up as the ISS I/N/F values x(20) to x(22) plus the ISS
-            ' rate blocks.
+            ' Walks the same sixteen blocks again, this time keeping only ISS positions. ValTotalIss
+            ' ends up as the ISS I/N/F values x(20) to x(22) plus the ISS rate blocks.
             While i < 224
-                If Not Array.IndexOf(Of String)(alqIczStr, indAliq.ToString.PadLeft(2, "0")) = -1 Then ' Se retornar -1, não é ISS, é ICMS
-                    ValGrandeTotal = ValGrandeTotal + Decimal.Parse(Mid(totalizadores, i, 14))
+                If Not Array.IndexOf(Of String)(indicesIss, indAliq.ToString.PadLeft(2, "0")) = -1 Then ' Se retornar -1, não é ISS, é ICMS
+                    ValTotalIss = ValTotalIss + Decimal.Parse(Mid(totalizadores, i, 14))
                 End If
                 i = i + 14
                 indAliq = indAliq + 1
@@ -1310,8 +1309,8 @@ Namespace ECF.Impressoras
             ' Gross sale = ICMS total + ISS total + the non-fiscal values x(23), x(24), x(27) and
             ' x(28).
             ValVendaBruta = 0
-            ValVendaBruta = ValVendaBruta + ValTotalizadorParcial
-            ValVendaBruta = ValVendaBruta + ValGrandeTotal
+            ValVendaBruta = ValVendaBruta + ValTotalIcms
+            ValVendaBruta = ValVendaBruta + ValTotalIss
             ' Somando o valor dos não fiscais
             ValVendaBruta = ValVendaBruta + Decimal.Parse(x(27))
             ValVendaBruta = ValVendaBruta + Decimal.Parse(x(28))
@@ -1323,9 +1322,9 @@ Namespace ECF.Impressoras
             ' x(15), gross sale, x(27), x(23), ISS total, x(28), x(24), ICMS total, x(25), x(26),
             ' ICMS rate list, ISS rate list.
             Dim retorno As String = ""
-            ' mFD1 arrives as ddMMyy. Inserting "20" before the year gives ddMM20yy, followed by
-            ' ':' and the six-character time from mFD2.
-            retorno = retorno & Mid(mFD1.ToString, 1, 4) & "20" & Mid(mFD1.ToString, 5, 2) & ":" & Mid(mFD2.ToString, 1, 6) + ";"
+            ' dataReducao arrives as ddMMyy. Inserting "20" before the year gives ddMM20yy, followed by
+            ' ':' and the six-character time from horaReducao.
+            retorno = retorno & Mid(dataReducao.ToString, 1, 4) & "20" & Mid(dataReducao.ToString, 5, 2) & ":" & Mid(horaReducao.ToString, 1, 6) + ";"
             retorno = retorno & Mid(dataMovimento.ToString, 1, 4) & "20" & Mid(dataMovimento.ToString, 5, 2) + ";"
             retorno = retorno & numeroECF & ";"
             retorno = retorno & numeroSerieECF & ";"
@@ -1339,10 +1338,10 @@ Namespace ECF.Impressoras
             retorno = retorno & (ValVendaBruta).ToString & ";"
             retorno = retorno & x(27) & ";" 'nao fisc banco
             retorno = retorno & x(23) & ";" 'cont nf banco
-            retorno = retorno & (ValGrandeTotal).ToString & ";"
+            retorno = retorno & (ValTotalIss).ToString & ";"
             retorno = retorno & x(28) & ";" 'nao fisc deposito
             retorno = retorno & x(24) & ";" 'cont nf deposito
-            retorno = retorno & (ValTotalizadorParcial).ToString & ";"
+            retorno = retorno & (ValTotalIcms).ToString & ";"
             retorno = retorno & x(25) & ";" 'descontos
             retorno = retorno & x(26) & ";" 'acrescismos
             Dim Varview As Boolean = True
@@ -1358,7 +1357,7 @@ Namespace ECF.Impressoras
             ' "|" appears.
             While i < 64
 
-                If Decimal.Parse(Mid(totalizadores, indAliqChoice, 14)) <> 0 And Array.IndexOf(Of String)(alqIczStr, indAliq.ToString.PadLeft(2, "0")) = -1 Then
+                If Decimal.Parse(Mid(totalizadores, indAliqChoice, 14)) <> 0 And Array.IndexOf(Of String)(indicesIss, indAliq.ToString.PadLeft(2, "0")) = -1 Then
                     If Varview = False Then
                         retorno = retorno & "|"
                     End If
@@ -1390,7 +1389,7 @@ Namespace ECF.Impressoras
             indAliq = 1
 
             While i < 64
-                If Decimal.Parse(Mid(totalizadores, indAliqChoice, 14)) <> 0 And Not Array.IndexOf(Of String)(alqIczStr, indAliq.ToString.PadLeft(2, "0")) = -1 Then
+                If Decimal.Parse(Mid(totalizadores, indAliqChoice, 14)) <> 0 And Not Array.IndexOf(Of String)(indicesIss, indAliq.ToString.PadLeft(2, "0")) = -1 Then
                     If Varview = False Then
                         retorno = retorno & "|"
                     End If

@@ -494,25 +494,25 @@ Namespace ECF.Impressoras
                             ByVal valorAcrescDesc As String, ByVal unidade_medida As String, _
                             ByVal tipoAcrescDesc As String) As Integer Implements IImpressora.Fendatra_VendeItem
             Dim retorno As Integer
-            Dim AcrescimoValor As String = ""
-            Dim DescontoValor As String = ""
+            Dim valorDesconto As String = ""
+            Dim valorAcrescimo As String = ""
             Dim AcrescDesc As String = tipoAcrescDesc.Substring(0, 1)
             Dim modoAcrescDesc As String = tipoAcrescDesc.Substring(1, 1)
 
             If AcrescDesc = "D" Then 'DESCONTO
                 If modoAcrescDesc = "$" Then 'VALOR
-                    AcrescimoValor = FormatNumber(valorAcrescDesc.Replace(".", ","), 2).ToString().Replace(",", "").Replace(".", "")
+                    valorDesconto = FormatNumber(valorAcrescDesc.Replace(".", ","), 2).ToString().Replace(",", "").Replace(".", "")
                 Else 'PERCENTUAL
                     ' A percentage is rounded to a whole number by CInt and then scaled to two
                     ' implied decimals, so "10" becomes "1000", meaning 10.00 percent.
-                    AcrescimoValor = (CInt(valorAcrescDesc) * 100).ToString
+                    valorDesconto = (CInt(valorAcrescDesc) * 100).ToString
                 End If
             Else 'ACRESCIMO
                 If AcrescDesc = "A" Then 'ACRESCIMO
                     If modoAcrescDesc = "$" Then 'VALOR
-                        DescontoValor = FormatNumber(valorAcrescDesc.Replace(".", ","), 2).ToString().Replace(",", "").Replace(".", "")
+                        valorAcrescimo = FormatNumber(valorAcrescDesc.Replace(".", ","), 2).ToString().Replace(",", "").Replace(".", "")
                     Else 'PERCENTUAL
-                        DescontoValor = (CInt(valorAcrescDesc) * 100).ToString
+                        valorAcrescimo = (CInt(valorAcrescDesc) * 100).ToString
                     End If
                 End If
             End If
@@ -565,15 +565,15 @@ Namespace ECF.Impressoras
                 Exit Function
             End If
 
-            If Not String.IsNullOrEmpty(AcrescimoValor) Then
-                Dim acrescimoPercentual As Boolean = False
+            If Not String.IsNullOrEmpty(valorDesconto) Then
+                Dim descontoPercentual As Boolean = False
                 If modoAcrescDesc = "%" Then
-                    acrescimoPercentual = True
+                    descontoPercentual = True
                 End If
                 ' A discount of zero is not sent, so retorno keeps the result of the sale.
-                If CDbl(AcrescimoValor) > 0 Then
-                    retorno = EPSON_Fiscal_Desconto_Acrescimo_Item(AcrescimoValor, 2, True, acrescimoPercentual)
-                    FuncoesAuxiliares.gravaLog("EPSON_Fiscal_Desconto_Acrescimo_Item", "[" & AcrescimoValor & "], [2], [True], [False]", retorno.ToString, "Retorno da impressora; Vendendo item;", gravaLogI, LogType.Information)
+                If CDbl(valorDesconto) > 0 Then
+                    retorno = EPSON_Fiscal_Desconto_Acrescimo_Item(valorDesconto, 2, True, descontoPercentual)
+                    FuncoesAuxiliares.gravaLog("EPSON_Fiscal_Desconto_Acrescimo_Item", "[" & valorDesconto & "], [2], [True], [False]", retorno.ToString, "Retorno da impressora; Vendendo item;", gravaLogI, LogType.Information)
                 End If
             End If
 
@@ -583,7 +583,7 @@ Namespace ECF.Impressoras
                 Dim numeroDoItem As New StringBuilder(4)
                 EPSON_Obter_Numero_Ultimo_Item(numeroDoItem)
 
-                retorno = Fendatra_AcresceItem(numeroDoItem.ToString, modoAcrescDesc, DescontoValor)
+                retorno = Fendatra_AcresceItem(numeroDoItem.ToString, modoAcrescDesc, valorAcrescimo)
             End If
 
             Fendatra_VendeItem = Fendatra_TrataRetorno(retorno)

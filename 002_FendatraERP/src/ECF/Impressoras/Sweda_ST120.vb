@@ -1807,9 +1807,9 @@ Namespace ECF.Impressoras
             Dim sbCOOFinal As New StringBuilder(6)
             Dim sbDados As New StringBuilder(1278)
             Dim arrDados() As String
-            Dim vl_grandeTotal As Decimal = 0
             Dim vl_ICMS As Decimal = 0
             Dim vl_ISSQN As Decimal = 0
+            Dim vl_vendaBruta As Decimal = 0
             Dim dadosTotalizadoresFiscais As String
             Dim sbAliquotasIss As New StringBuilder(BUFFERMIN)
             Dim aliquotasIss() As String
@@ -1883,14 +1883,14 @@ Namespace ECF.Impressoras
             ' considerando 32 alíquotas)
             aliquotasIss = Split(sbAliquotasIss.ToString(), ",")
 
-            ' Gera do Grande Total
-            vl_grandeTotal = 0
-            ' vl_grandeTotal ends up as fields 17 + 18 + 19 plus every totalizer whose index is
+            '   ICMS
+            vl_ICMS = 0
+            ' vl_ICMS ends up as fields 17 + 18 + 19 plus every totalizer whose index is
             ' not in the ISS list. Values are parsed as integers in printer units; they are never
             ' divided. For example, "00000000012345" adds 12345.
-            vl_grandeTotal = vl_grandeTotal + Decimal.Parse(arrDados(17))
-            vl_grandeTotal = vl_grandeTotal + Decimal.Parse(arrDados(18))
-            vl_grandeTotal = vl_grandeTotal + Decimal.Parse(arrDados(19))
+            vl_ICMS = vl_ICMS + Decimal.Parse(arrDados(17))
+            vl_ICMS = vl_ICMS + Decimal.Parse(arrDados(18))
+            vl_ICMS = vl_ICMS + Decimal.Parse(arrDados(19))
             dadosTotalizadoresFiscais = arrDados(16)
 
             i = 1
@@ -1907,26 +1907,6 @@ Namespace ECF.Impressoras
                 ' são obtidos separadamente (valores para alíquoras ICMS em uma posição na string
                 ' que vem da impressora, equanto os de ISS vem em outra).
                 If System.Array.IndexOf(aliquotasIss, j.ToString().PadLeft(2, "0"c)) = -1 Then
-                    vl_grandeTotal = vl_grandeTotal + Decimal.Parse(Mid(dadosTotalizadoresFiscais, i, 14))
-                End If
-                i = i + 14
-                j = j + 1
-            End While
-
-            '   ICMS
-            vl_ICMS = 0
-            ' vl_ICMS ends up as fields 20 + 21 + 22 plus every totalizer whose index is in the
-            ' ISS list. This is the mirror image of the loop above.
-            vl_ICMS = vl_ICMS + Decimal.Parse(arrDados(20))
-            vl_ICMS = vl_ICMS + Decimal.Parse(arrDados(21))
-            vl_ICMS = vl_ICMS + Decimal.Parse(arrDados(22))
-            i = 1
-            j = 1
-            While (i < (32 * 7))
-                ' A condição "Not IndexOf(aliquotasIss, CStr(j)) Then" significa que se for encontrado
-                ' o valor da alíquota que está sendo verificada na lista de alíquotas de ISS, então vai
-                ' ser considerado como um valor de ISSQN e precisa ter o seu total acumulado em vl_ICMS.
-                If Not (System.Array.IndexOf(aliquotasIss, j.ToString().PadLeft(2, "0"c)) = -1) Then
                     vl_ICMS = vl_ICMS + Decimal.Parse(Mid(dadosTotalizadoresFiscais, i, 14))
                 End If
                 i = i + 14
@@ -1935,14 +1915,34 @@ Namespace ECF.Impressoras
 
             '   ISSQN
             vl_ISSQN = 0
-            ' vl_ISSQN is the sum of both totals above plus fields 23, 24, 27 and 28. It is
+            ' vl_ISSQN ends up as fields 20 + 21 + 22 plus every totalizer whose index is in the
+            ' ISS list. This is the mirror image of the loop above.
+            vl_ISSQN = vl_ISSQN + Decimal.Parse(arrDados(20))
+            vl_ISSQN = vl_ISSQN + Decimal.Parse(arrDados(21))
+            vl_ISSQN = vl_ISSQN + Decimal.Parse(arrDados(22))
+            i = 1
+            j = 1
+            While (i < (32 * 7))
+                ' A condição "Not IndexOf(aliquotasIss, CStr(j)) Then" significa que se for encontrado
+                ' o valor da alíquota que está sendo verificada na lista de alíquotas de ISS, então vai
+                ' ser considerado como um valor de ISSQN e precisa ter o seu total acumulado em vl_ISSQN.
+                If Not (System.Array.IndexOf(aliquotasIss, j.ToString().PadLeft(2, "0"c)) = -1) Then
+                    vl_ISSQN = vl_ISSQN + Decimal.Parse(Mid(dadosTotalizadoresFiscais, i, 14))
+                End If
+                i = i + 14
+                j = j + 1
+            End While
+
+            '   VENDA BRUTA
+            vl_vendaBruta = 0
+            ' vl_vendaBruta is the sum of both totals above plus fields 23, 24, 27 and 28. It is
             ' written in the output slot commented as gross sales (VENDA BRUTA).
-            vl_ISSQN = vl_ISSQN + vl_grandeTotal
-            vl_ISSQN = vl_ISSQN + vl_ICMS
-            vl_ISSQN = vl_ISSQN + Decimal.Parse(arrDados(27))
-            vl_ISSQN = vl_ISSQN + Decimal.Parse(arrDados(28))
-            vl_ISSQN = vl_ISSQN + Decimal.Parse(arrDados(23))
-            vl_ISSQN = vl_ISSQN + Decimal.Parse(arrDados(24))
+            vl_vendaBruta = vl_vendaBruta + vl_ICMS
+            vl_vendaBruta = vl_vendaBruta + vl_ISSQN
+            vl_vendaBruta = vl_vendaBruta + Decimal.Parse(arrDados(27))
+            vl_vendaBruta = vl_vendaBruta + Decimal.Parse(arrDados(28))
+            vl_vendaBruta = vl_vendaBruta + Decimal.Parse(arrDados(23))
+            vl_vendaBruta = vl_vendaBruta + Decimal.Parse(arrDados(24))
 
             ' String de retorno
             '   Data Hora
@@ -1966,17 +1966,17 @@ Namespace ECF.Impressoras
             stRetorno = stRetorno & sbCOOInicial.ToString & ";"
             '   COOF
             stRetorno = stRetorno & sbCOOFinal.ToString & ";"
-            ' From here the output order is: field 15, vl_ISSQN, 27, 23, vl_ICMS, 28, 24,
-            ' vl_grandeTotal, 25, 26. After those come the ICMS list and then the ISS list.
+            ' From here the output order is: field 15, vl_vendaBruta, 27, 23, vl_ISSQN, 28, 24,
+            ' vl_ICMS, 25, 26. After those come the ICMS list and then the ISS list.
             stRetorno = stRetorno & arrDados(15) & ";"
             '   VENDA BRUTA = GT + ICMS+ ISSQN
-            stRetorno = stRetorno & vl_ISSQN.ToString & ";"
+            stRetorno = stRetorno & vl_vendaBruta.ToString & ";"
             stRetorno = stRetorno & arrDados(27) & ";"
             stRetorno = stRetorno & arrDados(23) & ";"
-            stRetorno = stRetorno & vl_ICMS.ToString & ";"
+            stRetorno = stRetorno & vl_ISSQN.ToString & ";"
             stRetorno = stRetorno & arrDados(28) & ";"
             stRetorno = stRetorno & arrDados(24) & ";"
-            stRetorno = stRetorno & vl_grandeTotal.ToString & ";"
+            stRetorno = stRetorno & vl_ICMS.ToString & ";"
             stRetorno = stRetorno & arrDados(25) & ";"
             stRetorno = stRetorno & arrDados(26) & ";"
 

@@ -1471,7 +1471,7 @@ Namespace ECF.Impressoras
                 StrCaminhoArquivo As String
             ) As String Implements IImpressora.Fendatra_DadosUltimaReducao
 
-            Dim COO As String = String.Empty
+            Dim CRZ As String = String.Empty
             Dim data As String = String.Empty
             Dim hora As String = String.Empty
             Dim dataMovimento As String = String.Empty
@@ -1509,24 +1509,23 @@ Namespace ECF.Impressoras
             Dim totICMSRZ As Double = 0
             Dim totISSRZ As Double = 0
 
-            ' COO holds the CRZ counter here. It is the index of every ...Reducao[] register read
-            ' below.
-            COO = Me.Fendatra_ObterContador("CRZ")
+            ' The CRZ counter is the index of every ...Reducao[] register read below.
+            CRZ = Me.Fendatra_ObterContador("CRZ")
 
             ' Errors come back as text starting with "[ERRO]" instead of being thrown, so callers
             ' must test for that prefix. Parse failures further down still throw.
-            If COO = "0" Then Return "[ERRO] Não foi possível ler o Contador de Reduções Z (CRZ)."
+            If CRZ = "0" Then Return "[ERRO] Não foi possível ler o Contador de Reduções Z (CRZ)."
 
             ' Obtém a data de impressão da última Redução Z
-            ' DataReducao[COO] - Indexado - G8 para as últimas 365 Reduções Z
+            ' DataReducao[CRZ] - Indexado - G8 para as últimas 365 Reduções Z
             ' Data de impressão da Redução Z (no formato dd/mm/aa)
-            If False = Me.ExecutaLeitura("LeData", "ValorData", data, New Parametro("NomeData", "DataReducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler a data de impressão da Redução Z."
+            If False = Me.ExecutaLeitura("LeData", "ValorData", data, New Parametro("NomeData", "DataReducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler a data de impressão da Redução Z."
             ' dd/mm/aa becomes ddmmaa. The time below goes from hh:mm to hhmm.
             data = data.Replace("/", "")
             ' Obtém a hora de impressão da última Redução Z
-            ' HoraReducao[COO] - Indexado - G8 para as últimas 365 Reduções Z
+            ' HoraReducao[CRZ] - Indexado - G8 para as últimas 365 Reduções Z
             ' Hora de impressão da Redução Z (no formato hh:mm)
-            If False = Me.ExecutaLeitura("LeHora", "ValorHora", hora, New Parametro("NomeHora", "HoraReducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler a hora de impressão da Redução Z."
+            If False = Me.ExecutaLeitura("LeHora", "ValorHora", hora, New Parametro("NomeHora", "HoraReducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler a hora de impressão da Redução Z."
             hora = hora.Replace(":", "")
 
             ' Obtém o número do ECF
@@ -1540,19 +1539,19 @@ Namespace ECF.Impressoras
             ' Obtém o contador CRO
             ' ContadorReinicioReducao[CRZ] - Indexado - G8 para as últimas 365 Reduções Z
             ' Contador de reinício de operação
-            If False = Me.ExecutaLeitura("LeInteiro", "ValorInteiro", CRO, New Parametro("NomeInteiro", "ContadorReinicioReducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o Contador de Reinícios de Operação (CRO)."
+            If False = Me.ExecutaLeitura("LeInteiro", "ValorInteiro", CRO, New Parametro("NomeInteiro", "ContadorReinicioReducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o Contador de Reinícios de Operação (CRO)."
 
             ' Obtém o COO Inicial
-            If CDbl(COO) = 1 Then
+            If CDbl(CRZ) = 1 Then
                 ' The first reduction starts at COO 1. Later reductions start one after the COO
                 ' that closed the previous reduction: COOReducao[4] = 1200 gives 1201 for
                 ' reduction 5.
                 COOInicial = CStr(1)
             Else
-                ' COOReducao[COO] - Indexado - G8 para as últimas 365 Reduções Z
+                ' COOReducao[CRZ] - Indexado - G8 para as últimas 365 Reduções Z
                 ' Último documento emitido na Redução Z (de 01 a 999999999)
                 If False = Me.ExecutaLeitura("LeInteiro", "ValorInteiro", COOInicial,
-                                             New Parametro("NomeInteiro", "COOReducao[" + CStr(CDbl(COO) - 1) + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o COO inicial do movimento."
+                                             New Parametro("NomeInteiro", "COOReducao[" + CStr(CDbl(CRZ) - 1) + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o COO inicial do movimento."
                 ' Soma 1 para ter o COO inicial
                 COOInicial = (Integer.Parse(COOInicial) + 1).ToString()
             End If
@@ -1561,11 +1560,11 @@ Namespace ECF.Impressoras
             Dim decTotalAliquota As Double
 
             ' Obtém o COO da Redução Z
-            ' COOReducao[COO] - Indexado - G8 para as últimas 365 Reduções Z
+            ' COOReducao[CRZ] - Indexado - G8 para as últimas 365 Reduções Z
             ' Último documento emitido na Redução Z (de 01 a 999999999)
             If False = Me.ExecutaLeitura("LeInteiro", "ValorInteiro", COOFinal,
-                                         New Parametro("NomeInteiro", "COOReducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o COO final do movimento."
-            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlVendaBruta, New Parametro("NomeDadoMonetario", "VendaBrutaReducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler a venda bruta da Redução Z."
+                                         New Parametro("NomeInteiro", "COOReducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o COO final do movimento."
+            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlVendaBruta, New Parametro("NomeDadoMonetario", "VendaBrutaReducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler a venda bruta da Redução Z."
 
             ' Money values become cents with no separators: 1234,50 is formatted as "1.234,50" and
             ' returned as "123450".
@@ -1573,28 +1572,28 @@ Namespace ECF.Impressoras
 
             ' Obtém o Val ICMS Cancelamento
             ' Cancelamentos de ICMS (contador de 13 dígitos)
-            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlCancelamentoICMS, New Parametro("NomeDadoMonetario", "CancelamentosICMSReducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o total de Cancelamento de ICMS da Redução Z."
+            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlCancelamentoICMS, New Parametro("NomeDadoMonetario", "CancelamentosICMSReducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o total de Cancelamento de ICMS da Redução Z."
             vlCancelamentoICMS = FormatNumber(vlCancelamentoICMS, 2).Replace(".", "").Replace(",", "")
             ' Acrescimo de ICMS
-            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlAcrescimoICMS, New Parametro("NomeDadoMonetario", "AcrescimosReducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o total de Acréscimos de ICMS da Redução Z."
+            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlAcrescimoICMS, New Parametro("NomeDadoMonetario", "AcrescimosReducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o total de Acréscimos de ICMS da Redução Z."
             vlAcrescimoICMS = FormatNumber(vlAcrescimoICMS, 2).Replace(".", "").Replace(",", "")
             ' Descontos de ICMS
-            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlDescontoICMS, New Parametro("NomeDadoMonetario", "DescontosReducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o total de Desconto de ICMS da Redução Z."
+            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlDescontoICMS, New Parametro("NomeDadoMonetario", "DescontosReducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o total de Desconto de ICMS da Redução Z."
             vlDescontoICMS = FormatNumber(vlDescontoICMS, 2).Replace(".", "").Replace(",", "")
             ' Obtém o Val ISSQN Cancelamento
             ' Cancelamentos de ISSQN (contador de 13 dígitos)
-            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlCancelamentoISSQN, New Parametro("NomeDadoMonetario", "CancelamentosISSQNReducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o total de Cancelamento de ISSQN da Redução Z."
+            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlCancelamentoISSQN, New Parametro("NomeDadoMonetario", "CancelamentosISSQNReducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o total de Cancelamento de ISSQN da Redução Z."
             vlCancelamentoISSQN = FormatNumber(vlCancelamentoISSQN, 2).Replace(".", "").Replace(",", "")
             ' Acrescimo de ISSQN
-            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlAcrescimoISSQN, New Parametro("NomeDadoMonetario", "AcrescimosISSQNReducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o valor de Acréscimos de ISSQN da Redução Z."
+            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlAcrescimoISSQN, New Parametro("NomeDadoMonetario", "AcrescimosISSQNReducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o valor de Acréscimos de ISSQN da Redução Z."
             vlAcrescimoISSQN = FormatNumber(vlAcrescimoISSQN, 2).Replace(".", "").Replace(",", "")
             ' Descontos de ISSQN
-            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlDescontoISSQN, New Parametro("NomeDadoMonetario", "DescontosISSQNReducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o valor de Descontos de ISSQN da Redução Z."
+            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlDescontoISSQN, New Parametro("NomeDadoMonetario", "DescontosISSQNReducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o valor de Descontos de ISSQN da Redução Z."
             vlDescontoISSQN = FormatNumber(vlDescontoISSQN, 2).Replace(".", "").Replace(",", "")
 
             ' alíquotas de ICMS
             ' Total da Alíquota de Substituição Tributária
-            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlAliqFICMS, New Parametro("NomeDadoMonetario", "TotalAliquotaF1Reducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o valor da alíquota de Substituição Tributária de ICMS."
+            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlAliqFICMS, New Parametro("NomeDadoMonetario", "TotalAliquotaF1Reducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o valor da alíquota de Substituição Tributária de ICMS."
             ' The substitution, exemption and non-incidence totals count toward the ICMS total
             ' before they are formatted. The ISSQN counterparts below feed the ISSQN total the
             ' same way.
@@ -1602,28 +1601,28 @@ Namespace ECF.Impressoras
             vlAliqFICMS = FormatNumber(vlAliqFICMS, 2).Replace(".", "").Replace(",", "")
 
             ' Total da Alíquota de isenção
-            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlAliqIICMS, New Parametro("NomeDadoMonetario", "TotalAliquotaI1Reducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o valor da alíquota de Isenção de ICMS."
+            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlAliqIICMS, New Parametro("NomeDadoMonetario", "TotalAliquotaI1Reducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o valor da alíquota de Isenção de ICMS."
             totICMSRZ = totICMSRZ + Double.Parse(vlAliqIICMS)
             vlAliqIICMS = FormatNumber(vlAliqIICMS, 2).Replace(".", "").Replace(",", "")
 
             ' Total da alíquota Não Incidência
-            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlAliqNICMS, New Parametro("NomeDadoMonetario", "TotalAliquotaN1Reducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o valor da alíquota de Não Incidência de ICMS."
+            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlAliqNICMS, New Parametro("NomeDadoMonetario", "TotalAliquotaN1Reducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o valor da alíquota de Não Incidência de ICMS."
             totICMSRZ = totICMSRZ + Double.Parse(vlAliqNICMS)
             vlAliqNICMS = FormatNumber(vlAliqNICMS, 2).Replace(".", "").Replace(",", "")
 
             ' alíquotas de ISS
             ' Total da Alíquota de Substituição Tributária
-            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlAliqFISSQN, New Parametro("NomeDadoMonetario", "TotalAliquotaFS1Reducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o valor da alíquota de Substituição Tributária de ISSQN."
+            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlAliqFISSQN, New Parametro("NomeDadoMonetario", "TotalAliquotaFS1Reducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o valor da alíquota de Substituição Tributária de ISSQN."
             totISSRZ = totISSRZ + Double.Parse(vlAliqFISSQN)
             vlAliqFISSQN = FormatNumber(vlAliqFISSQN, 2).Replace(".", "").Replace(",", "")
 
             ' Total da Alíquota de isenção
-            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlAliqIISSQN, New Parametro("NomeDadoMonetario", "TotalAliquotaIS1Reducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o valor da alíquota de Isenção de ISSQN."
+            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlAliqIISSQN, New Parametro("NomeDadoMonetario", "TotalAliquotaIS1Reducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o valor da alíquota de Isenção de ISSQN."
             totISSRZ = totISSRZ + Double.Parse(vlAliqIISSQN)
             vlAliqIISSQN = FormatNumber(vlAliqIISSQN, 2).Replace(".", "").Replace(",", "")
 
             ' Total da alíquota Não Incidência
-            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlAliqNISSQN, New Parametro("NomeDadoMonetario", "TotalAliquotaNS1Reducao[" + COO + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o valor da alíquota de Não Incidência de ISSQN."
+            If False = Me.ExecutaLeitura("LeMoeda", "ValorMoeda", vlAliqNISSQN, New Parametro("NomeDadoMonetario", "TotalAliquotaNS1Reducao[" + CRZ + "]", TipoDados.Texto)) Then Return "[ERRO] Não foi possível ler o valor da alíquota de Não Incidência de ISSQN."
             totISSRZ = totISSRZ + Double.Parse(vlAliqNISSQN)
             vlAliqNISSQN = FormatNumber(vlAliqNISSQN, 2).Replace(".", "").Replace(",", "")
 
@@ -1651,11 +1650,11 @@ Namespace ECF.Impressoras
                 strI = i.ToString().PadLeft(2, "0"c)
 
                 If Not Me.ExecutaLeitura("LeIndicador", "ValorNumericoIndicador", flgAliquota,
-                                          New Parametro("NomeIndicador", String.Format("Aliquota{0}ICMSReducao[{1}]", strI, COO), TipoDados.Texto)) _
+                                          New Parametro("NomeIndicador", String.Format("Aliquota{0}ICMSReducao[{1}]", strI, CRZ), TipoDados.Texto)) _
                     OrElse Not Me.ExecutaLeitura("LeMoeda", "ValorMoeda", valorAliquota,
-                                                New Parametro("NomeDadoMonetario", String.Format("Aliquota{0}Reducao[{1}]", strI, COO), TipoDados.Texto)) _
+                                                New Parametro("NomeDadoMonetario", String.Format("Aliquota{0}Reducao[{1}]", strI, CRZ), TipoDados.Texto)) _
                     OrElse Not Me.ExecutaLeitura("LeMoeda", "ValorMoeda", totalAliquota,
-                                                New Parametro("NomeDadoMonetario", String.Format("TotalAliquota{0}Reducao[{1}]", strI, COO), TipoDados.Texto)) Then
+                                                New Parametro("NomeDadoMonetario", String.Format("TotalAliquota{0}Reducao[{1}]", strI, CRZ), TipoDados.Texto)) Then
                     Return "[ERRO] Não foi possível ler as alíquotas da impressora."
                 End If
 
@@ -1707,7 +1706,7 @@ Namespace ECF.Impressoras
                 ECF & ";" &
                 NumSerie & ";" &
                 CRO & ";" &
-                COO & ";" &
+                CRZ & ";" &
                 COOInicial & ";" &
                 COOFinal & ";" &
                 GT & ";" &
