@@ -111,7 +111,7 @@ Namespace ECF
         ''' queries do not use this; they log Information for any value.
         ''' </summary>
         Private Function DeterminaTipoLog(ByVal iRetorno As Integer) As LogType
-            If iRetorno = 0 Then
+            If iRetorno = SUCESSO Then
                 Return LogType.Information
             End If
 

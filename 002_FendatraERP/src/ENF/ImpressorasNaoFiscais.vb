@@ -45,7 +45,7 @@ Namespace ENF
         ''' logged as a Warning.
         ''' </summary>
         Private Function DeterminaTipoLog(ByVal iRetorno As Integer) As LogType
-            If iRetorno = 0 Then
+            If iRetorno = SUCESSO Then
                 Return LogType.Information
             Else
                 Return LogType.Warning

@@ -2040,7 +2040,7 @@ LoopLeituraNumeroCupom:
         ''' <remarks>Após a redução Z configura o horário de verão conforme o parâmetro</remarks>
         Function Fendatra_ReducaoZ(ByVal ativarHorarioVerao As Boolean) As Integer Implements IImpressora.Fendatra_ReducaoZ
             Dim retReducao As Integer
-            Dim tempoSleep As Integer = 0
+            Dim retornoHorarioVerao As Integer = 0
 
             retReducao = Fendatra_ReducaoZ()
 
@@ -2048,10 +2048,10 @@ LoopLeituraNumeroCupom:
                 ' Encoding of the result. A failed reduction returns its own code unchanged. A
                 ' successful one returns 2 when the daylight-time setting succeeded (0 + 0 + 2)
                 ' and 3 when it did not (0 + 1 + 2).
-                tempoSleep += IIf(Fendatra_ConfigurarHorarioVerao(ativarHorarioVerao), 0, 1) + 2
+                retornoHorarioVerao += IIf(Fendatra_ConfigurarHorarioVerao(ativarHorarioVerao), 0, 1) + 2
             End If
 
-            Return retReducao + tempoSleep
+            Return retReducao + retornoHorarioVerao
         End Function
         Function Fendatra_DadosUltimaReducao(ByVal StrCaminhoArquivo As String) As String Implements IImpressora.Fendatra_DadosUltimaReducao
             ' Returns a semicolon-separated line, or a message starting with "[ERRO]". Only
@@ -2061,15 +2061,15 @@ LoopLeituraNumeroCupom:
             ' pairs and the ISS pairs.
             Dim Retorno As New StringBuilder(1278)
             Dim DataHoraMovimento As New StringBuilder(6)
-            Dim VendaBruta As New StringBuilder(6)
+            Dim HoraMovimento As New StringBuilder(6)
             Dim cooInicial As New StringBuilder(6)
             Dim cooFinal As New StringBuilder(6)
             Dim Aliquotas As New StringBuilder(BUFFERMIN)
             Dim intRet As Integer
             Dim strRetorno() As String
             Dim arrAliquotas() As String
-            Dim cnpj As String = ""
-            Dim Ie As String = ""
+            Dim numeroEcf As String = ""
+            Dim numeroSerie As String = ""
             Dim Total_Aliquotas As Double
             Dim Total_Isentas As Double
             Dim Total_FS As Double
@@ -2103,15 +2103,15 @@ LoopLeituraNumeroCupom:
 
                 strRetorno = Split(Retorno.ToString, ",")
 
-                cnpj = Fendatra_NumeroECF()
+                numeroEcf = Fendatra_NumeroECF()
 
-                If cnpj = "" Then
+                If numeroEcf = "" Then
                     Return "[ERRO] Não foi possível verificar o número de ECF da impressora"
                 End If
 
-                Ie = Fendatra_NumeroSerieImpressora()
+                numeroSerie = Fendatra_NumeroSerieImpressora()
 
-                If Ie = "" Then
+                If numeroSerie = "" Then
                     Return "[ERRO] Não foi possível verificar o número de série da impressora"
                 End If
 
@@ -2132,8 +2132,8 @@ LoopLeituraNumeroCupom:
 
                 ' The second buffer receives the Hora argument of Bematech_FI_DataHoraReducao. It
                 ' is written after the ":" in the first field below.
-                intRet = Bematech_FI_DataHoraReducao(DataHoraMovimento, VendaBruta)
-                gravaLog("Bematech_FI_DataHoraReducao", "[" & DataHoraMovimento.ToString & "], [" & VendaBruta.ToString & "]", intRet.ToString, "-", gravaLogI, LogType.Information)
+                intRet = Bematech_FI_DataHoraReducao(DataHoraMovimento, HoraMovimento)
+                gravaLog("Bematech_FI_DataHoraReducao", "[" & DataHoraMovimento.ToString & "], [" & HoraMovimento.ToString & "]", intRet.ToString, "-", gravaLogI, LogType.Information)
 
                 intRet = VerificaRetorno(intRet)
 
@@ -2216,7 +2216,7 @@ LoopLeituraNumeroCupom:
 
                 ' ddMMyy becomes ddMM20yy by inserting "20" before the year, so every two-digit
                 ' year is read as 20yy.
-                str_cupom_card &= Mid(DataHoraMovimento.ToString, 1, 4) & "20" & Mid(DataHoraMovimento.ToString, 5, 2) & ":" & VendaBruta.ToString & ";"
+                str_cupom_card &= Mid(DataHoraMovimento.ToString, 1, 4) & "20" & Mid(DataHoraMovimento.ToString, 5, 2) & ":" & HoraMovimento.ToString & ";"
                 ' When field 36 is 0, the reduction date is used; otherwise field 36 is
                 ' reformatted the same way.
                 If Integer.Parse(strRetorno(36)) = 0 Then
@@ -2225,8 +2225,8 @@ LoopLeituraNumeroCupom:
                     str_cupom_card &= Mid(strRetorno(36), 1, 4) & "20" & Mid(strRetorno(36), 5, 2) & ";"
                 End If
                 ' These two fields hold the ECF number and the serial number.
-                str_cupom_card &= cnpj & ";"
-                str_cupom_card &= Ie & ";"
+                str_cupom_card &= numeroEcf & ";"
+                str_cupom_card &= numeroSerie & ";"
                 str_cupom_card &= strRetorno(1) & ";"
                 str_cupom_card &= strRetorno(2) & ";"
                 str_cupom_card &= cooInicial.ToString & ";"

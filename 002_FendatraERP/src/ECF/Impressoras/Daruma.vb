@@ -1175,17 +1175,17 @@ Namespace ECF.Impressoras
         ''' must read 2 as full success.
         ''' </summary>
         Public Function Fendatra_ReducaoZ(ByVal ativarHorarioVerao As Boolean) As Integer Implements ERP.ECF.IImpressora.Fendatra_ReducaoZ
-            Dim reduzir1Hora As Integer = 0
-            Dim errorRetorno As Integer
+            Dim retornoHorarioVerao As Integer = 0
+            Dim retornoReducao As Integer
             ' The reduction must come first. The daylight-saving change is only attempted once the
             ' reduction has mapped to 0.
-            errorRetorno = Fendatra_ReducaoZ()
-            If errorRetorno = 0 Then
+            retornoReducao = Fendatra_ReducaoZ()
+            If retornoReducao = 0 Then
                 ' IIf yields 0 when Fendatra_ConfigurarHorarioVerao returns True and 1 otherwise,
                 ' and 2 is always added on top: 0 + 0 + 2 = 2, or 0 + 1 + 2 = 3.
-                reduzir1Hora += IIf(Fendatra_ConfigurarHorarioVerao(ativarHorarioVerao), 0, 1) + 2 'Por alguma razão a impressora já configura um dia à frente
+                retornoHorarioVerao += IIf(Fendatra_ConfigurarHorarioVerao(ativarHorarioVerao), 0, 1) + 2 'Por alguma razão a impressora já configura um dia à frente
             End If
-            Return (errorRetorno + reduzir1Hora)
+            Return (retornoReducao + retornoHorarioVerao)
 
         End Function
 

@@ -773,13 +773,13 @@ Namespace ECF.Impressoras
             ' Returns 1 when the Z report fails, and then daylight saving time is left alone.
             ' After a successful Z it returns 2 when the daylight saving change is accepted and 3
             ' when it is refused, so this overload never returns 0.
-            Dim result, oldResult As Integer
-            result = 0
-            oldResult = Fendatra_ReducaoZ()
-            If oldResult = SUCESSO Then
-                result += IIf(Fendatra_ConfigurarHorarioVerao(ativarHorarioVerao), 0, 1) + 2
+            Dim retornoHorarioVerao, retornoReducao As Integer
+            retornoHorarioVerao = 0
+            retornoReducao = Fendatra_ReducaoZ()
+            If retornoReducao = SUCESSO Then
+                retornoHorarioVerao += IIf(Fendatra_ConfigurarHorarioVerao(ativarHorarioVerao), 0, 1) + 2
             End If
-            Return oldResult + result
+            Return retornoReducao + retornoHorarioVerao
         End Function
 
         ''' <summary>

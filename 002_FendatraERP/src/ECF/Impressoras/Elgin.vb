@@ -611,10 +611,10 @@ Namespace ECF.Impressoras
              _gravaLog, LogType.Information)
 
 
-            Dim vacr As String = ValorAcrescimo.ToString
-            Dim tpAcr As String = "A"
+            Dim valorAcrescimoTexto As String = ValorAcrescimo.ToString
+            Dim acrescimoDesconto As String = "A"
             ' O parâmetro valor pode apresentar um valor até 6 digitos inteiros e 2 digitos decimais separados por [.]
-            ret = Elgin_AcrescimoDescontoItemMFD(NumeroItem, tpAcr, TipoAcrescimo, vacr)
+            ret = Elgin_AcrescimoDescontoItemMFD(NumeroItem, acrescimoDesconto, TipoAcrescimo, valorAcrescimoTexto)
 
             gravaLog("Elgin_AcrescimoDescontoItemMFD", _
          "[" + NumeroItem + "], [" + _
@@ -1430,13 +1430,13 @@ Namespace ECF.Impressoras
         End Function
 
         Public Function Fendatra_DataHora() As String Implements IImpressora.Fendatra_DataHora
-            Dim m As New StringBuilder(6)
-            Dim d As New StringBuilder(6)
+            Dim data As New StringBuilder(6)
+            Dim hora As New StringBuilder(6)
 
-            If Elgin_DataHoraImpressora(m, d) = 1 Then
+            If Elgin_DataHoraImpressora(data, hora) = 1 Then
                 ' Both buffers must hold at least six characters or Substring throws. The two
                 ' parts are joined with "###", the same separator used for payment lists.
-                Return m.ToString.Substring(0, 6).Trim & "###" & d.ToString.Substring(0, 6).Trim
+                Return data.ToString.Substring(0, 6).Trim & "###" & hora.ToString.Substring(0, 6).Trim
             Else
                 Return ""
             End If
@@ -1541,10 +1541,10 @@ Namespace ECF.Impressoras
         End Function
 
         Public Function Fendatra_ReducaoZPendente() As Integer Implements IImpressora.Fendatra_ReducaoZPendente
-            Dim falg As Integer
+            Dim flagZPendente As Integer
 
             ' 0 means a Z is pending. A failed query reads as not pending (1).
-            If (Elgin_VerificaZPendente(falg) = 1) AndAlso (falg = 1) Then
+            If (Elgin_VerificaZPendente(flagZPendente) = 1) AndAlso (flagZPendente = 1) Then
                 Return 0
             Else
                 Return 1
@@ -1563,16 +1563,16 @@ Namespace ECF.Impressoras
         End Function
 
         Public Function Fendatra_SubTotal() As String Implements IImpressora.Fendatra_SubTotal
-            Dim dvtotalacumulado As New StringBuilder(14)
-            Dim dvtotal As String
+            Dim subTotal As New StringBuilder(14)
+            Dim valorSubTotal As String
 
 
-            If Elgin_SubTotal(dvtotalacumulado) = 1 Then
+            If Elgin_SubTotal(subTotal) = 1 Then
                 ' The DLL value is divided by 100, then reformatted as dot-decimal text without
                 ' grouping under a comma-decimal culture. Example: "1234567" gives 12345.67, then
                 ' "12.345,67", then "12345.67".
-                dvtotal = FormatNumber((dvtotalacumulado.ToString.Trim / 100).ToString, 2).Replace(".", "").Replace(",", ".")
-                Return dvtotal
+                valorSubTotal = FormatNumber((subTotal.ToString.Trim / 100).ToString, 2).Replace(".", "").Replace(",", ".")
+                Return valorSubTotal
             Else
                 Return ""
             End If
@@ -1640,15 +1640,15 @@ Namespace ECF.Impressoras
 
         Public Function Fendatra_VendaBruta() As String Implements IImpressora.Fendatra_VendaBruta
 
-            Dim vbt As New StringBuilder(14)
-            Elgin_VendaBruta(vbt)
-            gravaLog("Elgin_VendaBruta", "[" + vbt.ToString + "]", "-", "-", gravaLogI, LogType.Information)
-            Dim vbc As String = vbt.ToString.Trim
+            Dim vendaBruta As New StringBuilder(14)
+            Elgin_VendaBruta(vendaBruta)
+            gravaLog("Elgin_VendaBruta", "[" + vendaBruta.ToString + "]", "-", "-", gravaLogI, LogType.Information)
+            Dim valor As String = vendaBruta.ToString.Trim
 
             ' A comma is inserted before the last two digits: "123456" becomes "1234,56". "0" and
             ' anything shorter than three characters return "".
-            If vbc <> "0" And vbc.Length >= 3 Then
-                Return vbc.Substring(0, vbc.Length - 2) & "," & vbc.Substring(vbc.Length - 2, 2)
+            If valor <> "0" And valor.Length >= 3 Then
+                Return valor.Substring(0, valor.Length - 2) & "," & valor.Substring(valor.Length - 2, 2)
             Else
                 Return ""
             End If
@@ -1840,10 +1840,10 @@ Namespace ECF.Impressoras
         Public Function Fendatra_Suprimento(ByVal valor As String, ByVal indice As String) As Integer Implements IImpressora.Fendatra_Suprimento
             valor = valor.Replace(".", ",")
             Dim ret As Integer
-            Dim mp As String
-            mp = ""
+            Dim formaPagamento As String
+            formaPagamento = ""
             ' The withdrawal is registered with an empty payment form.
-            ret = Elgin_Suprimento(valor, mp)
+            ret = Elgin_Suprimento(valor, formaPagamento)
             gravaLog("Elgin_Suprimento", "[" + valor + "], []", ret.ToString, "-", gravaLogI, LogType.Information)
             AcionaGuilhotina()
             Return Fendatra_TrataRetorno(ret)

@@ -697,16 +697,16 @@ Namespace ECF.Impressoras
         End Function
 
         Public Function Fendatra_ReducaoZ(ByVal ativarHorarioVerao As Boolean) As Integer Implements IImpressora.Fendatra_ReducaoZ
-            Dim tentativas As Integer = 0
+            Dim retornoHorarioVerao As Integer = 0
             Dim iRetorno As Integer = Fendatra_ReducaoZ()
             If iRetorno = 0 Then
                 ' IIf yields 0 when the clock change succeeded and 1 when it failed. Adding 2
                 ' makes a successful Z return 2 or 3. A failed Z returns its own 1 or -2 and never
                 ' touches the clock.
-                tentativas += IIf(Me.Fendatra_ConfigurarHorarioVerao(ativarHorarioVerao), 0, 1) + 2
+                retornoHorarioVerao += IIf(Me.Fendatra_ConfigurarHorarioVerao(ativarHorarioVerao), 0, 1) + 2
 
             End If
-            Return iRetorno + tentativas
+            Return iRetorno + retornoHorarioVerao
         End Function
 
         Public Function Fendatra_RelatorioGerencial(ByVal Texto As String, ByVal Totalizador As String, ByVal TipoRelatorio As String) As Integer Implements IImpressora.Fendatra_RelatorioGerencial

@@ -148,10 +148,10 @@ Namespace ENF.Impressoras
             ' here.
             If System.IO.File.Exists(Environment.SystemDirectory() & "\DarumaFramework.dll") Then
 
-                Return 0
+                Return SUCESSO
             Else
 
-                Return 1
+                Return FRACASSO
             End If
 
         End Function

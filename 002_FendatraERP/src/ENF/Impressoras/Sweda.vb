@@ -153,10 +153,10 @@ Namespace ENF.Impressoras
             ' here.
             If System.IO.File.Exists(Environment.SystemDirectory() & "\SI300.DLL") Then
 
-                Return 0
+                Return SUCESSO
             Else
 
-                Return 1
+                Return FRACASSO
             End If
         End Function
         ''' <summary>
