@@ -429,7 +429,7 @@ Friend Class FuncoesAuxiliares
         End If
     End Sub
     Public Shared Function CodificacaoArquivo(ByVal filePath As String) As Encoding
-        Dim texto As Encoding = Nothing
+        Dim codificacao As Encoding = Nothing
         Try
 
             Dim fluxo As New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.Read)
@@ -448,17 +448,17 @@ Friend Class FuncoesAuxiliares
                     ' FF FE      - UTF16 (Little Endian)
                     ' FE FF      - UTF16 (Big Endian)
                     ' 00 00 FE FF - UTF32, Big-Endian
-                    texto = Encoding.Unicode
+                    codificacao = Encoding.Unicode
                 Else
                     ' A file that starts with none of the listed marks is read as code page 1252.
-                    texto = Encoding.GetEncoding(1252)
+                    codificacao = Encoding.GetEncoding(1252)
                 End If
                 fluxo.Close()
             Else
-                texto = Encoding.GetEncoding(1252)
+                codificacao = Encoding.GetEncoding(1252)
             End If
 
-            Return texto
+            Return codificacao
         Catch ex As Exception
             ' Any failure returns Nothing, and atualizaArquivo then falls back to code page 1252.
             Return Nothing
@@ -798,17 +798,17 @@ Friend Class FuncoesAuxiliares
         Dim ctdPartes As Integer = CInt(Math.Ceiling(text.Length / CDbl(length)))
         Dim partes As New List(Of String)(ctdPartes)
         Dim posInicial As Integer = 0
-        Dim tanStr As Integer
+        Dim tamanhoParte As Integer
 
         Do While posInicial < text.Length
             If posInicial + length > text.Length Then
-                tanStr = text.Length - posInicial
+                tamanhoParte = text.Length - posInicial
             Else
-                tanStr = length
+                tamanhoParte = length
             End If
 
-            partes.Add(text.Substring(posInicial, tanStr))
-            posInicial += tanStr
+            partes.Add(text.Substring(posInicial, tamanhoParte))
+            posInicial += tamanhoParte
         Loop
 
         Return partes.ToArray()

@@ -1019,14 +1019,14 @@ Namespace ECF
                 End If
 
                 'Se leu os dois valores, o do arquivo e o da impressora fiscal, verifica se um já não acionou o cupom
-                Dim cooV, cooI As Integer
+                Dim cooArquivo, cooImpressora As Integer
                 ' The stored COO is refreshed only by the operations that call
                 ' ConfiguraCooParaCancelar, so the printer counter can run ahead of it. When it is
                 ' ahead by more than one, the printer value wins. Example: file 100 and printer
                 ' 101 gives 100 + 1 < 101, which is false, so 100 is returned. File 100 and
                 ' printer 103 gives 101 < 103, so 103 is returned. If either value fails
                 ' Integer.TryParse, the choice made above stands.
-                If coo_para_cancelar <> "" AndAlso coo_comando <> "" AndAlso Integer.TryParse(coo_para_cancelar, cooV) AndAlso Integer.TryParse(coo_comando, cooI) AndAlso cooV + 1 < cooI Then
+                If coo_para_cancelar <> "" AndAlso coo_comando <> "" AndAlso Integer.TryParse(coo_para_cancelar, cooArquivo) AndAlso Integer.TryParse(coo_comando, cooImpressora) AndAlso cooArquivo + 1 < cooImpressora Then
                     retorno = coo_comando
                 End If
 

@@ -1266,8 +1266,8 @@ Fim:
         ''' </summary>
         Public Function Fendatra_DadosUltimaReducao(ByVal StrCaminhoArquivo As String) As String Implements IImpressora.Fendatra_DadosUltimaReducao
             Dim bufferLastRZData As New StringBuilder(1167)
-            Dim bufferBrutAmount As New StringBuilder(15)
             Dim bufferLastBrutAmount As New StringBuilder(15)
+            Dim bufferBrutAmount As New StringBuilder(15)
             Dim numeroSerie As String, numeroEcf As String
             Dim saida, stringAliquotas, stringIss, somaIcms, somaIss As String
             Dim i As Integer
@@ -1302,12 +1302,12 @@ Fim:
                 Return "[ERRO] Não foi possível carregar a série da impressora"
             End If
 
-            retornoComando = EPSON_Obter_Venda_Bruta(bufferLastBrutAmount, bufferBrutAmount)
-            FuncoesAuxiliares.gravaLog("EPSON_Obter_Venda_Bruta", "[" & bufferLastBrutAmount.ToString & "], [" & bufferBrutAmount.ToString & "]", retornoComando.ToString, "Obtendo valores de venda bruta da jornada atual e anterior;", gravaLogI, LogType.Information)
+            retornoComando = EPSON_Obter_Venda_Bruta(bufferBrutAmount, bufferLastBrutAmount)
+            FuncoesAuxiliares.gravaLog("EPSON_Obter_Venda_Bruta", "[" & bufferBrutAmount.ToString & "], [" & bufferLastBrutAmount.ToString & "]", retornoComando.ToString, "Obtendo valores de venda bruta da jornada atual e anterior;", gravaLogI, LogType.Information)
 
             ' The sales-total return code itself is not checked. Only an empty buffer stops the
             ' method.
-            If bufferBrutAmount.ToString = "" Then
+            If bufferLastBrutAmount.ToString = "" Then
                 Return "[ERRO] Não foi possível carregar o valor de venda bruta da impressora"
             End If
 
@@ -1362,7 +1362,7 @@ Fim:
             saida = saida & Mid(bufferLastRZData.ToString, 15, 6) & ";" 'CRZ
             saida = saida & Mid(bufferLastRZData.ToString, 21, 6) & ";" 'CCF
             saida = saida & Mid(bufferLastRZData.ToString, 87, 18) & ";" 'venda bruta diaria
-            saida = saida & bufferBrutAmount.ToString & ";" 'origem da proxima coluna questao 4
+            saida = saida & bufferLastBrutAmount.ToString & ";" 'origem da proxima coluna questao 4
             saida = saida & Mid(bufferLastRZData.ToString, 105, 17) & ";" 'DESCONTO_CANCELAMENTO
             saida = saida & Mid(bufferLastRZData.ToString, 156, 17) & ";" 'ACRESCIMO_ICMS
             saida = saida & somaIcms & ";" 'TOTALIZADOR DE ICMS

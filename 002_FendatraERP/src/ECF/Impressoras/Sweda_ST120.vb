@@ -567,17 +567,17 @@ Namespace ECF.Impressoras
 
             r = ECF_VerificaRelatorioGerencialProgMFD(buf)
 
-            Dim reps As String = buf.ToString()
+            Dim relatorios As String = buf.ToString()
 
-            If r = 1 AndAlso Not String.IsNullOrEmpty(reps) Then
+            If r = 1 AndAlso Not String.IsNullOrEmpty(relatorios) Then
                 ' Presence is a substring test over the whole list, so a name already in any slot
                 ' is never programmed again.
-                Dim strIdentPafEcf As Boolean = reps.IndexOf("IDENT PAF-ECF") >= 0
-                Dim strParamConfig As Boolean = reps.IndexOf("PARAM CONFIG") >= 0
-                Dim strImpressaoDav As Boolean = reps.IndexOf("IMPRESSAO DAV") >= 0
-                Dim strDoacao As Boolean = reps.IndexOf("DOAÇÃO") >= 0
+                Dim strIdentPafEcf As Boolean = relatorios.IndexOf("IDENT PAF-ECF") >= 0
+                Dim strParamConfig As Boolean = relatorios.IndexOf("PARAM CONFIG") >= 0
+                Dim strImpressaoDav As Boolean = relatorios.IndexOf("IMPRESSAO DAV") >= 0
+                Dim strDoacao As Boolean = relatorios.IndexOf("DOAÇÃO") >= 0
 
-                Dim lines As String() = reps.Split(","c)
+                Dim lines As String() = relatorios.Split(","c)
                 Dim aux As String
                 Dim ind As String
                 Dim label As String
@@ -598,7 +598,7 @@ Namespace ECF.Impressoras
                     End If
 
                     If (aux = "00") Then
-                        Dim int As Integer
+                        Dim retorno As Integer
 
                         ' The slot number is the 1-based position in the list, padded to two
                         ' digits. For example, a free third entry gets "03".
@@ -621,25 +621,25 @@ Namespace ECF.Impressoras
                         End If
 
                         If (Not String.IsNullOrEmpty(label)) Then
-                            int = ECF_NomeiaRelatorioGerencialMFD(ind, label)
-                            If (int <> 1) Then
-                                Dim st1, st2, st3, st4 As Integer
+                            retorno = ECF_NomeiaRelatorioGerencialMFD(ind, label)
+                            If (retorno <> 1) Then
+                                Dim ack, st1, st2, st3 As Integer
                                 ' ack = status de transmissão
                                 ' st1 = status da impressora
                                 ' st2 = status do fiscal da impressora
                                 ' st3 = Código do erro
-                                ECF_RetornoImpressoraMFD(st1, st2, st3, st4)
-                                gravaLog("CadastraRelatoriosGerenciaisPaf", "[" & st1 & "], " & _
-                                          "[" & st2 & "], " & _
-                                          "[" & st3 & "],[" & st4 & "]", _
-                                          int.ToString, _
+                                ECF_RetornoImpressoraMFD(ack, st1, st2, st3)
+                                gravaLog("CadastraRelatoriosGerenciaisPaf", "[" & ack & "], " & _
+                                          "[" & st1 & "], " & _
+                                          "[" & st2 & "],[" & st3 & "]", _
+                                          retorno.ToString, _
                                           "-", gravaLogI, LogType.Information)
                             End If
                             ' Every naming attempt is logged with the current printer messages,
                             ' whether it succeeded or not.
                             gravaLog("ECF_NomeiaRelatorioGerencialMFD", "[" & ind & "], " & _
                                      "[" & label & "]", _
-                                     int.ToString, _
+                                     retorno.ToString, _
                                      "[" & String.Join("; ", GetMensagensImpressora().ToArray()) & "]", _
                                      _gravaLog, LogType.Information)
                         End If
@@ -1231,7 +1231,7 @@ Namespace ECF.Impressoras
             Dim stIndiceComprovanteVinculado As String = ""
             Dim stTextoComprovanteVinculado As String = ""
             Dim stTipoRecebimento As String = ""
-            Dim ack, imprecisao1, imprecisao2, fRetorno As Integer
+            Dim ack, st1, st2, fRetorno As Integer
 
             fRetorno = ECF_EstornoNaoFiscalVinculadoMFD(stIndiceComprovanteVinculado, _
                                                         stTextoComprovanteVinculado, _
@@ -1264,17 +1264,17 @@ Namespace ECF.Impressoras
 
             ' The return of ECF_CancelaCupom is only logged. The next step is chosen from ST1 and
             ' ST2 read after it.
-            ECF_RetornoImpressora(ack, imprecisao1, imprecisao2)
+            ECF_RetornoImpressora(ack, st1, st2)
             gravaLog("ECF_RetornoImpressora", "[" & CStr(ack) & "], " & _
-                                                "[" & CStr(imprecisao1) & "], " & _
-                                                "[" & CStr(imprecisao2) & "]", _
+                                                "[" & CStr(st1) & "], " & _
+                                                "[" & CStr(st2) & "]", _
                                                 "-", _
                                                 "-", _gravaLog, LogType.Information)
 
             ' Se o cupom não foi aberto, ele retorna código de erro, sendo mais prudente
             ' sair da função, para que não seja executado o cancelamento de um cupom não
             ' fiscal, que deve ser executado apenas no caso de já ter sido aberto
-            If imprecisao1 = 0 And imprecisao2 = 0 Then
+            If st1 = 0 And st2 = 0 Then
                 Return Fendatra_TrataRetorno(1)
             Else
                 ' Testa o cancelamento não fiscal vinculado

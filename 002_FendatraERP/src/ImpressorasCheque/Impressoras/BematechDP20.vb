@@ -160,10 +160,10 @@ Public Class BematechDP20
     End Function
     Private Function ImprimeCheque(ByVal NumeroBanco As String, ByVal ValorCheque As String, ByVal Favorecido As String, ByVal Cidade As String, ByVal DataCheque As String) As Integer
         Try
-            Dim parametro As String = ""
+            Dim mensagem As String = ""
             Dim impressorastatus As Integer
             ' An empty message is always sent as the cheque's last field.
-            impressorastatus = Fendatra_TrataRetorno(Bematech_DP_ImprimeCheque(NumeroBanco, ValorCheque, Favorecido, Cidade, DataCheque, parametro))
+            impressorastatus = Fendatra_TrataRetorno(Bematech_DP_ImprimeCheque(NumeroBanco, ValorCheque, Favorecido, Cidade, DataCheque, mensagem))
 
             Return impressorastatus
         Catch ex As Exception
