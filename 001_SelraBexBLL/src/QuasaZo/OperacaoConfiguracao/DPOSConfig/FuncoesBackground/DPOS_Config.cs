@@ -136,12 +136,9 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
 
         private int TEFDll_OnEntraNumero(StringBuilder pLabel, IntPtr pNumero, StringBuilder pNumeroMinimo, StringBuilder pNumeroMaximo, int iMinimoDigitos, int iMaximoDigitos, int iDigitosExatos)
         {
-            int varTamanhoMinimo = iMinimoDigitos;
-            int varTamanhoMaximo = iMaximoDigitos;
-            int varTamanhoExato = iDigitosExatos;
             decimal varValorMinimo = Conversor.ToDecimalDef(pNumeroMinimo.ToString(), 0m);
             decimal varValorMaximo = Conversor.ToDecimalDef(pNumeroMaximo.ToString(), 0m);
-            QUASAZOEntraNumero(pLabel.ToString(), varTamanhoMinimo, varTamanhoMaximo, varTamanhoExato, varValorMinimo, varValorMaximo);
+            QUASAZOEntraNumero(pLabel.ToString(), iMinimoDigitos, iMaximoDigitos, iDigitosExatos, varValorMinimo, varValorMaximo);
 
             if (string.IsNullOrEmpty(Numero))
                 Numero = "0";
@@ -150,8 +147,8 @@ namespace SelraBex.BLL.QuasaZo.OperacaoConfiguracao.DPOSConfig.FuncoesBackground
             byte[] varByte;
 
             varAux = Numero;
-            if (varTamanhoMaximo > 0 && varAux.Length > varTamanhoMaximo)
-                varAux = varAux.Substring(0, varTamanhoMaximo);
+            if (iMaximoDigitos > 0 && varAux.Length > iMaximoDigitos)
+                varAux = varAux.Substring(0, iMaximoDigitos);
 
             varByte = new byte[varAux.Length];
             Marshal.Copy(pNumero, varByte, 0, varByte.Length);
