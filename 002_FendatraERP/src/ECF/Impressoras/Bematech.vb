@@ -1344,7 +1344,9 @@ LoopLeituraNumeroCupom:
             ' Any rejection of the department sale falls back to Bematech_FI_VendeItem. That call
             ' limits the description to 29 characters, takes three quantity decimals and carries
             ' tipoDesconto with the amount in its own call.
+            Dim descontoNaVenda As Boolean = False
             If iRetorno <> 1 Then
+                descontoNaVenda = True
                 m4200_descricao = Left(descricao, 29)
                 m4200_percentual_desconto = percentual_desconto
                 iRetorno = Bematech_FI_VendeItem(Codigo, m4200_descricao, Aliquota, qtde_tipo, qtde, 3, valor_unitario, tipoDesconto, m4200_percentual_desconto)
@@ -1357,15 +1359,15 @@ LoopLeituraNumeroCupom:
             End If
 
             ' After a successful sale the item number is read back and the adjustment applied. The
-            ' value returned is then the adjustment call's raw DLL code, not the sale's. When
-            ' tipoAcrescimo is not "A", Fendatra_DescontaItem runs even with a zero amount.
+            ' value returned is then the adjustment call's raw DLL code, if one is sent, not the
+            ' sale's. A zero amount is not sent, nor a discount already sent with the fallback sale.
             If iRetorno = 1 Then
                 Dim numero_item As New StringBuilder(4)
                 Bematech_FI_UltimoItemVendido(numero_item)
 
                 If tipoAcrescimo = "A" Then
-                    iRetorno = Fendatra_AcresceItem(numero_item.ToString, tipoDesconto, percentual_acrescimo)
-                Else
+                    If percentual_acrescimo <> 0 Then iRetorno = Fendatra_AcresceItem(numero_item.ToString, tipoDesconto, percentual_acrescimo)
+                ElseIf percentual_desconto <> 0 AndAlso Not descontoNaVenda Then
                     iRetorno = Fendatra_DescontaItem(numero_item.ToString, tipoDesconto, percentual_desconto)
                 End If
             End If
@@ -1988,14 +1990,14 @@ LoopLeituraNumeroCupom:
         ''' <returns>String</returns>
         Function Fendatra_InicioFimCOOsMFD() As String Implements IImpressora.Fendatra_InicioFimCOOsMFD
             Dim iRetorno As Integer
-            ' Returned as "initial|final". Failures are only logged, and the buffers are returned
-            ' as they stand.
+            ' Returned as "initial|final". On failure "" is returned.
             Dim COO1 As New StringBuilder(6)
             Dim COO2 As New StringBuilder(6)
 
             iRetorno = Bematech_FI_InicioFimCOOsMFD(COO1, COO2)
             gravaLog("Bematech_FI_InicioFimCOOsMFD", "[" & COO1.ToString & "], [" & COO2.ToString & "]", iRetorno.ToString, "-", gravaLogI, LogType.Information)
             iRetorno = VerificaRetorno(iRetorno)
+            If iRetorno <> 1 Then Return ""
 
             Return String.Format("{0}|{1}", COO1, COO2)
         End Function
@@ -2485,9 +2487,11 @@ LoopLeituraNumeroCupom:
                 If dtHora_operacao <> "" Then
                     ' Fendatra_DataHora joins its parts with "###", so splitting on "#" gives the
                     ' date, two empty parts and the time; element 0 is the date. If that call
-                    ' fails, dataHoje stays "" and the Substring below throws.
+                    ' fails, 1 is returned, as for an unreadable date.
                     dtHoraArr = dtHora_operacao.Split("#"c)
                     dataHoje = dtHoraArr(0)
+                Else
+                    Return 1
                 End If
 
                 Dim data_operacao As String = dataHoje.ToString.Substring(0, 2) & "/" & dataHoje.ToString.Substring(2, 2) & "/" & dataHoje.ToString.Substring(4)
@@ -2743,8 +2747,9 @@ LoopLeituraNumeroCupom:
             iRetorno = Bematech_FI_PercentualLivreMFD(percentualStr)
             percentualStr = percentualStr.Replace("%", "")
 
-            ' TryParse writes 0 on failure, so an unreadable reply returns 0, not the initial 100.
-            Decimal.TryParse(percentualStr.ToString, percentualDisponivel)
+            ' A failed call or an unreadable reply returns the initial 100.
+            Dim percentualLido As Decimal
+            If iRetorno = 1 AndAlso Decimal.TryParse(percentualStr.ToString, percentualLido) Then percentualDisponivel = percentualLido
 
             Return percentualDisponivel
         End Function
