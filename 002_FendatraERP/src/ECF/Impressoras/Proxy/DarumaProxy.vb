@@ -605,10 +605,10 @@ Namespace ECF.Impressoras.Proxy
 
         Public Function eRetornarImpressoraHorarioVerao() As Boolean
             Dim info = DarumaInfo.HorarioVerao
-            ' CInt throws if the returned text is empty or not numeric, because the overload above
-            ' returns empty text untouched. Only one character is requested, so any non-zero digit
-            ' counts as enabled.
-            Dim horarioVerao = CInt(rRetornarInformacao_ECF_Daruma(info, 1))
+            ' Returned text that is empty or not numeric leaves 0, so it is reported as False. Only
+            ' one character is requested, so any non-zero digit counts as enabled.
+            Dim horarioVerao As Integer
+            Integer.TryParse(rRetornarInformacao_ECF_Daruma(info, 1), horarioVerao)
             Return horarioVerao <> 0
         End Function
 
