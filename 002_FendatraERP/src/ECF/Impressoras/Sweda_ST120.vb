@@ -449,6 +449,7 @@ Namespace ECF.Impressoras
 
             ' The character index i is the dictionary key, so the order of DescricaoSt1St2 must
             ' match the bit order built in VerificaRetornoImpressora.
+            If s.Length <> 16 Then s = String.Empty
             For i As Integer = 0 To s.Length - 1
                 If s.Substring(i, 1) = "1" Then
                     If (Me.DescricaoSt1St2.ContainsKey(i)) Then
@@ -893,14 +894,15 @@ Namespace ECF.Impressoras
                     textoComplementar = textoComplementar.Replace("<B>", "<n>").Replace("</B>", "</n>")
                     ' Para gerar o cupom fiscal nas impressoras Sweda, o tamanho da 
                     ' string enviada a impressora não pode passar de 300 caracteres.
-                    If textoComplementar.Length > 300 Then
-                        textoComplementar = textoComplementar.Substring(0, 300)
+                    Dim sufixoTexto As String = vbNewLine & _nomeAplicativo
+                    Dim limiteTexto As Integer = Math.Max(0, 300 - sufixoTexto.Length)
+                    If textoComplementar.Length > limiteTexto Then
+                        textoComplementar = textoComplementar.Substring(0, limiteTexto)
                     End If
 
-                    ' The newline and _nomeAplicativo are appended after the 300-character cut.
-                    ' The text sent can therefore reach 302 characters plus the length of the
-                    ' name.
-                    textoComplementar = textoComplementar & vbNewLine & _nomeAplicativo
+                    ' The newline and _nomeAplicativo are appended after the cut, which leaves
+                    ' room for them within the 300 characters.
+                    textoComplementar = textoComplementar & sufixoTexto
 
                     ' The COO is read before the final closing command, and that value is returned
                     ' on success. Fendatra_NumeroCupomFiscal gives "" after five failed reads, so
@@ -2473,7 +2475,7 @@ Namespace ECF.Impressoras
         ''' Issues a non-fiscal receipt with no link to a fiscal one. All non-negative values are
         ''' summed and recorded as one entry under totalizador. Closing starts with a D/$/0,00
         ''' adjustment, then the payments are sent from the first non-negative index onward,
-        ''' including zero values. Each step runs only if the previous one returned 1. If no value
+        ''' skipping zero and negative values. Each step runs only if the previous one returned 1. If no value
         ''' is non-negative, retorno stays 0 and the mapped result is 1 (failure).
         ''' </summary>
         Function Fendatra_CupomNaoFiscalNaoVinculado(ByVal totalizador As String, _
@@ -2552,7 +2554,7 @@ Namespace ECF.Impressoras
                         ' The first failed payment stops the loop, and the receipt is then left
                         ' without ECF_FechaRecebimentoNaoFiscalMFD.
                         For i = indiceUmValorMaiorDeZero To formas.Length - 1
-                            If (retorno = 1) Then
+                            If (retorno = 1) AndAlso (CDbl(valores(i)) > 0) Then
 
                                 retorno = ECF_EfetuaFormaPagamentoMFD(formas(i), valores(i), "", "")
                                 gravaLog("ECF_EfetuaFormaPagamentoMFD", "[" & formas(i) & "], " & _
@@ -2561,7 +2563,7 @@ Namespace ECF.Impressoras
                                                 "[]", _
                                                           retorno.ToString, "Retorno da impressora.", _
                                                            _gravaLog, LogType.Information)
-                            Else
+                            ElseIf (retorno <> 1) Then
                                 Exit For
                             End If
                         Next
