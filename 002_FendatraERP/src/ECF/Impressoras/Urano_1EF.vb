@@ -235,7 +235,7 @@ Namespace ECF.Impressoras
             ValorDescontoCalculado = FormatNumber((CDbl(ValorUnitario.Replace(".", ",")) * CDbl(qtde.Replace(".", ","))), 2)
             ValorDescontoCalculado = (CDbl(ValorDescontoCalculado) * CDbl(PercentualDesconto.Replace(".", ",")) / 100).ToString()
             ValorDescontoCalculado = FormatNumber(ValorDescontoCalculado, 2)
-            Return ValorDescontoCalculado.Replace(",", "")
+            Return ValorDescontoCalculado.Replace(".", "").Replace(",", "")
         End Function
 
 #End Region
@@ -522,7 +522,7 @@ Namespace ECF.Impressoras
                 If tipo_desconto = "%" Then
                     sValorDescontoCalculado = FormataDesconto(valor_unitario, qtde, Percentual_desconto)
                 Else
-                    sValorDescontoCalculado = FormatNumber(FuncoesAuxiliares.ConverteValorDecimal(Percentual_desconto), 2).Replace(",", "")
+                    sValorDescontoCalculado = FormatNumber(FuncoesAuxiliares.ConverteValorDecimal(Percentual_desconto), 2).Replace(".", "").Replace(",", "")
                 End If
             End If
 
