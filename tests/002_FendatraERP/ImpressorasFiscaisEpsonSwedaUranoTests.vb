@@ -76,6 +76,17 @@ Public Class ImpressorasFiscaisEpsonSwedaUranoTests
         Assert.Contains(impresso, Fita(modelo))
     End Sub
 
+    ' "D%": the Logger II sends the percentage itself, 10% of the 10,00 item.
+    <Fact>
+    Public Sub VendeItem_Logger_ComDescontoPercentual()
+        Dim ecf = Abre(URANO_LOGGER)
+        ecf.IniciaCupom("", "", "")
+        Assert.Equal(0, ecf.VendeItem("1", "PAO", "1", "I", "10.00", "2", "0", "10.00", "UN", "D%"))
+        Assert.Equal("9.00", ecf.SubTotal())
+        ecf.CancelaCupomFiscal()
+        Assert.Contains("DESCONTO ITEM 1,00", Fita(URANO_LOGGER))
+    End Sub
+
     ' TipoAliquota overload: the rate 18% is sent as the printer's index of that ICMS rate.
     <Fact>
     Public Sub VendeItem_AliquotaPeloValor()

@@ -994,6 +994,7 @@ Namespace ECF.Impressoras
                 Dim C_Param As String = "ValorAcrescimo"
                 If net = "%" Then
                     C_Param = "ValorPercentual"
+                    vl_acrescdesc = Convert.ToDouble(FormatNumber(FuncoesAuxiliares.ConverteValorDecimal(valorAcrescDesc) * (-1), 2).Replace(".", ""))
                 End If
 
                 If ER = "A" Then
@@ -1323,6 +1324,7 @@ Namespace ECF.Impressoras
             Dim retorno As Integer
             ' The memory dump goes to a fixed .tdm file that the generator then reads. Both
             ' library return codes are only logged.
+            Me.Fendatra_FinalizaComunicacao()
             retorno = DLLReadLeMemorias(Me.PortaSerial, ArquivoBinario, numero_serie, "1")
             FuncoesAuxiliares.gravaLog("DLLReadLeMemorias", "[" & Me.PortaSerial & "], [" & ArquivoBinario & "], [" & numero_serie & "], [1]", CStr(retorno), "-", gravaLogI, LogType.Information)
             retorno = DLLATO17GeraArquivo(ArquivoBinario, arquivoTexto, inicial, final, tipo_filtros, strRetorno, tipoGeracao1704)
@@ -1393,6 +1395,7 @@ Namespace ECF.Impressoras
             End If
 
             Dim retorno As Integer
+            Me.Fendatra_FinalizaComunicacao()
             retorno = DLLReadLeMemorias(Me.PortaSerial, ArquivoBinario, numero_serie, "1")
             FuncoesAuxiliares.gravaLog("DLLReadLeMemorias", "[" & Me.PortaSerial & "], [" & ArquivoBinario & "], [" & numero_serie & "], [1]", CStr(retorno), "-", gravaLogI, LogType.Information)
             retorno = DLLATO17GeraArquivo(ArquivoBinario, arquivoTexto, inicial, final, TipoFiltro, strRetorno, tipoGeracao1704)
