@@ -261,9 +261,9 @@ Namespace ENF.Impressoras
 
                     retorno_ = BematechTX(linha)
 
-                    ' retorno_ now holds the result of this newline send, and that is the value
-                    ' logged and checked below.
-                    retorno_ = BematechTX(Environment.NewLine)
+                    ' The newline is sent only if the line was sent. retorno_ holds the last result,
+                    ' and that is the value logged and checked below.
+                    If retorno_ = 1 Then retorno_ = BematechTX(Environment.NewLine)
 
                     FuncoesAuxiliares.gravaLog("BematechTX", "[" & linha & "]", retorno_.ToString, "-", gravaLogI, LogType.Information)
 
@@ -282,9 +282,9 @@ Namespace ENF.Impressoras
 
             Catch ex As Exception
 
-                ' The exception is logged and not rethrown, so the function ends with Integer's
-                ' default value 0.
+                ' The exception is logged and not rethrown, and the function returns 1 (ERRO).
                 FuncoesAuxiliares.gravaLog("BematechTX", "[" & Texto & "]", "-", ex.Message, gravaLogI, LogType.Exception)
+                Return 1
 
             End Try
 
@@ -314,6 +314,7 @@ Namespace ENF.Impressoras
 
             Catch ex As Exception
                 FuncoesAuxiliares.gravaLog("ImprimeCodigoQRCode", "[" & Valor & "]", "-", ex.Message, gravaLogI, LogType.Exception)
+                Return 1
             End Try
 
 
@@ -358,6 +359,7 @@ Namespace ENF.Impressoras
 
             Catch ex As Exception
                 FuncoesAuxiliares.gravaLog("AbreGaveta", "-", "-", ex.Message, gravaLogI, LogType.Exception)
+                Return 1
             End Try
         End Function
     End Class
