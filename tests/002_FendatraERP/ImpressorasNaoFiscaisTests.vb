@@ -30,7 +30,7 @@ Public Class ImpressorasNaoFiscaisTests
     ' sequence, and that exception gives 1.
     <Theory>
     <InlineData("2", "MP2032", 0, 1, 1)>
-    <InlineData("5", "DarumaDUAL", 1, 1, 0)>
+    <InlineData("5", "DarumaDUAL", 0, 0, 0)>
     <InlineData("9", "SI300", 1, 1, 1)>
     Public Sub QrCodeCorteEGaveta(modelo As String, dispositivo As String, qr As Integer, corte As Integer, gaveta As Integer)
         Dim pasta = Journal.NovaPasta()

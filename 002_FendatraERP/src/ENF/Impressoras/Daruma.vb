@@ -246,6 +246,7 @@ Namespace ENF.Impressoras
             Catch ex As Exception
 
                 FuncoesAuxiliares.gravaLog("iImprimirTexto_DUAL_DarumaFramework", "[" & Texto & "]", ex.Message, "-", gravaLogI, LogType.Exception)
+                Return FRACASSO
 
             End Try
 
@@ -273,21 +274,22 @@ Namespace ENF.Impressoras
                     End If
                 Else
                     ' Caught by the Catch below, which logs it. The function then returns
-                    ' Integer's default value 0.
+                    ' FRACASSO.
                     Throw New Exception("Tamanho precisa ser um número inteiro")
                 End If
 
                 Dim retorno As Integer
                 FuncoesAuxiliares.gravaLog("iImprimirTexto_DUAL_DarumaFramework", "[" & Valor & "], [" & Tamanho & "]", "-", "Entrando na função.", gravaLogI, LogType.Information)
-                ' The error correction level is fixed at M. The raw DLL value is returned without
+                ' The error correction level is fixed at M. The DLL value is mapped by
                 ' Fendatra_TrataRetorno.
                 retorno = iImprimirTexto_DUAL_DarumaFramework("<qrcode>" & Valor & "<correcao>M</correcao><lmodulo>" & Tamanho & "</lmodulo></qrcode>", 0)
                 FuncoesAuxiliares.gravaLog("iImprimirTexto_DUAL_DarumaFramework", "[" & Valor & "], {" & Tamanho & "]", retorno.ToString, "Saindo da função.", gravaLogI, LogType.Information)
 
-                Return retorno
+                Return Fendatra_TrataRetorno(retorno)
 
             Catch ex As Exception
                 FuncoesAuxiliares.gravaLog("iImprimirTexto_DUAL_DarumaFramework", "[" & Valor & "], [" & Tamanho & "]", ex.Message, "-", gravaLogI, LogType.Exception)
+                Return FRACASSO
             End Try
 
 
@@ -306,14 +308,15 @@ Namespace ENF.Impressoras
                 'avança o papel e corta
                 Dim comando As String = "<sl>01<sl><confgui>T</confgui><gui></gui>"
 
-                ' The raw DLL value is returned without Fendatra_TrataRetorno, unlike
+                ' The DLL value is mapped by Fendatra_TrataRetorno, as in
                 ' Fendatra_AbreGaveta.
                 retornoComando = iImprimirTexto_DUAL_DarumaFramework(comando, 0)
 
-                Return retornoComando
+                Return Fendatra_TrataRetorno(retornoComando)
 
             Catch ex As Exception
                 FuncoesAuxiliares.gravaLog("AcionaGuilhotina", "-", "-", ex.Message, gravaLogI, LogType.Exception)
+                Return FRACASSO
             End Try
 
 
@@ -335,6 +338,7 @@ Namespace ENF.Impressoras
 
             Catch ex As Exception
                 FuncoesAuxiliares.gravaLog("AbreGaveta", "-", "-", ex.Message, gravaLogI, LogType.Exception)
+                Return FRACASSO
             End Try
 
 
