@@ -268,6 +268,7 @@ Namespace ENF.Impressoras
             Catch ex As Exception
 
                 FuncoesAuxiliares.gravaLog("SI300_iImprimirTexto", "[" & Texto & "]", ex.Message, "-", gravaLogI, LogType.Exception)
+                Return FRACASSO
 
             End Try
 
