@@ -105,7 +105,7 @@ Namespace ENF
                     FuncoesAuxiliares.gravaLog("-", "-", "-", "Versão: " & Me.GetType().Assembly.GetName().Version.ToString, True, LogType.Information)
 
                     ' Logging is assigned only after NovaImpressora returns. If the model code is
-                    ' rejected, gravaLog and Impressora keep their previous values.
+                    ' rejected, gravaLog keeps its previous value and Impressora is cleared.
                     Impressora = New Gerenciador().NovaImpressora(modeloEnf, True)
                     gravaLog = True
                 Else
@@ -115,6 +115,7 @@ Namespace ENF
             Catch ex As Exception
                 ' Errors are logged and swallowed, so inicializa never reports failure to the COM
                 ' caller. A later call fails through ImpressoraNaoFiscal instead.
+                Impressora = Nothing
                 FuncoesAuxiliares.gravaLog("inicializa", "-", "-", MensagemExcecaoParaLog(ex), gravaLog, LogType.Exception)
             End Try
         End Sub
