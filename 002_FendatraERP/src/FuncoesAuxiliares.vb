@@ -41,7 +41,7 @@ Friend Class FuncoesAuxiliares
         If System.IO.File.Exists(arquivo) Then
             Try
 
-                Dim sR As System.IO.StreamReader = New System.IO.StreamReader(arquivo)
+                Using sR As System.IO.StreamReader = New System.IO.StreamReader(arquivo, Encoding.GetEncoding(1252))
                 texto = sR.ReadLine()
 
                 Do Until IsNothing(texto)
@@ -56,6 +56,7 @@ Friend Class FuncoesAuxiliares
                     texto = sR.ReadLine()
                 Loop
                 sR.Close()
+                End Using
             Catch e As Exception
                 MsgBox("Erro: " & e.Message)
             End Try
@@ -641,10 +642,9 @@ Friend Class FuncoesAuxiliares
                 Dim separador As Match = Verificador.Match(row)
 
                 ' Only the text before the first match and the matched text itself become separate
-                ' entries. The remaining parts are joined back without the matched text and
-                ' searched again.
+                ' entries. The text after the first match is kept whole and searched again.
                 Do While (separador.Success)
-                    Dim parts() As String = row.Split(New String() {separador.Value}, System.StringSplitOptions.None)
+                    Dim parts() As String = row.Split(New String() {separador.Value}, 2, System.StringSplitOptions.None)
 
                     row = String.Empty
 
