@@ -15,6 +15,13 @@ int Bematech_DP_IniciaPorta(const char *porta)
     return 1;
 }
 
+int Bematech_DP_FechaPorta(void)
+{
+    aberta = 0;
+    journal(DISPOSITIVO, "[PORTA FECHADA]");
+    return 1;
+}
+
 int Bematech_DP_TravaDocumento(int trava)
 {
     return aberta;

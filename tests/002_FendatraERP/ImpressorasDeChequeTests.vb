@@ -13,6 +13,7 @@ Public Class ImpressorasDeChequeTests
         cheque.inicializa("2", "COM1")
         Assert.Equal(0, cheque.ImprimeCheque("001", "1234.5", "Fulano de Tal", "São Paulo", "15/12/2026"))
         Assert.Contains("CHEQUE BANCO 001 VALOR 1234,50 FAVORECIDO Fulano de Tal CIDADE Sao Paulo DATA 15122026", Journal.Linhas(pasta, "BEMADP32"))
+        Assert.Equal("[PORTA FECHADA]", Journal.Linhas(pasta, "BEMADP32").Last())
     End Sub
 
     <Fact>
@@ -22,7 +23,7 @@ Public Class ImpressorasDeChequeTests
         cheque.inicializa("2", "COM1")
         Assert.Equal(0, cheque.ImprimeTextoNaoFormatado("Pague-se"))
         Assert.Contains(New String(" "c, 72) & "Pague-se", Journal.Linhas(pasta, "BEMADP32"))
-        Assert.ThrowsAny(Of Exception)(Function() cheque.ImprimeTextoNaoFormatado(New String("x"c, 81)))
+        Assert.Equal(2, cheque.ImprimeTextoNaoFormatado(New String("x"c, 81)))
     End Sub
 
     <Theory>

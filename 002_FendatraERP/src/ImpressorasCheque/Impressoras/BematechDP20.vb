@@ -94,6 +94,8 @@ Public Class BematechDP20
             End If
         Catch ex As Exception
             Return Fendatra_TrataRetorno(2)
+        Finally
+            FechaPorta()
         End Try
 
     End Function
@@ -101,12 +103,11 @@ Public Class BematechDP20
 
     Public Function Fendatra_ImprimeTextoNaoFormatado(ByVal Texto As String) As Integer Implements Fendatra.ERP.ImpressorasCheque.IImpressoraCheque.Fendatra_ImprimeTextoNaoFormatado
         Texto = FuncoesAuxiliares.Acentuacao(Texto)
-        ' Left-pads to 80 columns so the text prints right-aligned. Text longer than 80 characters
-        ' makes the count negative, and that throws before the Try, so the exception reaches the
-        ' caller.
-        Texto = New String(" "c, 80 - Texto.Length) + Texto
-
         Try
+            ' Left-pads to 80 columns so the text prints right-aligned. Text longer than 80 characters
+            ' makes the count negative, and that throws inside the Try, so it is returned as 2.
+            Texto = New String(" "c, 80 - Texto.Length) + Texto
+
             If IniciaPorta() = 1 And TravaDocumento() = 1 Then
                 ' Same rule as the cheque path: only a mapped 1 counts as printed and is returned
                 ' as 0. Everything else is returned as 2.
@@ -120,8 +121,17 @@ Public Class BematechDP20
             End If
         Catch ex As Exception
             Return Fendatra_TrataRetorno(2)
+        Finally
+            FechaPorta()
         End Try
     End Function
+
+    Private Sub FechaPorta()
+        Try
+            Bematech_DP_FechaPorta()
+        Catch
+        End Try
+    End Sub
 
     Public Function IniciaPorta() As Integer
         'Realiza a comunicação com a impressora
