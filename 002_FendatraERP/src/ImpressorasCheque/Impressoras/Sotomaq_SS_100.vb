@@ -10,12 +10,13 @@ Public Class Sotomaq_SS_100
         PortaNum = CInt(Replace(Porta, "COM", ""))
     End Sub
     ''' <summary>
-    ''' Relies on the pt-BR culture set in inicializa. Example: "1234.5" becomes "1234,5", is parsed
+    ''' Parses and formats with the pt-BR culture. Example: "1234.5" becomes "1234,5", is parsed
     ''' as 1234.5, formats as "1.234,50" and returns "1234,50".
     ''' </summary>
     Private Function FormataMonetario(ByVal Valor As String, ByVal CasasDecimais As Integer) As String
         'Passa para padrão universal e formata para moeda
-        Return FormatNumber(CDbl(Valor.Replace(".", ",")), CasasDecimais).Replace(".", "")
+        Dim CulturaBR As New System.Globalization.CultureInfo("pt-BR")
+        Return Double.Parse(Valor.Replace(".", ","), System.Globalization.NumberStyles.Any, CulturaBR).ToString("N" & CasasDecimais, CulturaBR).Replace(".", "")
     End Function
 
     ''' <summary>
