@@ -25,13 +25,12 @@ Public Class ImpressorasNaoFiscaisTests
         Assert.Contains(impresso, Function(l) l.StartsWith("Obrigado"))
     End Sub
 
-    ' Return codes as each driver hands them on: mapped (0) or the DLL's raw 1. Under Mono the
-    ' MP2032 drawer command (its byte 8C) comes back from the marshaller as a partial byte
-    ' sequence, and that exception gives 1.
+    ' Each driver maps the DLL's 1 to 0 (OK). Under Mono the MP2032 drawer command (its byte 8C)
+    ' comes back from the marshaller as a partial byte sequence, and that exception gives 1.
     <Theory>
-    <InlineData("2", "MP2032", 0, 1, 1)>
+    <InlineData("2", "MP2032", 0, 0, 1)>
     <InlineData("5", "DarumaDUAL", 0, 0, 0)>
-    <InlineData("9", "SI300", 1, 1, 1)>
+    <InlineData("9", "SI300", 0, 0, 0)>
     Public Sub QrCodeCorteEGaveta(modelo As String, dispositivo As String, qr As Integer, corte As Integer, gaveta As Integer)
         Dim pasta = Journal.NovaPasta()
         Dim enf = Abre(modelo)

@@ -330,14 +330,15 @@ Namespace ENF.Impressoras
 
                 Dim retornoComando As Integer
 
-                ' The raw DLL value is returned without Fendatra_TrataRetorno.
+                ' The DLL value is mapped by Fendatra_TrataRetorno.
                 retornoComando = AcionaGuilhotina(1)
 
-                Return retornoComando
+                Return Fendatra_TrataRetorno(retornoComando)
 
 
             Catch ex As Exception
                 FuncoesAuxiliares.gravaLog("AcionaGuilhotina", "-", "-", ex.Message, gravaLogI, LogType.Exception)
+                Return 1
             End Try
 
 

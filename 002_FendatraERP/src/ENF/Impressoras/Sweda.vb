@@ -295,14 +295,15 @@ Namespace ENF.Impressoras
 
                 Dim retorno As Integer
                 FuncoesAuxiliares.gravaLog("SI300_iImprimirTexto", "[" & Valor & "], [" & Tamanho & "]", "-", "Entrando na função.", gravaLogI, LogType.Information)
-                ' The raw DLL value is returned without Fendatra_TrataRetorno.
+                ' The DLL value is mapped by Fendatra_TrataRetorno.
                 retorno = SI300_iImprimirTexto("<qrcode>" & Valor & "</qrcode>", t)
                 FuncoesAuxiliares.gravaLog("SI300_iImprimirTexto", "[" & Valor & "], [" & Tamanho & "]", retorno.ToString, "Saindo da função.", gravaLogI, LogType.Information)
 
-                Return retorno
+                Return Fendatra_TrataRetorno(retorno)
 
             Catch ex As Exception
                 FuncoesAuxiliares.gravaLog("SI300_iImprimirTexto", "[" & Valor & "], [" & Tamanho & "]", ex.Message, "-", gravaLogI, LogType.Exception)
+                Return FRACASSO
             End Try
 
 
@@ -319,10 +320,11 @@ Namespace ENF.Impressoras
                 Dim retornoComando As Integer
 
                 retornoComando = SI300_iImprimirTexto("<gui></gui>", 0)
-                Return retornoComando
+                Return Fendatra_TrataRetorno(retornoComando)
 
             Catch ex As Exception
                 FuncoesAuxiliares.gravaLog("AcionaGuilhotina", "-", "-", ex.Message, gravaLogI, LogType.Exception)
+                Return FRACASSO
             End Try
 
 
@@ -337,13 +339,14 @@ Namespace ENF.Impressoras
 
             Try
 
-                ' Returned as is and not logged on success.
+                ' Not logged on success.
                 Dim retornoFuncao As Integer = SI300_iAcionarGaveta
 
-                Return retornoFuncao
+                Return Fendatra_TrataRetorno(retornoFuncao)
 
             Catch ex As Exception
                 FuncoesAuxiliares.gravaLog("AbreGaveta", "-", "-", ex.Message, gravaLogI, LogType.Exception)
+                Return FRACASSO
             End Try
 
 
