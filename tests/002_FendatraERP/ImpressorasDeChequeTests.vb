@@ -16,6 +16,20 @@ Public Class ImpressorasDeChequeTests
         Assert.Equal("[PORTA FECHADA]", Journal.Linhas(pasta, "BEMADP32").Last())
     End Sub
 
+    ' 003 prints on the DP20 without inicializa, so on a thread with any culture.
+    <Fact>
+    Public Sub BematechDP20_ValorDoChequeEmQualquerCultura()
+        Dim pasta = Journal.NovaPasta()
+        Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
+        Try
+            Assert.Equal(0, New BematechDP20("COM1").Fendatra_ImprimeCheque("001", "1234.5", "Fulano", "Recife", "15/12/2026"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+        Assert.Contains(Journal.Linhas(pasta, "BEMADP32"), Function(l) l.Contains(" VALOR 1234,50 "))
+    End Sub
+
     <Fact>
     Public Sub BematechDP20_ImprimeTextoAlinhadoA80Colunas()
         Dim pasta = Journal.NovaPasta()

@@ -28,13 +28,14 @@ Public Class BematechDP20
         PortaNum = Porta
     End Sub
     ''' <summary>
-    ''' The dot is swapped for a comma before CDbl, and the result's dots are stripped afterwards,
-    ''' so parsing and output both follow the current culture. With comma decimals and dot grouping,
-    ''' "1234.5" gives "1.234,50" and then "1234,50". With 2 decimals, 16 characters is the most
+    ''' The dot is swapped for a comma before parsing, and the result's dots are stripped
+    ''' afterwards. Parsing and output both use the pt-BR culture, so "1234.5" gives "1.234,50" and
+    ''' then "1234,50". With 2 decimals, 16 characters is the most
     ''' that is kept afterwards.
     ''' </summary>
     Private Function FormataMonetario(ByVal Valor As String, ByVal CasasDecimais As Integer) As String
-        Return (FormatNumber(CDbl(Valor.Replace(".", ",")), CasasDecimais)).Replace(".", "")
+        Dim CulturaBR As New System.Globalization.CultureInfo("pt-BR")
+        Return Double.Parse(Valor.Replace(".", ","), System.Globalization.NumberStyles.Any, CulturaBR).ToString("N" & CasasDecimais, CulturaBR).Replace(".", "")
     End Function
 
     ''' <summary>
