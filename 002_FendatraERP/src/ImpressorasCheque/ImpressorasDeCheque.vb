@@ -23,8 +23,8 @@ Public Class ImpressorasDeCheque
     ''' </summary>
     Public Property ImpressoraCheque As IImpressoraCheque
         Get
-            ' If inicializa was never called, this falls back to the Sotomaq on COM2. The pt-BR
-            ' culture is then never set, which changes how amounts are parsed.
+            ' If inicializa was never called, this falls back to the Sotomaq on COM2, and the
+            ' thread keeps its own culture.
             If IsNothing(_ImpressoraCheque) Then
                 _ImpressoraCheque = New GerenciadorCheques().NovaImpressora()
             End If

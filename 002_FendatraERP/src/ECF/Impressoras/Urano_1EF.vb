@@ -227,7 +227,7 @@ Namespace ECF.Impressoras
 
         ''' <summary>
         ''' Percent discount for a whole line. Unit price times quantity is rounded to 2 places,
-        ''' then multiplied by the percent over 100, rounded again and stripped of the comma.
+        ''' then multiplied by the percent over 100, rounded again and stripped of the dots and comma.
         ''' Example: "10.00" × "3" = 30,00; at "10" percent that is 3, so "3,00" becomes "300".
         ''' </summary>
         Private Function FormataDesconto(ByVal ValorUnitario As String, ByVal qtde As String, ByVal PercentualDesconto As String) As String

@@ -71,7 +71,7 @@ Public Class BematechDP20
 
                 ' Only the first 3 characters of the bank number reach the device.
                 NumeroBanco = Mid(NumeroBanco, 1, 3)
-                ' A value that CDbl cannot parse throws here, and the Catch below turns it into
+                ' A value that cannot be parsed throws here, and the Catch below turns it into
                 ' status 2.
                 ValorCheque = Mid(FormataMonetario(ValorCheque, 2), 1, 16)
                 ' The first 10 characters are kept and the slashes removed, so a dd/mm/yyyy date
