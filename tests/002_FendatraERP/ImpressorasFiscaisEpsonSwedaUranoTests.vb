@@ -53,6 +53,16 @@ Public Class ImpressorasFiscaisEpsonSwedaUranoTests
         Assert.Contains("TROCO 1,50", impresso)
     End Sub
 
+    ' The values list decides how many payments are read: a third form with no value is ignored.
+    <Fact>
+    Public Sub Cupom_Epson_MaisFormasQueValores()
+        Dim ecf = Abre(EPSON)
+        VendeDoisItens(ecf, EPSON)
+        Dim coo = ecf.FechaCupom("00###01###02", "10.00###5.00", "0", "0", "", "", "", "")
+        Assert.Equal(CInt(ecf.NumeroCupomFiscal()), CInt(coo))
+        Assert.Contains("TROCO 1,50", Fita(EPSON))
+    End Sub
+
     <Fact>
     Public Sub Cupom_SegueOutroComCooSeguinte()
         Dim ecf = Abre(URANO_LOGGER)

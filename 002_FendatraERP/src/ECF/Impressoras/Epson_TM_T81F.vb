@@ -367,7 +367,7 @@ Namespace ECF.Impressoras
                     End If
 
                     'Formas de pagamento
-                    For indexFormaPagamento As Integer = indexNotOfZero To UBound(arrayFormasPagamento)
+                    For indexFormaPagamento As Integer = indexNotOfZero To UBound(arrayValoresFormasPagamento)
                         ' The amount follows the same conversion as the adjustment: "10.5" becomes
                         ' "10,50", which is sent as "1050" with 2 decimals. The form name is
                         ' trimmed before it is sent.
