@@ -86,15 +86,17 @@ Public Class ImpressorasFiscaisEpsonSwedaUranoTests
         Assert.Contains(impresso, Fita(modelo))
     End Sub
 
-    ' "D%": the Logger II sends the percentage itself, 10% of the 10,00 item.
-    <Fact>
-    Public Sub VendeItem_Logger_ComDescontoPercentual()
-        Dim ecf = Abre(URANO_LOGGER)
+    ' "D%": the percentage itself is sent, with its fraction, 10.5% of the 10,00 item.
+    <Theory>
+    <InlineData(EPSON)>
+    <InlineData(URANO_LOGGER)>
+    Public Sub VendeItem_ComDescontoPercentual(modelo As String)
+        Dim ecf = Abre(modelo)
         ecf.IniciaCupom("", "", "")
-        Assert.Equal(0, ecf.VendeItem("1", "PAO", "1", "I", "10.00", "2", "0", "10.00", "UN", "D%"))
-        Assert.Equal("9.00", ecf.SubTotal())
+        Assert.Equal(0, ecf.VendeItem("1", "PAO", "1", "I", "10.00", "2", If(modelo = EPSON, "T1", "0"), "10.5", "UN", "D%"))
+        Assert.Equal("8.95", ecf.SubTotal())
         ecf.CancelaCupomFiscal()
-        Assert.Contains("DESCONTO ITEM 1,00", Fita(URANO_LOGGER))
+        Assert.Contains("DESCONTO ITEM 1,05", Fita(modelo))
     End Sub
 
     ' TipoAliquota overload: the rate 18% is sent as the printer's index of that ICMS rate.

@@ -503,16 +503,16 @@ Namespace ECF.Impressoras
                 If modoAcrescDesc = "$" Then 'VALOR
                     valorDesconto = FormatNumber(valorAcrescDesc.Replace(".", ","), 2).ToString().Replace(",", "").Replace(".", "")
                 Else 'PERCENTUAL
-                    ' A percentage is rounded to a whole number by CInt and then scaled to two
-                    ' implied decimals, so "10" becomes "1000", meaning 10.00 percent.
-                    valorDesconto = (CInt(valorAcrescDesc) * 100).ToString
+                    ' A percentage is sent with two implied decimals, as an amount is, so "10.5"
+                    ' becomes "1050", meaning 10.50 percent.
+                    valorDesconto = FormatNumber(valorAcrescDesc.Replace(".", ","), 2).ToString().Replace(",", "").Replace(".", "")
                 End If
             Else 'ACRESCIMO
                 If AcrescDesc = "A" Then 'ACRESCIMO
                     If modoAcrescDesc = "$" Then 'VALOR
                         valorAcrescimo = FormatNumber(valorAcrescDesc.Replace(".", ","), 2).ToString().Replace(",", "").Replace(".", "")
                     Else 'PERCENTUAL
-                        valorAcrescimo = (CInt(valorAcrescDesc) * 100).ToString
+                        valorAcrescimo = FormatNumber(valorAcrescDesc.Replace(".", ","), 2).ToString().Replace(",", "").Replace(".", "")
                     End If
                 End If
             End If
