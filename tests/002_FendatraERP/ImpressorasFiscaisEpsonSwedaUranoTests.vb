@@ -99,6 +99,18 @@ Public Class ImpressorasFiscaisEpsonSwedaUranoTests
         Assert.Contains("DESCONTO ITEM 1,05", Fita(modelo))
     End Sub
 
+    ' A quantity above the limit is sold as the limit: 9999.999 (three implied decimals) or 9999.
+    <Theory>
+    <InlineData("10000.5", "F", "PAO 9999999 UN")>
+    <InlineData("10000", "I", "PAO 9999 UN")>
+    Public Sub VendeItem_Epson_QuantidadeAcimaDoLimite(qtde As String, tipo As String, impresso As String)
+        Dim ecf = Abre(EPSON)
+        ecf.IniciaCupom("", "", "")
+        Assert.Equal(0, ecf.VendeItem("1", "PAO", qtde, tipo, "0.01", "2", "T1", "0", "UN", "D$"))
+        ecf.CancelaCupomFiscal()
+        Assert.Contains(impresso, Fita(EPSON))
+    End Sub
+
     ' TipoAliquota overload: the rate 18% is sent as the printer's index of that ICMS rate.
     <Fact>
     Public Sub VendeItem_AliquotaPeloValor()

@@ -520,11 +520,12 @@ Namespace ECF.Impressoras
             qtde = qtde.Replace(".", ",")
             Dim decimaisQuantidade As Integer
             ' A quantity type of "I" sends a whole quantity with 0 decimals, and Int drops any
-            ' fraction. Any other type sends three implied decimals.
+            ' fraction. Any other type sends three implied decimals. Above its limit, either is
+            ' sent as that limit, 9999 or 9999.999.
             If "I".Equals(qtde_tipo) Then
                 qtde = FormatNumber(Int(qtde), 0)
                 If CInt(qtde) > 9999 Then
-                    qtde = 999
+                    qtde = 9999
                 End If
                 decimaisQuantidade = 0
             Else
@@ -532,7 +533,7 @@ Namespace ECF.Impressoras
                 ' "1500" with 3 decimals.
                 qtde = FormatNumber(CDbl(qtde), 3)
                 If CDbl(qtde) > 9999.999 Then
-                    qtde = 999 'qtde maxima
+                    qtde = 9999.999 'qtde maxima
                 End If
                 qtde = Replace(qtde, ",", "")
                 qtde = Replace(qtde, ".", "")
